@@ -408,7 +408,9 @@ Public Class WADBackendTemplate35Services
                                           ByVal iQueryViewId As String, _
                                           ByVal itQueryView As RSZW_QUERYVIEWTable, _
                                           ByVal iTechNameOnly As Boolean) As Boolean
-
+        For Each lQueryView As RSZW_QUERYVIEW In itQueryView
+            If lQueryView.QUERYVIEWID = iQueryViewId Then Return True
+        Next
     End Function
 
     Private Shared Function MergeBEGetItemFromTables(ByVal iItemId As String, _
@@ -419,7 +421,8 @@ Public Class WADBackendTemplate35Services
 
         For Each lItem As RSZW_ITEM In itItem
             If lItem.ITEMID = iItemId Then
-                Log.Debug.Fail("TODOTHIS!")
+                Dim lLibItem As WebLibItem = WebLibItemFactory.FindWebLibItemByTechName(iItemId)
+                If lLibItem IsNot Nothing Then Return lLibItem.pNode
             End If
         Next
     End Function
@@ -449,9 +452,13 @@ Public Class WADBackendTemplate35Services
 
     Private Shared Function MergeBEHasReferencedObjects(ByVal iTemplate As IWebTemplate) As Boolean
         Dim lHasRefObjects As Boolean = False
-
-
-        Return False
+        For Each lTag As XmlElement In iTemplate.ItemTags
+            If WebItemTag.LibItem(lTag) IsNot Nothing Then lHasRefObjects = True
+        Next
+        For Each lDP As IWebDataProvider In iTemplate.DataProvider
+            If Len(lDP.TechnicalName) > 0 Then lHasRefObjects = True
+        Next
+        Return lHasRefObjects
     End Function
 
     ''' <summary>

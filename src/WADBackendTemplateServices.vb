@@ -3291,8 +3291,8 @@ LabelExit:
     End Function
 
     ''' <summary>
-    ''' Saves a template whose XML source is passed in iText; the header text is sent empty.
-    ''' Role and node go through SafeR3String. A source that does not parse as XML returns False
+    ''' Saves the template whose XML source is read from iFullFilename, with iText as its header
+    ''' text. Role and node go through SafeR3String. A source that does not parse as XML returns False
     ''' before any save call.
     ''' </summary>
     Private Shared Function UploadTemplateInt(ByVal iOverwrite As Boolean, ByVal iTechName As String, ByVal iText As String, ByVal iRole As String, ByVal iNode As String, ByVal iFullFilename As String) As Boolean
@@ -3355,7 +3355,7 @@ LabelExit:
         Dim lU_X_BTMPHEAD As RSDT_X_BTMPHEAD
         lU_X_BTMPHEAD = New RSDT_X_BTMPHEAD
         lU_X_BTMPHEAD.OBJID = iTechName
-        lU_X_BTMPHEAD.TXTLG = ""
+        lU_X_BTMPHEAD.TXTLG = iText
         lU_X_BTMPHEAD.TYPE = "00"
         lU_X_BTMPHEAD.ITEMLIB = " "
         lU_X_BTMPHEAD.VARIABLESCREEN = " "
@@ -3365,7 +3365,7 @@ LabelExit:
         Dim lmessage2 As String
         lmessage2 = String.Empty
         Dim lSource As String
-        lSource = iText
+        lSource = BExFileServices.FileToStringFN(iFullFilename)
 
         'Check valid xml here
         Dim lDoc As New BExXMLDoc
