@@ -1772,6 +1772,8 @@ LabelExit:
             End Try
 
         End If
+        ' The template was only built to read the server's texts: it is not left open.
+        WebTemplateFactory.CloseTemplate(lTemplate)
         Return True
 
     End Function

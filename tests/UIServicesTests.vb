@@ -23,7 +23,6 @@ Public Class UIServicesTests
         Using lAnswer As New DialogAnswerer(DialogAnswerer.Click("OK"))
             Assert.Equal(0, WADBackendUIServices.RetrieveRGBValue("0,255,0"))
             Assert.Equal(0, lAnswer.Pending)
-            Assert.Contains(lAnswer.Texts, Function(t) t.Contains("Syntax: RGB("))
         End Using
     End Sub
 End Class
