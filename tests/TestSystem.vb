@@ -1,0 +1,54 @@
+Imports com.sap.bi.et.Communication
+Imports com.sap.bi.et.wad.pageobjects
+
+''' <summary>
+''' A fresh system folder of the server stand-in, logged on as the given user; the README's "system
+''' folder" section gives the files' form. Disposing closes the templates left open.
+''' </summary>
+Public Class TestSystem
+    Implements IDisposable
+
+    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "wadtest-" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New(Optional iUser As String = "DEVELOPER", Optional iSystemXml As String = Nothing)
+        Directory.CreateDirectory(Folder)
+        If iSystemXml IsNot Nothing Then File.WriteAllText(Path.Combine(Folder, "system.xml"), iSystemXml)
+        Environment.SetEnvironmentVariable("WADBACKEND_SYSTEM", Folder)
+        LogOnAs(iUser)
+    End Sub
+
+    Public Sub LogOnAs(iUser As String)
+        Environment.SetEnvironmentVariable("WADBACKEND_USER", iUser)
+        CommunicationFactory.LogOn(False)
+    End Sub
+
+    ''' <summary>Writes an object file: iAttributes are the header, iSource goes in as CDATA.</summary>
+    Public Sub Put(iType As String, iId As String, Optional iAttributes As String = "", Optional iSource As String = Nothing, Optional iChildren As String = "")
+        Directory.CreateDirectory(Path.Combine(Folder, iType))
+        Dim lSource = If(iSource Is Nothing, "", "<source><![CDATA[" & iSource & "]]></source>")
+        File.WriteAllText(Path.Combine(Folder, iType, iId & ".xml"), "<object " & iAttributes & ">" & lSource & iChildren & "</object>")
+    End Sub
+
+    ''' <summary>The stored object file, Nothing when the object is not on the server.</summary>
+    Public Function Stored(iType As String, iId As String) As XmlElement
+        Dim lFile = Path.Combine(Folder, iType, iId & ".xml")
+        If Not File.Exists(lFile) Then Return Nothing
+        Dim lDoc As New XmlDocument
+        lDoc.Load(lFile)
+        Return lDoc.DocumentElement
+    End Function
+
+    Public Function TempFile(iName As String) As String
+        Return Path.Combine(Folder, iName)
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each lTemplate In WebTemplateFactory.AllTemplates
+            WebTemplateFactory.CloseTemplate(lTemplate)
+        Next
+        Try
+            Directory.Delete(Folder, True)
+        Catch
+        End Try
+    End Sub
+End Class
