@@ -25,7 +25,7 @@ Namespace com.sap.bi.et.Communication
         ''' <summary>
         ''' Actions (positions: action, status, param1, param2, name, out class, out result, out subrc,
         ''' out eParam, messages): DETERMINE_MEMBER_TYPE (member in param1, query in name; result
-        ''' CHARACTERISTIC or STRUCTURE from the query's file, Nothing for an unknown member);
+        ''' CHARACTERISTIC or STRUCTURE from the query's file, "" for an unknown member: a server string is never null);
         ''' GET_QUERY_FROM_VIEW (view in name; its query in result); GET_LAUNCH_URL (template in name;
         ''' start URL in eParam); CONVERT_RTFM(_BASE64) (param1 handed back in result); START_MODELER,
         ''' START_WIZARD (subrc 0). Unknown objects and actions give subrc 4 and a message.
@@ -44,7 +44,7 @@ Namespace com.sap.bi.et.Communication
                         Return
                     End If
                     Dim lMember As String = Text.RegularExpressions.Regex.Replace(If(iParam1, ""), "<[^>]*>", "").Trim()
-                    eResult = Nothing
+                    eResult = ""
                     For Each lKind As String In {"characteristic", "structure"}
                         For Each lNode As XmlElement In lQuery.SelectNodes(lKind)
                             If lNode.InnerText.Trim() = lMember Then eResult = EncodeIfRequired(lKind.ToUpperInvariant())

@@ -34,8 +34,12 @@ Namespace com.sap.bi.et.Communication
             eTxtLg = lQuery.GetAttribute("text")
         End Sub
 
-        ''' <summary>Launching the documentation needs the server's GUI: answers subrc 0 and an empty table.</summary>
+        ''' <summary>The rows of the last documentation launch asked for (there is no server GUI to show them).</summary>
+        Public Shared ReadOnly Property LastLaunch As RSZX_IPAR_BDN_LAUNCHTable
+
+        ''' <summary>Launching the documentation needs the server's GUI: records the request, answers subrc 0 and an empty table.</summary>
         Public Sub rszxBDNLaunch(ByVal iLaunch As RSZX_IPAR_BDN_LAUNCHTable, ByRef eLaunch As RSZX_EPAR_BDN_LAUNCHTable, ByRef eSubrc As Integer)
+            _LastLaunch = iLaunch
             eLaunch = New RSZX_EPAR_BDN_LAUNCHTable
             eSubrc = 0
         End Sub
