@@ -98,18 +98,24 @@ Namespace com.sap.bi.et.Communication
         ''' <summary>
         ''' Validation (BTMP_VALIDATE) and text alignment (BTMP_ALIGNTEXTS) need the server's metadata:
         ''' an empty message list comes back (Base64 on a non-Unicode system), and for the alignment the
-        ''' template XML is handed back unchanged as the result.
+        ''' template XML is handed back unchanged as the result. Like the template services, they work on
+        ''' a stored template: an unknown one gives subrc 4 and a message.
         ''' </summary>
         Public Sub RSWAD_WEBPUB_CALL_SERVICE(ByVal iCategory As String, ByVal iParam2 As String, ByVal iParam3 As String, ByVal iParam4 As String,
                                              ByVal iTemplateXml As String, ByVal iTechName As String, ByRef eClass As String, ByRef eMessagesXml As String,
                                              ByRef eResult As String, ByRef eSubrc As Integer, ByRef eMessages As BICS_PROV_T_MESSAGE)
             If eMessages Is Nothing Then eMessages = New BICS_PROV_T_MESSAGE
-            eClass = "" : eSubrc = 0
+            eClass = "" : eSubrc = 0 : eResult = ""
             eMessagesXml = EncodeIfRequired(cNoMessages)
-            eResult = If(iCategory = "BTMP_ALIGNTEXTS", iTemplateXml, "")
             If iCategory <> "BTMP_VALIDATE" AndAlso iCategory <> "BTMP_ALIGNTEXTS" Then
                 eSubrc = 4 : Repository.AddMessage(eMessages, "005", "Unknown category &1", iCategory)
+                Return
             End If
+            If Repository.Load("BTMP", iTechName) Is Nothing Then
+                eSubrc = 4 : Repository.AddMessage(eMessages, "001", "BTMP &1 does not exist", iTechName)
+                Return
+            End If
+            If iCategory = "BTMP_ALIGNTEXTS" Then eResult = iTemplateXml
         End Sub
 
         ''' <summary>
