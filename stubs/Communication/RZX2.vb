@@ -135,8 +135,8 @@ Namespace com.sap.bi.et.Communication
         End Sub
 
         ''' <summary>
-        ''' Common part of the reads: CHECK_AUTH_ONLY answers only the authorizations; otherwise the
-        ''' stored object (Nothing and subrc 4 when missing, subrc 8 when ENQUEUE_MODE clashes with
+        ''' Common part of the reads: Nothing and subrc 4 when the object is missing; CHECK_AUTH_ONLY then
+        ''' answers only the authorizations; otherwise the stored object (subrc 8 when ENQUEUE_MODE clashes with
         ''' another user's lock; AS_COPY reads without a lock).
         ''' </summary>
         Private Shared Function ReadObject(ByVal iType As String, ByVal iPar As RSDT_IPAR_OBJGET, ByRef eSource As String, ByRef eSubrc As Integer,
@@ -145,12 +145,12 @@ Namespace com.sap.bi.et.Communication
             Ensure(eHeadTexts).Clear() : Ensure(eMessages).Clear() : Ensure(eTexts).Clear()
             ePar = New RSDT_EPAR_OBJGET With {.CHANGE_AUTH = Repository.Auth("change"), .DISPL_AUTH = Repository.Auth("display")}
             eSource = "" : eSubrc = 0
-            If iPar.CHECK_AUTH_ONLY = "X" Then Return Nothing
             Dim lObject As XmlElement = Repository.Load(iType, iPar.OBJID)
             If lObject Is Nothing Then
                 eSubrc = 4 : Repository.AddMessage(eMessages, "001", iType & " &1 does not exist", iPar.OBJID)
                 Return Nothing
             End If
+            If iPar.CHECK_AUTH_ONLY = "X" Then Return Nothing
             If iPar.AS_COPY <> "X" AndAlso Not Repository.Enqueue(iType, iPar.OBJID, iPar.ENQUEUE_MODE) Then
                 eSubrc = 8 : Repository.AddMessage(eMessages, "002", iType & " &1 is locked by user " & Repository.OtherHolder(iType, iPar.OBJID), iPar.OBJID)
                 Return Nothing
@@ -319,7 +319,7 @@ Namespace com.sap.bi.et.Communication
         ''' <summary>
         ''' Reads the template of the first request row: its stored source into eText and its header
         ''' row into eTemplate (subrc 4 when missing, 8 on a lock clash); eResult gets the user's
-        ''' authorizations. CHECK_AUTH_ONLY = "X" answers only those.
+        ''' authorizations. CHECK_AUTH_ONLY = "X" answers only those (after the missing check).
         ''' </summary>
         Public Sub RZX2_TEMPLATE_GET(ByRef eSubrc As Integer, ByRef eText As String, ByVal iPar As RSZW_IPAR_TMPLGETTable, ByRef eTemplate As RSZW_TEMPLATETable,
                                      ByRef eBlobData As RSZW_BLOBDATATable, ByRef eBlobInfo As RSZW_BLOBINFOTable, ByRef eItem As RSZW_ITEMTable,
@@ -330,10 +330,10 @@ Namespace com.sap.bi.et.Communication
             eSubrc = 0 : eText = ""
             Dim lPar As RSZW_IPAR_TMPLGET = iPar(0)
             eResult.Add(New RSZW_EPAR_TMPLGET With {.CHANGE_AUTH = Repository.Auth("change"), .DISPL_AUTH = Repository.Auth("display")})
-            If lPar.CHECK_AUTH_ONLY = "X" Then Return
             Dim lType As String = TemplateType(lPar.TMPLID)
             Dim lObject As XmlElement = Repository.Load(lType, lPar.TMPLID)
             If lObject Is Nothing Then eSubrc = 4 : Return
+            If lPar.CHECK_AUTH_ONLY = "X" Then Return
             If lPar.AS_COPY <> "X" AndAlso Not Repository.Enqueue(lType, lPar.TMPLID, lPar.ENQUEUE_MODE) Then eSubrc = 8 : Return
             eText = Repository.Source(lObject)
             eTemplate.Add(TemplateRow(lObject, lPar.TMPLID))
