@@ -28,14 +28,22 @@ Public Class DialogTests
         End Using
     End Sub
 
-    ''' <summary>Types a technical name into the open/save dialog (or the small one) and clicks OK.</summary>
+    ''' <summary>Clicks a button posted, so that a message box the click opens is answered by the next tick; a refused click ends the dialog.</summary>
+    Private Shared Sub Press(f As Form, iCaption As String)
+        f.BeginInvoke(New Action(Sub()
+                                     DialogAnswerer.FindButton(f, iCaption).PerformClick()
+                                     If f.Visible AndAlso f.DialogResult = DialogResult.None Then f.DialogResult = DialogResult.Cancel
+                                 End Sub))
+    End Sub
+
+    ''' <summary>Types a technical name into the open/save dialog (or the small one) and clicks OK; any other window is closed.</summary>
     Private Shared Function Pick(iName As String, Optional iText As String = Nothing, Optional iFolder As String = Nothing) As Action(Of Form)
         Return Sub(f)
+                   If DialogAnswerer.Find(f, "txtTechName") Is Nothing Then f.Close() : Return
                    DialogAnswerer.Find(f, "txtTechName").Text = iName
                    If iText IsNot Nothing Then DialogAnswerer.Find(f, "txtText").Text = iText
                    If iFolder IsNot Nothing Then DialogAnswerer.Find(f, "txtFolder").Text = iFolder
-                   ' Posted, so that a message box the click opens is answered by the next tick.
-                   f.BeginInvoke(New Action(AddressOf DialogAnswerer.FindButton(f, "OK").PerformClick))
+                   Press(f, "OK")
                End Sub
     End Function
 
@@ -47,7 +55,7 @@ Public Class DialogTests
                    For Each lBox In f.Controls.OfType(Of ComboBox)()
                        If lBox.DropDownStyle = ComboBoxStyle.DropDown Then lBox.Text = iFile
                    Next
-                   If DialogAnswerer.FindButton(f, "Save") IsNot Nothing Then DialogAnswerer.FindButton(f, "Save").PerformClick() Else DialogAnswerer.FindButton(f, "Open").PerformClick()
+                   Press(f, If(DialogAnswerer.FindButton(f, "Save") Is Nothing, "Open", "Save"))
                End Sub
     End Function
 
@@ -185,10 +193,11 @@ Public Class DialogTests
                 Assert.True(WADOSDialogues.PostProcessSaveAsNew(lContext))
                 Dim lItem = WADOSDialogues.CallSaveDialogforNewWebLibItem(Nothing)
                 Assert.Matches("^BITM_\d{8}_\d{6}\|Web Item _\d{8}_\d{6}$", lProposed)
-                Assert.Equal("ObjType=IT TechName=" & lProposed.Split("|"c)(0) & " Text=" & lProposed.Split("|"c)(1) & " Role= Node= Overwrite=False", lItem.ToString)
+                Assert.Equal("ObjType=IT TechName=" & lProposed.Replace("|", " Text=") & " Role= Node= Overwrite=False", lItem.ToString)
                 Assert.Null(WADOSDialogues.CallSaveDialogForTemplate("NEW_T", "New text", Nothing))
                 WADOSDialogues.DoPublishObject(BExObjectType.Template, "PUB", "Published", Nothing, "Publish")
-                Assert.Equal("PUB/Published", WADOSDialogues.GetHistoryTemplateList().Rows(0)("TECHNAME") & "/" & WADOSDialogues.GetHistoryTemplateList().Rows(0)("DESCRIPTION"))
+                Dim lRow = WADOSDialogues.GetHistoryTemplateList().Rows(0)
+                Assert.Equal("PUB/Published", lRow("TECHNAME") & "/" & lRow("DESCRIPTION"))
                 Assert.Empty(lAnswer.Unexpected)
             End Using
         End Using
