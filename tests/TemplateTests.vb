@@ -1,0 +1,243 @@
+Imports System.Windows.Forms
+Imports com.sap.bi.et.wad.WADBackend
+Imports com.sap.bi.et.wad.pageobjects
+Imports com.sap.bi.et.wad.WADConst
+Imports com.sap.bi.et.common.BExSB
+Imports com.sap.bi.et.common.BExSB.BExSBMsg
+
+''' <summary>Web templates on the server: load, copy, import, download, upload, save, export, close (issue 4).</summary>
+Public Class TemplateTests
+
+    Private Const cHead As String = "<bi:bisp xmlns=""http://www.w3.org/TR/REC-html40"" xmlns:bi=""http://xml.sap.com/2005/01/bi/wad/bisp""><html><body><p>"
+    Private Const cTail As String = "</p></body></html></bi:bisp>"
+    Private Const cSource As String = cHead & "Hello" & cTail
+    Private Const cT1 As String = "text=""Sales"" owner=""ANNA"" changedby=""BEN"" changedon=""20240102030405"""
+    Private Const cT1Texts As String = "<text id=""TITLE"" langu=""EN"" txtlg=""Sales title""/>"
+
+    ''' <summary>The p text of a template source or model.</summary>
+    Private Shared Function P(iXml As String) As String
+        Dim lDoc As New XmlDocument
+        lDoc.LoadXml(iXml)
+        Return lDoc.SelectSingleNode("//*[local-name()='p']").InnerText
+    End Function
+
+    Private Shared Function P(iTemplate As IWebTemplate) As String
+        Return P(CType(iTemplate, WebTemplate).XML.OuterXml)
+    End Function
+
+    Private Shared Function StoredSource(iSystem As TestSystem, iId As String) As String
+        Return iSystem.Stored("BTMP", iId).SelectSingleNode("source").InnerText
+    End Function
+
+    ''' <summary>The locks of the stand-in as TYPE/ID/USER/MODE.</summary>
+    Private Shared Function Locks(iSystem As TestSystem) As String()
+        Dim lFile = iSystem.TempFile("locks.xml")
+        If Not File.Exists(lFile) Then Return New String() {}
+        Dim lDoc As New XmlDocument
+        lDoc.Load(lFile)
+        Dim lList As New List(Of String)
+        For Each l As XmlElement In lDoc.DocumentElement.SelectNodes("lock")
+            lList.Add(l.GetAttribute("type") & "/" & l.GetAttribute("id") & "/" & l.GetAttribute("user") & "/" & l.GetAttribute("mode"))
+        Next
+        Return lList.ToArray
+    End Function
+
+    Private Shared Function Load(iName As String, Optional iMode As String = "E", Optional iAsCopy As Boolean = False) As WebTemplate
+        Return CType(WADBackendTemplateServices.LoadTemplateBW(iName, iMode, WebTemplateFactory.DefInstance, "", True, iAsCopy), WebTemplate)
+    End Function
+
+    ''' <summary>Fills the open/save dialog (a name of "" keeps the proposed one) and clicks OK.</summary>
+    Private Shared Sub Answer(iDialog As Form, iTechName As String, iText As String)
+        If iTechName <> "" Then DialogAnswerer.Find(iDialog, "txtTechName").Text = iTechName
+        DialogAnswerer.Find(iDialog, "txtText").Text = iText
+        DialogAnswerer.Click("OK")(iDialog)
+    End Sub
+
+    ' --- one test a job ---
+
+    <Fact>
+    Public Sub LoadTemplateBW_GivesTheStoredTemplateLockedOrAsCopy()
+        Using lSystem As New TestSystem()
+            lSystem.Put("BTMP", "T1", cT1, cSource, cT1Texts)
+            Using lAnswer As New DialogAnswerer(DialogAnswerer.Click("OK"))
+                Assert.Null(Load("NOPE"))
+                Assert.Equal(0, lAnswer.Pending)
+            End Using
+            Assert.Equal(EnumBEXSBState.ERR, BExSBMgr.CurrentState)
+
+            Dim lCopy = Load("T1", "E", True)
+            Assert.True(lCopy.IsNew)
+            Assert.Empty(Locks(lSystem))
+
+            Dim lTemplate = Load("T1")
+            Assert.Equal("Hello", P(lTemplate))
+            Assert.Equal({"T1", "Sales", "ANNA", "BEN", "20240102030405"}, {lTemplate.TechName, lTemplate.TxtLG, lTemplate.Owner, lTemplate.LastChangedBy, lTemplate.LastChangedOn})
+            Assert.Equal({True, False, False}, {lTemplate.BEknown, lTemplate.IsNew, lTemplate.IsModified})
+            Assert.Equal({"BTMP/T1/DEVELOPER/E"}, Locks(lSystem))
+            Assert.Equal(EnumBEXSBState.OK, BExSBMgr.CurrentState)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CreateTemplateAsCopy_TakesTheParentFromTheServerOrFromMemory()
+        Using lSystem As New TestSystem()
+            lSystem.Put("BTMP", "T1", cT1, cSource)
+            Dim lCopy = WADBackendTemplateServices.CreateTemplateAsCopy("T1", "Copy text")
+            Assert.Equal({"Hello", "Copy text"}, {P(lCopy), lCopy.TxtLG})
+            Assert.Equal({lCopy}, WebTemplateFactory.AllTemplates)
+            Assert.Empty(Locks(lSystem))
+
+            Dim lParent = Load("T1")
+            lParent.XML.SelectSingleNode("//*[local-name()='p']").InnerText = "Unsaved"
+            Dim lCopy2 = WADBackendTemplateServices.CreateTemplateAsCopy("T1", "Second copy")
+            Assert.Equal({"Unsaved", "Second copy"}, {P(lCopy2), lCopy2.TxtLG})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ImportTemplateFromFile_NamesTheTemplateAfterTheFileAndLocksAServerNamesake()
+        Using lSystem As New TestSystem()
+            lSystem.Put("BTMP", "T1", cT1, cSource)
+            Dim lFile = lSystem.TempFile("report.v2.htm")
+            File.WriteAllText(lFile, cHead & "From file" & cTail)
+
+            Dim lNew = WADBackendTemplateServices.ImportTemplateFromFile(lFile, "", WebTemplateFactory.DefInstance)
+            Assert.Equal({"REPORT", "From file"}, {lNew.TechName, P(lNew)})
+            Assert.Equal({True, True, True}, {lNew.IsNew, lNew.IsModified, lNew.SrcFile})
+
+            Dim lKnown = WADBackendTemplateServices.ImportTemplateFromFile(lFile, "T1", WebTemplateFactory.DefInstance)
+            Assert.Equal({"T1", "Sales", "From file"}, {lKnown.TechName, lKnown.TxtLG, P(lKnown)})
+            Assert.Equal({False, True}, {lKnown.IsNew, lKnown.IsModified})
+            Assert.Equal({"BTMP/T1/DEVELOPER/X"}, Locks(lSystem))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DownloadTemplate_WritesTheServerSourceToTheFile()
+        Using lSystem As New TestSystem()
+            lSystem.Put("BTMP", "T1", cT1, cSource)
+            Dim lFile = lSystem.TempFile("down.htm")
+            Assert.True(WADBackendTemplateServices.DownloadTemplate("T1", lFile))
+            Assert.Equal(cSource, File.ReadAllText(lFile))
+            Assert.Empty(WebTemplateFactory.AllTemplates)
+            Assert.Empty(Locks(lSystem))
+            Assert.Equal(EnumBEXSBState.OK, BExSBMgr.CurrentState)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DoUploadTemplate_StoresTheChosenFileUnderTheChosenNameAndText()
+        Using lSystem As New TestSystem()
+            Dim lFile = lSystem.TempFile("up.htm")
+            File.WriteAllText(lFile, cHead & "Uploaded" & cTail)
+            Using lAnswer As New DialogAnswerer(
+                    Sub(f)
+                        ' Mono's file dialog: the file name box is the editable combo box.
+                        For Each lBox In f.Controls
+                            If TypeOf lBox Is ComboBox AndAlso lBox.DropDownStyle = ComboBoxStyle.DropDown Then lBox.Text = lFile
+                        Next
+                        DialogAnswerer.FindButton(f, "Open").PerformClick()
+                    End Sub,
+                    Sub(f) Answer(f, "up1", "Uploaded text"))
+                WADBackendUIServices.DoUploadTemplate(Nothing)
+                Assert.Empty(lAnswer.Unexpected)
+            End Using
+            Assert.Equal("Uploaded", P(StoredSource(lSystem, "UP1")))
+            Assert.Equal("Uploaded text", lSystem.Stored("BTMP", "UP1").GetAttribute("text"))
+
+            Dim lNoXml = lSystem.TempFile("noxml.htm")
+            File.WriteAllText(lNoXml, "<html><p>not closed</html>")
+            Assert.False(WADBackendTemplateServices.UploadTemplate(lNoXml, New WADObjectSaveContext("T2", "No", "", "", True)))
+            Assert.Null(lSystem.Stored("BTMP", "T2"))
+            Assert.Empty(Locks(lSystem))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SaveTemplate_StoresTextsAndStampsAndSaveAsMovesTheLock()
+        Using lSystem As New TestSystem()
+            lSystem.Put("BTMP", "T1", cT1, cSource, cT1Texts)
+            Dim lTemplate = Load("T1")
+            lTemplate.TxtLG = "Changed"
+            Assert.True(WADBackendTemplateServices.SaveTemplate(lTemplate, New WADObjectSaveContext(lTemplate), " "))
+            Dim lStored = lSystem.Stored("BTMP", "T1")
+            Assert.Equal({"Changed", "ANNA", "DEVELOPER", "Sales title"}, {lStored.GetAttribute("text"), lStored.GetAttribute("owner"), lStored.GetAttribute("changedby"), lStored.SelectSingleNode("text/@txtlg").Value})
+            Assert.Equal({"ANNA", "DEVELOPER", lStored.GetAttribute("changedon")}, {lTemplate.Owner, lTemplate.LastChangedBy, lTemplate.LastChangedOn})
+            Assert.Equal({False, False, True}, {lTemplate.IsModified, lTemplate.IsNew, lTemplate.BEknown})
+            Assert.Equal("Hello", P(StoredSource(lSystem, "T1")))
+
+            Assert.True(WADBackendTemplateServices.SaveTemplateAs(lTemplate, New WADObjectSaveContext("T2", "Second", "", "", False)))
+            Assert.Equal({"T2", "Second"}, {lTemplate.TechName, lSystem.Stored("BTMP", "T2").GetAttribute("text")})
+            Assert.Equal({"BTMP/T2/DEVELOPER/X"}, Locks(lSystem))
+            Assert.Equal(EnumBEXSBState.OK, BExSBMgr.CurrentState)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PromptSaveTemplate_AsksYesNoCancelAndSavesANewTemplateUnderADatedName()
+        Using lSystem As New TestSystem()
+            lSystem.Put("BTMP", "T1", cT1, cSource)
+            Dim lTemplate = Load("T1")
+            Using lAnswer As New DialogAnswerer(DialogAnswerer.Click("No"), DialogAnswerer.Click("Cancel"), DialogAnswerer.Click("Yes"))
+                Assert.Equal(GlobalConst.PromptSaveTemplateResult.NotModified, WADBackendUIServices.PromptSaveTemplateIfNecessary(lTemplate))
+                lTemplate.TxtLG = "Changed"
+                Assert.Equal(GlobalConst.PromptSaveTemplateResult.NotSaved, WADBackendUIServices.PromptSaveTemplateIfNecessary(lTemplate))
+                Assert.Equal(GlobalConst.PromptSaveTemplateResult.Cancel, WADBackendUIServices.PromptSaveTemplateIfNecessary(lTemplate))
+                Assert.Equal("Sales", lSystem.Stored("BTMP", "T1").GetAttribute("text"))
+                Assert.Equal(GlobalConst.PromptSaveTemplateResult.Saved, WADBackendUIServices.PromptSaveTemplateAlways(lTemplate))
+                Assert.Empty(lAnswer.Unexpected)
+            End Using
+            Assert.Equal("Changed", lSystem.Stored("BTMP", "T1").GetAttribute("text"))
+
+            Dim lFile = lSystem.TempFile("new.htm")
+            File.WriteAllText(lFile, cSource)
+            Dim lNew = WADBackendTemplateServices.ImportTemplateFromFile(lFile, "", WebTemplateFactory.DefInstance)
+            Using lAnswer As New DialogAnswerer(DialogAnswerer.Click("Yes"), Sub(f) Answer(f, "", "New one"))
+                Assert.Equal(GlobalConst.PromptSaveTemplateResult.Saved, WADBackendUIServices.PromptSaveTemplateIfNecessary(lNew))
+                Assert.Empty(lAnswer.Unexpected)
+            End Using
+            Assert.Matches("^BTMP_\d{8}_\d{6}$", lNew.TechName)
+            Assert.Equal("New one", lSystem.Stored("BTMP", lNew.TechName).GetAttribute("text"))
+            Assert.Equal({False, False}, {lNew.IsNew, lNew.isStoredXmlHasChanged})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ExportTemplateToFile_WritesTheLargeDataBackAndReportsAMissingFolder()
+        Using lSystem As New TestSystem()
+            Dim lLarge = New String("x"c, 6000) & "!"
+            lSystem.Put("BTMP", "L1", "text=""Large""", cHead & lLarge & cTail)
+            Dim lTemplate = Load("L1")
+            Dim lFile = lSystem.TempFile("export.htm")
+            Assert.True(WADBackendTemplateServices.ExportTemplateToFile(lTemplate, lFile, com.sap.bi.et.wad.conv.WADOutputFormat.EnumFormats.HTML))
+            Assert.Equal(lLarge, P(File.ReadAllText(lFile)))
+
+            Dim lMissing = Path.Combine(lSystem.TempFile("missing"), "export.htm")
+            Assert.False(WADBackendTemplateServices.ExportTemplateToFile(lTemplate, lMissing))
+            Assert.Equal(EnumBEXSBState.ERR, BExSBMgr.CurrentState)
+            Assert.Contains(lMissing, BExSBMgr.CurrentText)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CloseTemplate_ReleasesTheLock_AndTheSmallTemplateJobs()
+        Using lSystem As New TestSystem()
+            lSystem.Put("BTMP", "T1", cT1, cSource)
+            Dim lTemplate = Load("T1")
+            WADBackendTemplateServices.CloseTemplate(lTemplate)
+            Assert.Empty(Locks(lSystem))
+            Assert.Empty(WebTemplateFactory.AllTemplates)
+
+            Using lAnswer As New DialogAnswerer(DialogAnswerer.Click("OK"))
+                WADBackendUIServices.HandleGetDocHTMLError(lTemplate)
+                Assert.Equal(0, lAnswer.Pending)
+                Assert.StartsWith(GlobalConst.AppTitle & ":", lAnswer.Texts(0))
+            End Using
+
+            Dim lName As String = Nothing, lText As String = Nothing
+            Call New WADBackendTemplateServices().GetTemplateInfoFromFileName("C:\t\ABC.htm", lName, lText, "C:\t\")
+            Assert.Equal({"ABC", "ABC"}, {lName, lText})
+        End Using
+    End Sub
+
+End Class
