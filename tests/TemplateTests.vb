@@ -240,4 +240,81 @@ Public Class TemplateTests
         End Using
     End Sub
 
+    ' --- the rules the jobs rest on ---
+
+    <Fact>
+    Public Sub NonUnicodeSystem_SendsEntitiesAndLoadsTheTextBackUnchanged()
+        Using lSystem As New TestSystem(iSystemXml:="<system unicode=""false""/>")
+            Dim lText = "Gr" & ChrW(252) & ChrW(223) & "e " & ChrW(&H20AC) & " " & Char.ConvertFromUtf32(&H1F600) & " &amp; &lt;"
+            Dim lFile = lSystem.TempFile("nu.htm")
+            File.WriteAllText(lFile, cHead & lText & cTail)
+            Dim lNew = WADBackendTemplateServices.ImportTemplateFromFile(lFile, "NU1", WebTemplateFactory.DefInstance)
+            Assert.True(WADBackendTemplateServices.SaveTemplateAs(lNew, New WADObjectSaveContext("NU1", "Non-Unicode", "", "", False)))
+            Dim lStored = StoredSource(lSystem, "NU1")
+            Assert.Contains("Gr&#252;&#223;e &#8364; &#128512;", lStored)
+            Assert.DoesNotContain(CStr(ChrW(252)), lStored)
+
+            Dim lLoaded = Load("NU1", " ")
+            Assert.NotNull(lLoaded)
+            Assert.Equal(P(cHead & lText & cTail), P(lLoaded))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LargeData_SavedAndLoadedBackUnchanged()
+        Using lSystem As New TestSystem()
+            Dim lLarge = New String("d"c, 2000).Replace("d", "data ") & "end"
+            Dim lFile = lSystem.TempFile("large.htm")
+            File.WriteAllText(lFile, cHead & lLarge & cTail)
+            Dim lNew = WADBackendTemplateServices.ImportTemplateFromFile(lFile, "", WebTemplateFactory.DefInstance)
+            Assert.True(WADBackendTemplateServices.SaveTemplateAs(lNew, New WADObjectSaveContext("L1", "Large", "", "", False)))
+            Assert.Equal(lLarge, P(StoredSource(lSystem, "L1")))
+            WADBackendTemplateServices.CloseTemplate(lNew)
+
+            Dim lLoaded = Load("L1")
+            lLoaded.TxtLG = "Large again"
+            Assert.True(WADBackendTemplateServices.SaveTemplate(lLoaded, New WADObjectSaveContext(lLoaded), " "))
+            Assert.Equal(lLarge, P(StoredSource(lSystem, "L1")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NewerVersion_IsNotUpdatedAndTheOriginalSourceIsLoaded()
+        Using lSystem As New TestSystem()
+            Dim lLarge = New String("v"c, 5000)
+            lSystem.Put("BTMP", "V2", "text=""Newer"" version=""2""", cHead & lLarge & cTail)
+            Dim lTemplate = Load("V2")
+            Assert.NotNull(lTemplate)
+            ' The update refused, the source is parsed again as it came: no large data taken out.
+            Assert.Equal(lLarge, P(lTemplate))
+            Assert.Equal({False, False}, {lTemplate.IsNew, lTemplate.IsModified})
+            Assert.Equal(EnumBEXSBState.OK, BExSBMgr.CurrentState)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Save_RefusedForIsNewOnAnExistingNameAndForAnotherUsersLock()
+        Using lSystem As New TestSystem()
+            lSystem.Put("BTMP", "T1", cT1, cSource)
+            Dim lFile = lSystem.TempFile("t1.htm")
+            File.WriteAllText(lFile, cHead & "Other" & cTail)
+            Dim lNew = WADBackendTemplateServices.ImportTemplateFromFile(lFile, "NEW1", WebTemplateFactory.DefInstance)
+            Using lAnswer As New DialogAnswerer(DialogAnswerer.Click("OK"), DialogAnswerer.Click("Yes"), DialogAnswerer.Click("OK"))
+                Assert.False(WADBackendTemplateServices.SaveTemplateAs(lNew, New WADObjectSaveContext("T1", "Clash", "", "", False)))
+                Assert.Equal(EnumBEXSBState.ERR, BExSBMgr.CurrentState)
+                Assert.True(lNew.IsNew)
+
+                lSystem.LogOnAs("OTHER")
+                Assert.NotNull(Load("T1", "E"))
+                lSystem.LogOnAs("DEVELOPER")
+                Dim lMine = Load("T1", " ")
+                lMine.TxtLG = "Mine"
+                Assert.Equal(GlobalConst.PromptSaveTemplateResult.Failed, WADBackendUIServices.PromptSaveTemplateAlways(lMine))
+                Assert.Equal(EnumBEXSBState.ERR, BExSBMgr.CurrentState)
+                Assert.Equal(0, lAnswer.Pending)
+            End Using
+            Assert.Equal({"Sales", "Hello"}, {lSystem.Stored("BTMP", "T1").GetAttribute("text"), P(StoredSource(lSystem, "T1"))})
+        End Using
+    End Sub
+
 End Class
