@@ -226,8 +226,11 @@ Public Class Template35AndServicesTests
     End Sub
 
     <Fact>
-    Public Sub LoadStylesheets_AsksTheServerAndReportsSuccess()
+    Public Sub LoadStylesheets_AsksTheServerAndReportsSuccess_OrTheFailure()
         Using lSystem As New TestSystem()
+            Assert.False(WADBackendMimeServices.LoadStylesheets())
+            Assert.Equal(BExSBMsg.EnumBEXSBState.I, BExSBMgr.CurrentState)
+            Assert.Equal("Stylesheets could not be loaded", BExSBMgr.CurrentText)
             Dim lFolder = Path.Combine(lSystem.Folder, "MIME", "SAP", "PUBLIC", "BW", "BEx", "Stylesheets")
             Directory.CreateDirectory(lFolder)
             File.WriteAllText(Path.Combine(lFolder, "blue.css"), "body{}")

@@ -75,19 +75,21 @@ Namespace com.sap.bi.et.Communication
             eFolders = New RSZW_IPAR_STYLESHTable : eDetails = New W3HTMLTable
         End Sub
 
-        ''' <summary>Lists the files kept under each asked folder of the MIME repository (&lt;system&gt;/MIME/&lt;folder&gt;) as "folder/file".</summary>
+        ''' <summary>Lists the files kept under each asked folder of the MIME repository (&lt;system&gt;/MIME/&lt;folder&gt;) as "folder/file";
+        ''' subrc 4 when none of the folders exists.</summary>
         Public Sub RZX2_GET_STYLESHEETS(ByRef eSubrc As Integer, ByVal iFolders As RSZW_IPAR_STYLESHTable, ByRef eDetails As W3HTMLTable)
             Ensure(eDetails).Clear()
+            eSubrc = 4
             For Each lFolder As RSZW_IPAR_STYLESH In iFolders
                 Dim lDir As String = Repository.Folder("MIME", lFolder.FOLDER.Trim("/"c))
                 If Not Directory.Exists(lDir) Then Continue For
+                eSubrc = 0
                 Dim lFiles As String() = Directory.GetFiles(lDir)
                 Array.Sort(lFiles, StringComparer.Ordinal)
                 For Each lFile As String In lFiles
                     eDetails.AddNew().LINE = lFolder.FOLDER.Trim("/"c) & "/" & Path.GetFileName(lFile)
                 Next
             Next
-            eSubrc = 0
         End Sub
 #End Region
 
