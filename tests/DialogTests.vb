@@ -59,11 +59,6 @@ Public Class DialogTests
                End Sub
     End Function
 
-    ''' <summary>Drops the server connection, as before the first logon.</summary>
-    Private Shared Sub Disconnect()
-        GetType(CommunicationFactory).GetField("sConnection", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
-    End Sub
-
     Private Shared Sub Seed(iSystem As TestSystem)
         iSystem.Put("BTMP", "T70", "text=""Template 70""")
         iSystem.Put("HT", "T35", "text=""Old template""")
@@ -112,7 +107,7 @@ Public Class DialogTests
     Public Sub OpenDialogs_LogOnFirstWhenNotConnected()
         Using lSystem As New TestSystem()
             Seed(lSystem)
-            Disconnect()
+            TestSystem.Disconnect()
             Assert.False(WADOSDialogues.InitRfcConnection(False))
             Using lAnswer As New DialogAnswerer(Pick("T70"))
                 Dim lName = "", lMessage = ""

@@ -189,6 +189,20 @@ Public Class Template35AndServicesTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub WithoutAConnection_ValidationAndDocumentationDoNothing()
+        Using lSystem As New TestSystem()
+            Dim lTemplate = CType(WebTemplateFactory.DefInstance.CreateNewTemplate(True, "T1"), WebTemplate)
+            Dim lLaunched = RZX0.LastLaunch
+            TestSystem.Disconnect()
+            Assert.False(WADBackendTemplateServices.ValidateTemplateOnServer(lTemplate))
+            Assert.False(WADBackendServices.DocumentationEnabled)
+            WADBackendServices.LaunchDisplayDocumentation("WTMP", "SALES")
+            Assert.Throws(Of CommunicationError)(Sub() Call New WADBackendUIServices().DisplayHelp("H1"))
+            Assert.Same(lLaunched, RZX0.LastLaunch)
+        End Using
+    End Sub
+
     Private Shared Function LastLaunch() As String
         Dim lRow = RZX0.LastLaunch(0)
         Return lRow.TLOGO & "|" & lRow.OBJECT_NAME & "|" & lRow.READ_ONLY

@@ -17,6 +17,12 @@ Public Class DialogAnswerer
     Public ReadOnly Unexpected As New List(Of String)
     Public ReadOnly Texts As New List(Of String)
 
+    ''' <summary>Mono's file dialogs open in the folder that the last run remembered in ~/.mono/mwf_config;
+    ''' when that folder is gone (an earlier checkout), the dialog never opens. Tests start without it.</summary>
+    Shared Sub New()
+        File.Delete(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), ".mono", "mwf_config"))
+    End Sub
+
     Public Sub New(ParamArray iActions() As Action(Of Form))
         For Each lAction In iActions
             mActions.Enqueue(lAction)

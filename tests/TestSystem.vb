@@ -22,6 +22,11 @@ Public Class TestSystem
         CommunicationFactory.LogOn(False)
     End Sub
 
+    ''' <summary>Drops the server connection, as before the program's first logon.</summary>
+    Public Shared Sub Disconnect()
+        GetType(CommunicationFactory).GetField("sConnection", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+    End Sub
+
     ''' <summary>Writes an object file: iAttributes are the header, iSource goes in as CDATA.</summary>
     Public Sub Put(iType As String, iId As String, Optional iAttributes As String = "", Optional iSource As String = Nothing, Optional iChildren As String = "")
         Directory.CreateDirectory(Path.Combine(Folder, iType))
