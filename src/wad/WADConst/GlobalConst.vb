@@ -7,11 +7,7 @@ Namespace Global.com.sap.bi.et.wad.WADConst
 
         ' Chosen from the callers: the id only names the text; the default text is the text.
         Public Shared Function R3Text(iId As String, iDefault As String, ParamArray iArgs() As String) As String
-            Dim lText As String = iDefault
-            For i As Integer = iArgs.Length To 1 Step -1
-                lText = lText.Replace("&" & i, iArgs(i - 1))
-            Next
-            Return lText
+            Return common.BExTextPool.BWTextReport("", iId, iDefault, iArgs)
         End Function
 
         Public Shared Function WADText(iId As String, iDefault As String, ParamArray iArgs() As String) As String
