@@ -30,7 +30,7 @@ Namespace Global.com.sap.bi.et.common
 
     ''' <summary>Settings under HKEY_CURRENT_USER\Software\&lt;application&gt; (e.g. Software\WAD), value name = key.</summary>
     Public Class BExRegistryServices
-        Private Shared Function GetValue(ByVal iApp As String, ByVal iKey As String) As Object
+        Friend Shared Function GetValue(ByVal iApp As String, ByVal iKey As String) As Object
             Using lKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\" & iApp)
                 If lKey Is Nothing Then Return Nothing
                 Return lKey.GetValue(iKey)

@@ -39,13 +39,7 @@ Namespace Global.com.sap.bi.et.wad.ui.Controls
         ''' is none), the path BExRegistryServices reads; iMode names no other place here.
         ''' </summary>
         Public Sub RegGetValue(ByVal iApp As String, ByVal iKey As String, ByVal iMode As BExControlsConst.EnumRegMode)
-            Using lKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\" & iApp)
-                If lKey Is Nothing Then
-                    Text = ""
-                Else
-                    Text = CStr(lKey.GetValue(iKey, ""))
-                End If
-            End Using
+            Text = CStr(If(com.sap.bi.et.common.BExRegistryServices.GetValue(iApp, iKey), ""))
         End Sub
 
     End Class
