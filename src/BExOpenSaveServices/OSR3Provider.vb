@@ -15,23 +15,11 @@ Namespace Global.com.sap.bi.et.BExOpenSaveServices
         Private ReadOnly mHistory As New Dictionary(Of BExObjectType, OSHistory)
         Private ReadOnly mFolders As New Dictionary(Of String, OSHistory)(StringComparer.OrdinalIgnoreCase)
 
-        ''' <summary>The server's object type codes (BTMP 7.0 template, BITM web item, HT 3.x template, QU, VWQV).</summary>
-        Private Shared Function ServerType(ByVal iType As BExObjectType) As String
-            Select Case iType
-                Case BExObjectType.template : Return "BTMP"
-                Case BExObjectType.weblibitem : Return "BITM"
-                Case BExObjectType.report : Return "HT"
-                Case BExObjectType.query : Return "QU"
-                Case BExObjectType.view : Return "VWQV"
-                Case Else : Return BExObjectConversions.ObjType2ObjTypeString(iType)
-            End Select
-        End Function
-
         Private Shared Function ListNodes(ByVal iTypes() As BExObjectType, ByVal iTitle As String) As List(Of OSObjectInfo)
             Dim lList As New List(Of OSObjectInfo)
             For Each lType As BExObjectType In iTypes
                 Dim lParams As New RSOBJS_RFC_INTERFACE.RSOBJS_S_INPUT_PARAMS
-                lParams.OBJ_TYPE = ServerType(lType)
+                lParams.OBJ_TYPE = BExObjectConversions.ObjType2ServerType(lType)
                 Dim lNodes As New RSOBJS_RFC_INTERFACE.RSOBJS_T_NODES_RFC
                 Dim lProps As New RSOBJS_RFC_INTERFACE.RSOBJS_T_NODE_PROPERTIES
                 Dim lMessages As New RSOBJS_RFC_INTERFACE.BICS_PROV_T_MESSAGE
@@ -148,7 +136,7 @@ Namespace Global.com.sap.bi.et.BExOpenSaveServices
             CommunicationFactory.RZX2.RZX2_OBJECT_DELETE_CreateTables(lIn, lOut, lUseList)
             Dim lRow As RZX2.RSZW_IPAR_OBJDELETE = lIn.AddNew()
             lRow.OBJID = iTechName
-            lRow.OBJTYPE = ServerType(iType)
+            lRow.OBJTYPE = BExObjectConversions.ObjType2ServerType(iType)
             CommunicationFactory.RZX2.RZX2_OBJECT_DELETE(lSubrc, lIn, lOut, lUseList)
             lResult.Deleted = (lSubrc = 0)
             If lResult.Deleted Then

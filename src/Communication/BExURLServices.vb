@@ -35,15 +35,9 @@ Namespace Global.com.sap.bi.et.Communication
         ''' InfoProvider, empty for the stored one). A failure gives subrc, the first message's text and "".</summary>
         Public Shared Function ConstructStartURL(ByVal iType As BExObjectType, ByVal iTechName As String, ByVal iInfoProvider As String, ByRef eSubRc As Integer, ByRef eMessage As String, ByVal cMessages As RSWAD.BICS_PROV_T_MESSAGE) As String
             Dim lUrl As String = ""
-            Dim lServerType As String
-            Select Case iType
-                Case BExObjectType.query, BExObjectType.RRI : lServerType = "QU"
-                Case BExObjectType.view, BExObjectType.RQV : lServerType = "VWQV"
-                Case Else : lServerType = "BTMP"
-            End Select
             If cMessages Is Nothing Then cMessages = New RSWAD.BICS_PROV_T_MESSAGE
             Dim lFirst As Integer = cMessages.Count
-            CommunicationFactory.RSWAD.RSWAD_URL_GET(lServerType, iTechName, iInfoProvider, lUrl, eSubRc, cMessages)
+            CommunicationFactory.RSWAD.RSWAD_URL_GET(BExObjectConversions.ObjType2ServerType(iType), iTechName, iInfoProvider, lUrl, eSubRc, cMessages)
             eMessage = If(eSubRc <> 0 AndAlso cMessages.Count > lFirst, cMessages(lFirst).MESSAGE, "")
             Return lUrl
         End Function

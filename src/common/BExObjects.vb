@@ -29,6 +29,19 @@ Namespace Global.com.sap.bi.et.common.BExObjects
         Public Shared Function ObjTypeString2ObjectType(ByVal iCode As String) As BExObjectType
             Return CType(Math.Max(0, Array.IndexOf(sCodes, If(iCode, "").ToUpperInvariant)), BExObjectType)
         End Function
+
+        ''' <summary>The server's code: BTMP (7.0 template), BITM (reusable item), HT (3.x template), QU (query,
+        ''' also for RRI), VWQV (query view, also for RQV); another type keeps its code above.</summary>
+        Friend Shared Function ObjType2ServerType(ByVal iType As BExObjectType) As String
+            Select Case iType
+                Case BExObjectType.Template : Return "BTMP"
+                Case BExObjectType.IWebITEM : Return "BITM"
+                Case BExObjectType.report : Return "HT"
+                Case BExObjectType.query, BExObjectType.RRI : Return "QU"
+                Case BExObjectType.view, BExObjectType.RQV : Return "VWQV"
+                Case Else : Return ObjType2ObjTypeString(iType)
+            End Select
+        End Function
     End Class
 
 End Namespace
