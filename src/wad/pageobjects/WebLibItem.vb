@@ -102,12 +102,7 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
             lOwn.LANGU = WebTemplate.LogonLanguage()
             lOwn.TXTLG = mText
             etTexts = New RSZW_X_TEMPLATETEXTTable()
-            For Each lKept As RSZW_X_TEMPLATETEXT In mTexts
-                Dim lRow As RSZW_X_TEMPLATETEXT = etTexts.AddNew()
-                lRow.TEXTID = lKept.TEXTID
-                lRow.LANGU = lKept.LANGU
-                lRow.TXTLG = lKept.TXTLG
-            Next
+            WebTemplate.AddTextCopies(mTexts, etTexts)
         End Sub
 
     End Class

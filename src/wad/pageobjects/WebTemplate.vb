@@ -194,18 +194,17 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
 
         Public Sub SetTemplateTextsFromR3Table(itTexts As RSZW_X_TEMPLATETEXTTable) Implements IWebTemplate.SetTemplateTextsFromR3Table
             mTexts.Clear()
-            If itTexts Is Nothing Then Return
-            For Each lRow As RSZW_X_TEMPLATETEXT In itTexts
-                mTexts.Add(New RSZW_X_TEMPLATETEXT With {.TEXTID = lRow.TEXTID, .LANGU = lRow.LANGU, .TXTLG = lRow.TXTLG})
-            Next
+            If itTexts IsNot Nothing Then AddTextCopies(itTexts, mTexts)
         End Sub
 
         Public Sub GetTemplateTextsFromR3Table(ctTexts As RSZW_X_TEMPLATETEXTTable) Implements IWebTemplate.GetTemplateTextsFromR3Table
-            For Each lText As RSZW_X_TEMPLATETEXT In mTexts
-                Dim lRow As RSZW_X_TEMPLATETEXT = ctTexts.AddNew()
-                lRow.TEXTID = lText.TEXTID
-                lRow.LANGU = lText.LANGU
-                lRow.TXTLG = lText.TXTLG
+            AddTextCopies(mTexts, ctTexts)
+        End Sub
+
+        ''' <summary>Adds a copy of each text row to cTexts.</summary>
+        Friend Shared Sub AddTextCopies(iTexts As IEnumerable(Of RSZW_X_TEMPLATETEXT), cTexts As List(Of RSZW_X_TEMPLATETEXT))
+            For Each lRow As RSZW_X_TEMPLATETEXT In iTexts
+                cTexts.Add(New RSZW_X_TEMPLATETEXT With {.TEXTID = lRow.TEXTID, .LANGU = lRow.LANGU, .TXTLG = lRow.TXTLG})
             Next
         End Sub
 
