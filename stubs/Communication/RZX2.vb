@@ -204,14 +204,15 @@ Namespace com.sap.bi.et.Communication
             Ensure(eMessages).Clear()
             eSubrc = 0
             Dim lOld As XmlElement = Repository.Load(iType, iId)
+            Dim lHolder As String = Repository.OtherHolder(iType, iId)
             If String.IsNullOrEmpty(iId) Then
                 eSubrc = 4 : Repository.AddMessage(eMessages, "003", iType & ": no technical name given", "")
                 Return Nothing
             ElseIf iIsNew = "X" AndAlso lOld IsNot Nothing Then
                 eSubrc = 4 : Repository.AddMessage(eMessages, "004", iType & " &1 already exists", iId)
                 Return Nothing
-            ElseIf Repository.OtherHolder(iType, iId) <> "" Then
-                eSubrc = 8 : Repository.AddMessage(eMessages, "002", iType & " &1 is locked by user " & Repository.OtherHolder(iType, iId), iId)
+            ElseIf lHolder <> "" Then
+                eSubrc = 8 : Repository.AddMessage(eMessages, "002", iType & " &1 is locked by user " & lHolder, iId)
                 Return Nothing
             End If
             Dim lDoc As New XmlDocument
@@ -367,10 +368,13 @@ Namespace com.sap.bi.et.Communication
                                           ByRef eBlobInfoValue As RSZW_BLOBINFOTable, ByRef eResult As RSZW_EPAR_TMPLINFOGETTable, ByRef eTemplate As RSZW_TEMPLATETable)
             Ensure(eBlobData) : Ensure(eBlobInfo) : Ensure(eItemAttr) : Ensure(eBlobDataValue) : Ensure(eBlobInfoValue) : Ensure(eResult)
             Ensure(cItem).RemoveAll(Function(r) Not Repository.Exists("BITM", r.ITEMID))
-            Ensure(cQueryView).RemoveAll(Function(r) Not Repository.Exists("VWQV", r.QUERYVIEWID) AndAlso Not Repository.Exists("QU", r.QUERYVIEWID))
-            For Each lView As RSZW_QUERYVIEW In cQueryView
+            For Each lView As RSZW_QUERYVIEW In Ensure(cQueryView).ToArray()
                 Dim lObject As XmlElement = If(Repository.Load("VWQV", lView.QUERYVIEWID), Repository.Load("QU", lView.QUERYVIEWID))
-                If lObject.HasAttribute("infoprovider") Then lView.INFOCUBE = lObject.GetAttribute("infoprovider")
+                If lObject Is Nothing Then
+                    cQueryView.Remove(lView)
+                ElseIf lObject.HasAttribute("infoprovider") Then
+                    lView.INFOCUBE = lObject.GetAttribute("infoprovider")
+                End If
             Next
             Ensure(eTemplate).Clear()
             For Each lPar As RSZW_IPAR_TMPLINFOGET In iPar

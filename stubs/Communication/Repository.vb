@@ -56,9 +56,11 @@ Namespace com.sap.bi.et.Communication
 
         ''' <summary>The root element of a stored object, or Nothing.</summary>
         Friend Shared Function Load(ByVal iType As String, ByVal iId As String) As XmlElement
-            If Not Exists(iType, iId) Then Return Nothing
+            If String.IsNullOrEmpty(iId) Then Return Nothing
+            Dim lFile As String = FileOf(iType, iId)
+            If Not File.Exists(lFile) Then Return Nothing
             Dim lDoc As New XmlDocument With {.PreserveWhitespace = True}
-            lDoc.Load(FileOf(iType, iId))
+            lDoc.Load(lFile)
             Return lDoc.DocumentElement
         End Function
 
@@ -156,7 +158,11 @@ Namespace com.sap.bi.et.Communication
 
         ''' <summary>The other user holding a lock on the object that clashes with iMode (any lock when iMode is E or X), or "".</summary>
         Friend Shared Function OtherHolder(ByVal iType As String, ByVal iId As String, Optional ByVal iMode As String = "X") As String
-            For Each lLock As XmlElement In Locks(LockDoc())
+            Return OtherHolder(LockDoc(), iType, iId, iMode)
+        End Function
+
+        Private Shared Function OtherHolder(ByVal iDoc As XmlDocument, ByVal iType As String, ByVal iId As String, ByVal iMode As String) As String
+            For Each lLock As XmlElement In Locks(iDoc)
                 If Same(lLock, iType, iId) AndAlso Not Mine(lLock) AndAlso (iMode.Trim() <> "S" OrElse lLock.GetAttribute("mode") <> "S") Then
                     Return lLock.GetAttribute("user")
                 End If
@@ -172,7 +178,7 @@ Namespace com.sap.bi.et.Communication
             Dim lDoc As XmlDocument = LockDoc()
             Dim lChanged As Boolean = False
             For Each lReq As String() In iLocks
-                If Trim(lReq(2)) <> "" AndAlso OtherHolder(lReq(0), lReq(1), lReq(2)) <> "" Then Return False
+                If Trim(lReq(2)) <> "" AndAlso OtherHolder(lDoc, lReq(0), lReq(1), lReq(2)) <> "" Then Return False
             Next
             For Each lReq As String() In iLocks
                 Dim lMode As String = Trim(lReq(2))
