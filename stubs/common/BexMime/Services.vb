@@ -39,7 +39,7 @@ Namespace com.sap.bi.et.common.BexMime
                 Return lFiles
             End If
             For Each lPath As String In iPaths
-                Dim lFile As String = Path.Combine(CommunicationFactory.SAPConnection.SystemFolder, "MIME", lPath.TrimStart("/"c))
+                Dim lFile As String = Repository.Folder("MIME", lPath.TrimStart("/"c))
                 If lFiles.ContainsKey(lPath) Then Continue For
                 If File.Exists(lFile) Then
                     lFiles.Add(lPath, New BExMimeFile(lPath, File.ReadAllBytes(lFile)))
