@@ -24,10 +24,7 @@ Namespace com.sap.bi.et.Communication
         Public Sub RSOBJS_GET_NODES(ByVal iParams As RSOBJS_S_INPUT_PARAMS, ByVal iSearch As RSOBJS_S_SEARCH_PARAMS, ByVal iSearchAttributes As RSOBJS_T_SEARCH_ATTR,
                                     ByRef eNodes As RSOBJS_T_NODES_RFC, ByRef eProperties As RSOBJS_T_NODE_PROPERTIES,
                                     ByRef eMessages As BICS_PROV_T_MESSAGE, ByRef eSubrc As Integer)
-            If eNodes Is Nothing Then eNodes = New RSOBJS_T_NODES_RFC
-            If eProperties Is Nothing Then eProperties = New RSOBJS_T_NODE_PROPERTIES
-            If eMessages Is Nothing Then eMessages = New BICS_PROV_T_MESSAGE
-            eNodes.Clear() : eProperties.Clear() : eMessages.Clear()
+            Repository.Ensure(eNodes).Clear() : Repository.Ensure(eProperties).Clear() : Repository.Ensure(eMessages).Clear()
             eSubrc = 0
             If iParams.OBJ_VIEW = "PR" Then
                 Dim lObject As XmlElement = Repository.Load(iParams.OBJ_TYPE, iParams.OBJ_KEY)

@@ -33,8 +33,7 @@ Namespace com.sap.bi.et.Communication
         Public Sub RSWAD_TEMPLATE_SERVICES(ByVal iAction As String, ByVal iStatus As String, ByVal iParam1 As String, ByVal iParam2 As String,
                                            ByVal iName As String, ByRef eClass As String, ByRef eResult As String, ByRef eSubrc As Integer,
                                            ByRef eParam As String, ByRef eMessages As BICS_PROV_T_MESSAGE)
-            If eMessages Is Nothing Then eMessages = New BICS_PROV_T_MESSAGE
-            eMessages.Clear()
+            Repository.Ensure(eMessages).Clear()
             eClass = "" : eSubrc = 0
             Select Case iAction
                 Case "DETERMINE_MEMBER_TYPE"
@@ -76,7 +75,7 @@ Namespace com.sap.bi.et.Communication
         ''' </summary>
         Public Sub RSWAD_URL_GET(ByVal iObjType As String, ByVal iObjName As String, ByVal iInfoProvider As String, ByRef eUrl As String,
                                  ByRef eSubrc As Integer, ByRef eMessages As BICS_PROV_T_MESSAGE)
-            If eMessages Is Nothing Then eMessages = New BICS_PROV_T_MESSAGE
+            Repository.Ensure(eMessages)
             Dim lObject As XmlElement = Nothing
             If iObjType = "BTMP" OrElse iObjType = "QU" OrElse iObjType = "VWQV" Then lObject = Repository.Load(iObjType, iObjName)
             eUrl = ""
@@ -104,7 +103,7 @@ Namespace com.sap.bi.et.Communication
         Public Sub RSWAD_WEBPUB_CALL_SERVICE(ByVal iCategory As String, ByVal iParam2 As String, ByVal iParam3 As String, ByVal iParam4 As String,
                                              ByVal iTemplateXml As String, ByVal iTechName As String, ByRef eClass As String, ByRef eMessagesXml As String,
                                              ByRef eResult As String, ByRef eSubrc As Integer, ByRef eMessages As BICS_PROV_T_MESSAGE)
-            If eMessages Is Nothing Then eMessages = New BICS_PROV_T_MESSAGE
+            Repository.Ensure(eMessages)
             eClass = "" : eSubrc = 0 : eResult = ""
             eMessagesXml = EncodeIfRequired(cNoMessages)
             If iCategory <> "BTMP_VALIDATE" AndAlso iCategory <> "BTMP_ALIGNTEXTS" Then

@@ -65,11 +65,6 @@ Namespace com.sap.bi.et.Communication
         Public Class RSZW_EPAR_OBJDELETETable : Inherits RfcTable(Of RSZW_EPAR_OBJDELETE) : End Class
 #End Region
 
-        Private Shared Function Ensure(Of T As New)(ByRef cTable As T) As T
-            If cTable Is Nothing Then cTable = New T
-            Return cTable
-        End Function
-
 #Region "Stylesheets"
         Public Sub RZX2_GET_STYLESHEETS_CreateTables(ByRef eFolders As RSZW_IPAR_STYLESHTable, ByRef eDetails As W3HTMLTable)
             eFolders = New RSZW_IPAR_STYLESHTable : eDetails = New W3HTMLTable
@@ -77,7 +72,7 @@ Namespace com.sap.bi.et.Communication
 
         ''' <summary>Lists the files kept under each asked folder of the MIME repository (&lt;system&gt;/MIME/&lt;folder&gt;) as "folder/file".</summary>
         Public Sub RZX2_GET_STYLESHEETS(ByRef eSubrc As Integer, ByVal iFolders As RSZW_IPAR_STYLESHTable, ByRef eDetails As W3HTMLTable)
-            Ensure(eDetails).Clear()
+            Repository.Ensure(eDetails).Clear()
             For Each lFolder As RSZW_IPAR_STYLESH In iFolders
                 Dim lDir As String = Repository.Folder("MIME", lFolder.FOLDER.Trim("/"c))
                 If Not Directory.Exists(lDir) Then Continue For
@@ -142,7 +137,7 @@ Namespace com.sap.bi.et.Communication
         Private Shared Function ReadObject(ByVal iType As String, ByVal iPar As RSDT_IPAR_OBJGET, ByRef eSource As String, ByRef eSubrc As Integer,
                                            ByRef ePar As RSDT_EPAR_OBJGET, ByRef eHeadTexts As RSDT_X_HEADTXTTable,
                                            ByRef eMessages As BICS_PROV_T_MESSAGE, ByRef eTexts As RSZW_X_TEMPLATETEXTTable) As XmlElement
-            Ensure(eHeadTexts).Clear() : Ensure(eMessages).Clear() : Ensure(eTexts).Clear()
+            Repository.Ensure(eHeadTexts).Clear() : Repository.Ensure(eMessages).Clear() : Repository.Ensure(eTexts).Clear()
             ePar = New RSDT_EPAR_OBJGET With {.CHANGE_AUTH = Repository.Auth("change"), .DISPL_AUTH = Repository.Auth("display")}
             eSource = "" : eSubrc = 0
             Dim lObject As XmlElement = Repository.Load(iType, iPar.OBJID)
@@ -201,7 +196,7 @@ Namespace com.sap.bi.et.Communication
         Private Shared Function WriteObject(ByVal iType As String, ByVal iId As String, ByVal iIsNew As String, ByVal iEnqueue As String, ByVal iDequeue As String,
                                             ByVal iSource As String, ByRef eSubrc As Integer, ByRef eMessages As BICS_PROV_T_MESSAGE,
                                             ByVal iAttributes As String()) As XmlElement
-            Ensure(eMessages).Clear()
+            Repository.Ensure(eMessages).Clear()
             eSubrc = 0
             Dim lOld As XmlElement = Repository.Load(iType, iId)
             Dim lHolder As String = Repository.OtherHolder(iType, iId)
@@ -280,7 +275,7 @@ Namespace com.sap.bi.et.Communication
         ''' still reference through webitem="ID" (4; they are listed in the use list).
         ''' </summary>
         Public Sub RZX2_OBJECT_DELETE(ByRef eSubrc As Integer, ByVal iObjects As RSZW_IPAR_OBJDELETETable, ByRef eResults As RSZW_EPAR_OBJDELETETable, ByRef eUseList As RSZW_USELISTTable)
-            Ensure(eResults).Clear() : Ensure(eUseList).Clear()
+            Repository.Ensure(eResults).Clear() : Repository.Ensure(eUseList).Clear()
             eSubrc = 0
             For Each lRow As RSZW_IPAR_OBJDELETE In iObjects
                 Dim lResult As RSZW_EPAR_OBJDELETE = eResults.AddNew()
@@ -326,8 +321,8 @@ Namespace com.sap.bi.et.Communication
                                      ByRef eBlobData As RSZW_BLOBDATATable, ByRef eBlobInfo As RSZW_BLOBINFOTable, ByRef eItem As RSZW_ITEMTable,
                                      ByRef eItemAttr As RSZW_ITEMATTRTable, ByRef eBlobDataValue As RSZW_BLOBDATATable, ByRef eBlobInfoValue As RSZW_BLOBINFOTable,
                                      ByRef eResult As RSZW_EPAR_TMPLGETTable)
-            Ensure(eTemplate).Clear() : Ensure(eResult).Clear()
-            Ensure(eBlobData) : Ensure(eBlobInfo) : Ensure(eItem) : Ensure(eItemAttr) : Ensure(eBlobDataValue) : Ensure(eBlobInfoValue)
+            Repository.Ensure(eTemplate).Clear() : Repository.Ensure(eResult).Clear()
+            Repository.Ensure(eBlobData) : Repository.Ensure(eBlobInfo) : Repository.Ensure(eItem) : Repository.Ensure(eItemAttr) : Repository.Ensure(eBlobDataValue) : Repository.Ensure(eBlobInfoValue)
             eSubrc = 0 : eText = ""
             Dim lPar As RSZW_IPAR_TMPLGET = iPar(0)
             eResult.Add(New RSZW_EPAR_TMPLGET With {.CHANGE_AUTH = Repository.Auth("change"), .DISPL_AUTH = Repository.Auth("display")})
@@ -366,9 +361,9 @@ Namespace com.sap.bi.et.Communication
                                           ByRef cQueryView As RSZW_QUERYVIEWTable, ByRef eBlobData As RSZW_BLOBDATATable, ByRef eBlobInfo As RSZW_BLOBINFOTable,
                                           ByRef eItemAttr As RSZW_ITEMATTRTable, ByRef eBlobDataValue As RSZW_BLOBDATATable,
                                           ByRef eBlobInfoValue As RSZW_BLOBINFOTable, ByRef eResult As RSZW_EPAR_TMPLINFOGETTable, ByRef eTemplate As RSZW_TEMPLATETable)
-            Ensure(eBlobData) : Ensure(eBlobInfo) : Ensure(eItemAttr) : Ensure(eBlobDataValue) : Ensure(eBlobInfoValue) : Ensure(eResult)
-            Ensure(cItem).RemoveAll(Function(r) Not Repository.Exists("BITM", r.ITEMID))
-            For Each lView As RSZW_QUERYVIEW In Ensure(cQueryView).ToArray()
+            Repository.Ensure(eBlobData) : Repository.Ensure(eBlobInfo) : Repository.Ensure(eItemAttr) : Repository.Ensure(eBlobDataValue) : Repository.Ensure(eBlobInfoValue) : Repository.Ensure(eResult)
+            Repository.Ensure(cItem).RemoveAll(Function(r) Not Repository.Exists("BITM", r.ITEMID))
+            For Each lView As RSZW_QUERYVIEW In Repository.Ensure(cQueryView).ToArray()
                 Dim lObject As XmlElement = If(Repository.Load("VWQV", lView.QUERYVIEWID), Repository.Load("QU", lView.QUERYVIEWID))
                 If lObject Is Nothing Then
                     cQueryView.Remove(lView)
@@ -376,7 +371,7 @@ Namespace com.sap.bi.et.Communication
                     lView.INFOCUBE = lObject.GetAttribute("infoprovider")
                 End If
             Next
-            Ensure(eTemplate).Clear()
+            Repository.Ensure(eTemplate).Clear()
             For Each lPar As RSZW_IPAR_TMPLINFOGET In iPar
                 If lPar.READ_TMPLDATA = "X" AndAlso Not String.IsNullOrEmpty(lPar.TMPLID) Then
                     Dim lObject As XmlElement = Repository.Load(TemplateType(lPar.TMPLID), lPar.TMPLID)
@@ -395,7 +390,7 @@ Namespace com.sap.bi.et.Communication
         ''' <summary>Stores a 3.x template (HT): the file content as its source, the header from eTemplate's first row; same rules as the 7.0 writes.</summary>
         Public Sub RZX2_TEMPLATE_SET(ByVal iContent As String, ByRef eSubrc As Integer, ByVal iPar As RSZW_IPAR_TMPLSETTable, ByVal iBlobData As RSZW_BLOBDATATable,
                                      ByVal iBlobInfo As RSZW_BLOBINFOTable, ByVal iTemplate As RSZW_TEMPLATETable, ByRef eResult As RSZW_EPAR_TMPLSETTable)
-            Ensure(eResult)
+            Repository.Ensure(eResult)
             Dim lPar As RSZW_IPAR_TMPLSET = iPar(0)
             Dim lHead As RSZW_TEMPLATE = If(iTemplate.Count > 0, iTemplate(0), New RSZW_TEMPLATE)
             Dim lObject As XmlElement = WriteObject("HT", lPar.TMPLID, lPar.IS_NEW, lPar.ENQUEUE_MODE, lPar.DEQUEUE_MODE, iContent, eSubrc, Nothing,

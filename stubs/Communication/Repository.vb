@@ -88,6 +88,12 @@ Namespace com.sap.bi.et.Communication
             Return lIds
         End Function
 
+        ''' <summary>The table (or structure) passed in, a new one when Nothing was passed.</summary>
+        Friend Shared Function Ensure(Of T As New)(ByRef cTable As T) As T
+            If cTable Is Nothing Then cTable = New T
+            Return cTable
+        End Function
+
         Friend Shared Function Attr(ByVal iObject As XmlElement, ByVal iName As String) As String
             If iObject Is Nothing Then Return ""
             Return iObject.GetAttribute(iName)
