@@ -38,7 +38,7 @@ Namespace Global.com.sap.bi.et.common.BExSB
         End Sub
     End Class
 
-    ''' <summary>The status bar of the program: keeps the current state, text and busy count for the host to show.</summary>
+    ''' <summary>The status bar of the program: keeps the current state and text for the host to show, and a busy count.</summary>
     Public Class BExSBMgr
         Private Shared sState As BExSBMsg.EnumBEXSBState = BExSBMsg.EnumBEXSBState.OK
         Private Shared sText As String = ""
@@ -53,12 +53,6 @@ Namespace Global.com.sap.bi.et.common.BExSB
         Public Shared ReadOnly Property CurrentText As String
             Get
                 Return sText
-            End Get
-        End Property
-
-        Public Shared ReadOnly Property BusyCount As Integer
-            Get
-                Return sBusyCount
             End Get
         End Property
 

@@ -51,37 +51,30 @@ Namespace Global.com.sap.bi.et.common.appl
         End Sub
     End Class
 
-    ''' <summary>What the program is doing, for the host to show: a stack of server calls, busy actions and dialogs;
+    ''' <summary>What the program is doing: how many server calls, busy actions and dialogs are running;
     ''' Free ends the newest one.</summary>
     Public Class State
-        Private Shared ReadOnly sActions As New List(Of String)
+        Private Shared sDepth As Integer
 
         Public Shared Sub ServerCall(ByVal iName As String, Optional ByVal iOwner As Object = Nothing)
-            sActions.Add(iName)
+            sDepth += 1
         End Sub
 
         Public Shared Sub Busy(ByVal iCall As [Call], ByVal iText As String)
-            sActions.Add(iText)
+            sDepth += 1
         End Sub
 
         Public Shared Sub DialogStart(ByVal iCall As [Call])
-            sActions.Add(iCall.ToString)
+            sDepth += 1
         End Sub
 
         Public Shared Sub Free()
-            If sActions.Count > 0 Then sActions.RemoveAt(sActions.Count - 1)
+            If sDepth > 0 Then sDepth -= 1
         End Sub
-
-        ''' <summary>The newest running action, "" when idle.</summary>
-        Public Shared ReadOnly Property Current As String
-            Get
-                Return If(sActions.Count = 0, "", sActions(sActions.Count - 1))
-            End Get
-        End Property
 
         Public Shared ReadOnly Property Depth As Integer
             Get
-                Return sActions.Count
+                Return sDepth
             End Get
         End Property
     End Class
