@@ -29,19 +29,6 @@ Public Class TemplateTests
         Return iSystem.Stored("BTMP", iId).SelectSingleNode("source").InnerText
     End Function
 
-    ''' <summary>The locks of the stand-in as TYPE/ID/USER/MODE.</summary>
-    Private Shared Function Locks(iSystem As TestSystem) As String()
-        Dim lFile = iSystem.TempFile("locks.xml")
-        If Not File.Exists(lFile) Then Return New String() {}
-        Dim lDoc As New XmlDocument
-        lDoc.Load(lFile)
-        Dim lList As New List(Of String)
-        For Each l As XmlElement In lDoc.DocumentElement.SelectNodes("lock")
-            lList.Add(l.GetAttribute("type") & "/" & l.GetAttribute("id") & "/" & l.GetAttribute("user") & "/" & l.GetAttribute("mode"))
-        Next
-        Return lList.ToArray
-    End Function
-
     Private Shared Function Load(iName As String, Optional iMode As String = "E", Optional iAsCopy As Boolean = False) As WebTemplate
         Return CType(WADBackendTemplateServices.LoadTemplateBW(iName, iMode, WebTemplateFactory.DefInstance, "", True, iAsCopy), WebTemplate)
     End Function
@@ -67,13 +54,13 @@ Public Class TemplateTests
 
             Dim lCopy = Load("T1", "E", True)
             Assert.True(lCopy.IsNew)
-            Assert.Empty(Locks(lSystem))
+            Assert.Empty(lSystem.Locks())
 
             Dim lTemplate = Load("T1")
             Assert.Equal("Hello", P(lTemplate))
             Assert.Equal({"T1", "Sales", "ANNA", "BEN", "20240102030405"}, {lTemplate.TechName, lTemplate.TxtLG, lTemplate.Owner, lTemplate.LastChangedBy, lTemplate.LastChangedOn})
             Assert.Equal({True, False, False}, {lTemplate.BEknown, lTemplate.IsNew, lTemplate.IsModified})
-            Assert.Equal({"BTMP/T1/DEVELOPER/E"}, Locks(lSystem))
+            Assert.Equal({"BTMP/T1/DEVELOPER/E"}, lSystem.Locks())
             Assert.Equal(EnumBEXSBState.OK, BExSBMgr.CurrentState)
         End Using
     End Sub
@@ -85,7 +72,7 @@ Public Class TemplateTests
             Dim lCopy = WADBackendTemplateServices.CreateTemplateAsCopy("T1", "Copy text")
             Assert.Equal({"Hello", "Copy text"}, {P(lCopy), lCopy.TxtLG})
             Assert.Equal({lCopy}, WebTemplateFactory.AllTemplates)
-            Assert.Empty(Locks(lSystem))
+            Assert.Empty(lSystem.Locks())
 
             Dim lParent = Load("T1")
             lParent.XML.SelectSingleNode("//*[local-name()='p']").InnerText = "Unsaved"
@@ -108,7 +95,7 @@ Public Class TemplateTests
             Dim lKnown = WADBackendTemplateServices.ImportTemplateFromFile(lFile, "T1", WebTemplateFactory.DefInstance)
             Assert.Equal({"T1", "Sales", "From file"}, {lKnown.TechName, lKnown.TxtLG, P(lKnown)})
             Assert.Equal({False, True}, {lKnown.IsNew, lKnown.IsModified})
-            Assert.Equal({"BTMP/T1/DEVELOPER/X"}, Locks(lSystem))
+            Assert.Equal({"BTMP/T1/DEVELOPER/X"}, lSystem.Locks())
         End Using
     End Sub
 
@@ -120,7 +107,7 @@ Public Class TemplateTests
             Assert.True(WADBackendTemplateServices.DownloadTemplate("T1", lFile))
             Assert.Equal(cSource, File.ReadAllText(lFile))
             Assert.Empty(WebTemplateFactory.AllTemplates)
-            Assert.Empty(Locks(lSystem))
+            Assert.Empty(lSystem.Locks())
             Assert.Equal(EnumBEXSBState.OK, BExSBMgr.CurrentState)
         End Using
     End Sub
@@ -149,7 +136,7 @@ Public Class TemplateTests
             File.WriteAllText(lNoXml, "<html><p>not closed</html>")
             Assert.False(WADBackendTemplateServices.UploadTemplate(lNoXml, New WADObjectSaveContext("T2", "No", "", "", True)))
             Assert.Null(lSystem.Stored("BTMP", "T2"))
-            Assert.Empty(Locks(lSystem))
+            Assert.Empty(lSystem.Locks())
         End Using
     End Sub
 
@@ -168,7 +155,7 @@ Public Class TemplateTests
 
             Assert.True(WADBackendTemplateServices.SaveTemplateAs(lTemplate, New WADObjectSaveContext("T2", "Second", "", "", False)))
             Assert.Equal({"T2", "Second"}, {lTemplate.TechName, lSystem.Stored("BTMP", "T2").GetAttribute("text")})
-            Assert.Equal({"BTMP/T2/DEVELOPER/X"}, Locks(lSystem))
+            Assert.Equal({"BTMP/T2/DEVELOPER/X"}, lSystem.Locks())
             Assert.Equal(EnumBEXSBState.OK, BExSBMgr.CurrentState)
         End Using
     End Sub
@@ -225,7 +212,7 @@ Public Class TemplateTests
             lSystem.Put("BTMP", "T1", cT1, cSource)
             Dim lTemplate = Load("T1")
             WADBackendTemplateServices.CloseTemplate(lTemplate)
-            Assert.Empty(Locks(lSystem))
+            Assert.Empty(lSystem.Locks())
             Assert.Empty(WebTemplateFactory.AllTemplates)
 
             Using lAnswer As New DialogAnswerer(DialogAnswerer.Click("OK"))

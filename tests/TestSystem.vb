@@ -38,6 +38,19 @@ Public Class TestSystem
         Return lDoc.DocumentElement
     End Function
 
+    ''' <summary>The locks held on the server, each as TYPE/ID/USER/MODE.</summary>
+    Public Function Locks() As List(Of String)
+        Dim lLocks As New List(Of String)
+        Dim lFile = TempFile("locks.xml")
+        If Not File.Exists(lFile) Then Return lLocks
+        Dim lDoc As New XmlDocument
+        lDoc.Load(lFile)
+        For Each lLock As XmlElement In lDoc.DocumentElement.SelectNodes("lock")
+            lLocks.Add(lLock.GetAttribute("type") & "/" & lLock.GetAttribute("id") & "/" & lLock.GetAttribute("user") & "/" & lLock.GetAttribute("mode"))
+        Next
+        Return lLocks
+    End Function
+
     Public Function TempFile(iName As String) As String
         Return Path.Combine(Folder, iName)
     End Function

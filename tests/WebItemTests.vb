@@ -27,19 +27,6 @@ Public Class WebItemTests
         iSystem.Put("BITM", iName, "text=""Header " & iName & """", ItemSource(iName, iType), "<headtext langu=""EN"" txtlg=""Text " & iName & """/>")
     End Sub
 
-    ''' <summary>The locks held on the server, each as TYPE/ID/USER/MODE.</summary>
-    Private Shared Function Locks(iSystem As TestSystem) As List(Of String)
-        Dim lLocks As New List(Of String)
-        Dim lFile = iSystem.TempFile("locks.xml")
-        If Not File.Exists(lFile) Then Return lLocks
-        Dim lDoc As New XmlDocument
-        lDoc.Load(lFile)
-        For Each lLock As XmlElement In lDoc.DocumentElement.SelectNodes("lock")
-            lLocks.Add(lLock.GetAttribute("type") & "/" & lLock.GetAttribute("id") & "/" & lLock.GetAttribute("user") & "/" & lLock.GetAttribute("mode"))
-        Next
-        Return lLocks
-    End Function
-
     Private Function Load(iName As String, iMode As String) As WebLibItem
         Dim lItem = WADBackendTemplateServices.LoadWebLibItem(iName, iMode)
         If lItem IsNot Nothing Then mOpened.Add(lItem)
@@ -69,7 +56,7 @@ Public Class WebItemTests
             Assert.Equal("Text ITEM_A", lShared.Text)
             Assert.Equal("WIDTH", CType(lShared.pNode.FirstChild, XmlElement).GetAttribute("name"))
             Assert.False(lShared.IsLocked Or lShared.IsNew Or lShared.IsModified)
-            Assert.Equal({"BITM/ITEM_A/DEVELOPER/S"}, Locks(lSystem))
+            Assert.Equal({"BITM/ITEM_A/DEVELOPER/S"}, lSystem.Locks())
             Assert.Equal("Item was loaded", BExSBMgr.CurrentText)
 
             Dim lLocked = WADBackendTemplateServices.OpenAndLockItemForModify(lShared)
@@ -77,7 +64,7 @@ Public Class WebItemTests
             Assert.True(lLocked.IsLocked)
             Assert.False(lLocked.IsNew Or lLocked.IsModified)
             Assert.Same(lLocked, WebLibItemFactory.FindWebLibItemByTechName("ITEM_A"))
-            Assert.Contains("BITM/ITEM_A/DEVELOPER/E", Locks(lSystem))
+            Assert.Contains("BITM/ITEM_A/DEVELOPER/E", lSystem.Locks())
 
             Assert.Null(Load("NOPE", "E"))
             Assert.Equal(BExSBMsg.EnumBEXSBState.ERR, BExSBMgr.CurrentState)
@@ -100,13 +87,13 @@ Public Class WebItemTests
             Dim lItemA = WebLibItemFactory.FindWebLibItemByTechName("ITEM_A")
             Assert.False(lItemA.IsLocked)
             Assert.Same(lOpenB, WebLibItemFactory.FindWebLibItemByTechName("ITEM_B"))
-            Assert.Equal({"BITM/ITEM_B/DEVELOPER/E", "BTMP/T1/DEVELOPER/X", "BITM/ITEM_A/DEVELOPER/S"}, Locks(lSystem))
+            Assert.Equal({"BITM/ITEM_B/DEVELOPER/E", "BTMP/T1/DEVELOPER/X", "BITM/ITEM_A/DEVELOPER/S"}, lSystem.Locks())
 
             WADBackendTemplateServices.CloseWebLibItem(lItemA)
             Assert.Null(WebLibItemFactory.FindWebLibItemByTechName("ITEM_A"))
             WADBackendTemplateServices.MergeTemplateBackEndInformationLoadItemsNew(lTemplate)
             Assert.NotNull(WebLibItemFactory.FindWebLibItemByTechName("ITEM_A"))
-            Assert.Contains("BITM/ITEM_A/DEVELOPER/S", Locks(lSystem))
+            Assert.Contains("BITM/ITEM_A/DEVELOPER/S", lSystem.Locks())
         End Using
     End Sub
 
@@ -124,7 +111,7 @@ Public Class WebItemTests
             Assert.Contains("caption=""first""", lStored("source").InnerText)
             Assert.DoesNotContain("webitem", lStored("source").InnerText)
             Assert.Equal("Text ITEM_A", lStored.GetAttribute("text"))
-            Assert.Contains("BITM/ITEM_A/DEVELOPER/E", Locks(lSystem))
+            Assert.Contains("BITM/ITEM_A/DEVELOPER/E", lSystem.Locks())
 
             lItem.pNode.SetAttribute("caption", "second")
             Assert.False(WADBackendTemplateServices.RenameWebLibItem(lItem, "Text ITEM_A"))
@@ -139,7 +126,7 @@ Public Class WebItemTests
             Assert.Equal("Reusable Item 'ITEM_A' was published.", BExSBMgr.CurrentText)
 
             Assert.True(WADBackendTemplateServices.SaveWebLibItem(lItem, "", "", "X"))
-            Assert.Empty(Locks(lSystem))
+            Assert.Empty(lSystem.Locks())
         End Using
     End Sub
 
@@ -164,7 +151,7 @@ Public Class WebItemTests
             Dim lStored = lSystem.Stored("BITM", lItem.TechName)
             Assert.Equal("Web Item " & lItem.TechName.Substring(4), lStored.GetAttribute("text"))
             Assert.Contains("name=""WIDTH""", lStored("source").InnerText)
-            Assert.Equal({"BITM/" & lItem.TechName & "/DEVELOPER/S"}, Locks(lSystem))
+            Assert.Equal({"BITM/" & lItem.TechName & "/DEVELOPER/S"}, lSystem.Locks())
             Assert.Equal("Reusable Item '" & lItem.TechName & "' was saved.", BExSBMgr.CurrentText)
             Assert.Equal(0, lAnswer.Pending)
             Assert.Empty(lAnswer.Unexpected)
@@ -196,7 +183,7 @@ Public Class WebItemTests
             Assert.True(WADBackendUIServices.PromptItemDelete(lItem.pNode))
             Assert.True(WADBackendTemplateServices.DeleteWebLibItem(lItem))
             Assert.Null(lSystem.Stored("BITM", "ITEM_A"))
-            Assert.Empty(Locks(lSystem))
+            Assert.Empty(lSystem.Locks())
             Assert.Equal("Item was deleted.", BExSBMgr.CurrentText)
             Assert.Empty(lAnswer.Unexpected)
         End Using
@@ -213,18 +200,18 @@ Public Class WebItemTests
 
             Assert.True(WADBackendTemplateServices.ReleaseItemFromUsage(lItem))
             Assert.True(WADBackendTemplateServices.ReleaseItemFromUsage(lRenderer))
-            Assert.Equal({"BITM/ITEM_A/DEVELOPER/E", "BITM/ITEM_R/DEVELOPER/S"}, Locks(lSystem))
+            Assert.Equal({"BITM/ITEM_A/DEVELOPER/E", "BITM/ITEM_R/DEVELOPER/S"}, lSystem.Locks())
             Assert.True(WADBackendTemplateServices.DequeueItem(lItem, "X"))
             Assert.Equal("Item was unlocked.", BExSBMgr.CurrentText)
-            Assert.Equal({"BITM/ITEM_R/DEVELOPER/S"}, Locks(lSystem))
+            Assert.Equal({"BITM/ITEM_R/DEVELOPER/S"}, lSystem.Locks())
 
             Load("ITEM_A", "E")
             lItem = Load("ITEM_A", "S")
             WADBackendTemplateServices.ReleaseLocks(lItem)
-            Assert.Equal({"BITM/ITEM_R/DEVELOPER/S"}, Locks(lSystem))
+            Assert.Equal({"BITM/ITEM_R/DEVELOPER/S"}, lSystem.Locks())
 
             WADBackendTemplateServices.CloseWebLibItem(lRenderer)
-            Assert.Empty(Locks(lSystem))
+            Assert.Empty(lSystem.Locks())
             Assert.Null(WebLibItemFactory.FindWebLibItemByTechName("ITEM_R"))
         End Using
     End Sub
@@ -245,7 +232,7 @@ Public Class WebItemTests
             Dim lFlag = True
             Assert.False(WADBackendServices.CheckReusableWebItemChangeAuth("NOPE", lFlag))
             Assert.True(lFlag)
-            Assert.Empty(Locks(lSystem))
+            Assert.Empty(lSystem.Locks())
         End Using
     End Sub
 
@@ -265,7 +252,7 @@ Public Class WebItemTests
             Assert.True(WADBackendTemplateServices.DeleteTemplate(lTemplate))
             Assert.Null(lSystem.Stored("BTMP", "T1"))
             Assert.Equal("Template was deleted.", BExSBMgr.CurrentText)
-            Assert.Equal({"BITM/ITEM_A/DEVELOPER/S"}, Locks(lSystem))
+            Assert.Equal({"BITM/ITEM_A/DEVELOPER/S"}, lSystem.Locks())
 
             ' The server refuses (the object is gone): the template's lock and its items' locks are taken again.
             lTemplate = LoadTemplate("T2", "X")
@@ -273,7 +260,7 @@ Public Class WebItemTests
             File.Delete(lSystem.TempFile("BTMP/T2.xml"))
             Assert.False(WADBackendTemplateServices.DeleteTemplate(lTemplate))
             Assert.Equal("Template could not be deleted", BExSBMgr.CurrentText)
-            Assert.Equal({"BTMP/T2/DEVELOPER/X", "BITM/ITEM_A/DEVELOPER/S"}, Locks(lSystem))
+            Assert.Equal({"BTMP/T2/DEVELOPER/X", "BITM/ITEM_A/DEVELOPER/S"}, lSystem.Locks())
             Assert.Empty(lAnswer.Unexpected)
         End Using
     End Sub
@@ -284,18 +271,18 @@ Public Class WebItemTests
             lSystem.Put("BTMP", "T1", "text=""T1""", TemplateSource())
             Dim lTemplate = LoadTemplate("T1", "X")
             WADBackendTemplateServices.ReleaseLocks(lTemplate)
-            Assert.Empty(Locks(lSystem))
+            Assert.Empty(lSystem.Locks())
             Assert.Equal("Locks were released.", BExSBMgr.CurrentText)
 
             lTemplate = LoadTemplate("T1", "X")
             BExSBMgr.SetStatusBar(BExSBMsg.EnumBEXSBState.OK, "before")
             WADBackendTemplateServices.ReleaseLocks(WebTemplateFactory.DefInstance.CreateNewTemplate(True, "T1"))
             Assert.Equal("before", BExSBMgr.CurrentText)
-            Assert.Equal({"BTMP/T1/DEVELOPER/X"}, Locks(lSystem))
+            Assert.Equal({"BTMP/T1/DEVELOPER/X"}, lSystem.Locks())
 
             Assert.True(WADBackendTemplateServices.DequeueTemplate(lTemplate, "X"))
             Assert.Equal("Template was unlocked", BExSBMgr.CurrentText)
-            Assert.Empty(Locks(lSystem))
+            Assert.Empty(lSystem.Locks())
         End Using
     End Sub
 
@@ -316,7 +303,7 @@ Public Class WebItemTests
             Assert.Equal("Item could not be deleted.", BExSBMgr.CurrentText)
             Dim lStored = lSystem.Stored("BITM", "ITEM_A")
             Assert.Equal("Header ITEM_A", lStored.GetAttribute("text"))
-            Assert.Equal({"BITM/ITEM_A/OTHER/E"}, Locks(lSystem))
+            Assert.Equal({"BITM/ITEM_A/OTHER/E"}, lSystem.Locks())
             Assert.Equal(0, lAnswer.Pending)
             Assert.Empty(lAnswer.Unexpected)
         End Using
@@ -331,9 +318,9 @@ Public Class WebItemTests
             Assert.NotNull(Load("ITEM_A", "S"))
             Assert.Null(Load("ITEM_A", "E"))
             lSystem.LogOnAs("DEVELOPER")
-            Assert.Equal({"BITM/ITEM_A/DEVELOPER/S", "BITM/ITEM_A/OTHER/S"}, Locks(lSystem))
+            Assert.Equal({"BITM/ITEM_A/DEVELOPER/S", "BITM/ITEM_A/OTHER/S"}, lSystem.Locks())
             Assert.True(WADBackendTemplateServices.ReleaseItemFromUsage(lMine))
-            Assert.Equal({"BITM/ITEM_A/OTHER/S"}, Locks(lSystem))
+            Assert.Equal({"BITM/ITEM_A/OTHER/S"}, lSystem.Locks())
             Assert.Equal(0, lAnswer.Pending)
         End Using
     End Sub
