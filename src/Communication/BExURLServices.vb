@@ -1,3 +1,4 @@
+' URL services of the program; the browser start in it (LaunchWebBrowser) is a plain stand-in that records the URL.
 Imports com.sap.bi.et.common.BExObjects
 
 Namespace Global.com.sap.bi.et.Communication
