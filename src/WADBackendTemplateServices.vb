@@ -241,6 +241,7 @@ Public Class WADBackendTemplateServices
                     ldoc.LoadXml(lTemplateSource)
                 Catch
                     Log.Trace.Fail("Exception on Load Template XML from Backend. Exit")
+                    WebTemplateFactory.CloseTemplate(lTemplate)
                     Return Nothing
                 End Try
 
@@ -261,6 +262,7 @@ Public Class WADBackendTemplateServices
 
                     Catch
                         Log.Trace.Fail("Exception on Load Template XML from Backend. Exit")
+                        WebTemplateFactory.CloseTemplate(lTemplate)
                         Return Nothing
                     End Try
 
@@ -1831,6 +1833,7 @@ LabelExit:
 
                     If (els_TMPLINFO.ITEMLIB = "X") Then
                         Message.MsgBox(WADR3Text.R3Text("ID_DLG_PUB_MSG_LIBRARY_WITH_NAME_ALREADY_EXISTS", "A library with the name '&1' already exists.", iTechName), MsgBoxStyle.Information, ltitle)
+                        WebTemplateFactory.CloseTemplate(lNewTemplate)
                         Return Nothing
                     End If
 
@@ -1862,6 +1865,7 @@ LabelExit:
             Return lNewTemplate
 
         End If
+        WebTemplateFactory.CloseTemplate(lNewTemplate)
         Return Nothing
 
     End Function
@@ -3333,7 +3337,7 @@ LabelExit:
         lU_IPAR_OBJSET = New RSDT_IPAR_OBJSET
         lU_IPAR_OBJSET.OBJID = iTechName
         If Not iOverwrite Then
-            lU_IPAR_OBJSET.IS_NEW = IIfString(iOverwrite, "X", " ")
+            lU_IPAR_OBJSET.IS_NEW = IIfString(Not iOverwrite, "X", " ")
         Else
             lU_IPAR_OBJSET.IS_NEW = " "
         End If

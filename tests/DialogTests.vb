@@ -323,6 +323,7 @@ Public Class DialogTests
     <Fact>
     Public Sub SaveContext_GoesToTheServiceAndBackUnchanged()
         Using lSystem As New TestSystem()
+            lSystem.Put("BTMP", "CTX_T")
             Dim lContext As New WADObjectSaveContext("CTX_T", "Ctx text", "ROLE", "NODE", False)
             Assert.Equal(lContext.ToString, New WADObjectSaveContext(lContext.ToOSSaveAsNewResult()).ToString)
             Dim lBare As New WADObjectSaveContext("IT", "CTX_I", Nothing, Nothing, Nothing, True)
@@ -333,6 +334,37 @@ Public Class DialogTests
             Dim lRows = WADOSDialogues.GetHistoryTemplateList().Rows
             Assert.Equal("CTX_T/Ctx text", lRows(0)("TECHNAME") & "/" & lRows(0)("DESCRIPTION"))
             Assert.DoesNotContain(lRows.Cast(Of DataRow), Function(r) CStr(r("TECHNAME")) = "CTX_I")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OpenSaveService_RecordsRolesOnTheServer_GivesTheChosenNameBack_AndListsNoUnknownType()
+        Using lSystem As New TestSystem()
+            Seed(lSystem)
+            Dim lFile = lSystem.TempFile("up.htm")
+            File.WriteAllText(lFile, "<bi:bisp xmlns=""http://www.w3.org/1999/xhtml"" xmlns:bi=""http://xml.sap.com/2005/01/bi/wad/bisp""><html/></bi:bisp>")
+            Dim lButtonsBelowRole As Boolean
+            Dim lListed As Integer = -1
+            Using lAnswer As New DialogAnswerer(Pick("T70", Nothing, "ROLE_P"), Cancel,
+                                                Sub(f)
+                                                    lButtonsBelowRole = DialogAnswerer.Find(f, "btnOK").Top >= DialogAnswerer.Find(f, "txtFolder").Bottom
+                                                    Pick("UP_DLG", "Uploaded", "ROLE_U")(f)
+                                                End Sub,
+                                                Sub(f)
+                                                    lListed = CType(DialogAnswerer.Find(f, "lvwObjects"), ListView).Items.Count
+                                                    Cancel(f)
+                                                End Sub)
+                WADOSDialogues.DoPublishObject(BExObjectType.Template, "T70", "Template 70", Nothing, "Publish")
+                WADOSDialogues.DoPublishObject(BExObjectType.Template, "T70", "Template 70", Nothing, "Publish")
+                Dim lName = ""
+                Assert.True(WADBackendUIServices.DoUI_UploadTemplateFromFile_OS(lFile, lName, Nothing))
+                Assert.Equal("UP_DLG", lName)
+                Assert.True(lButtonsBelowRole)
+                Assert.Null(WADOSDialogues.OpenObject(Nothing, "XYZ"))
+                Assert.Equal(0, lListed)
+                Assert.Empty(lAnswer.Unexpected)
+            End Using
+            Assert.Equal({"BTMP/T70/ROLE_P/", "BTMP/UP_DLG/ROLE_U/"}, lSystem.RoleRefs())
         End Using
     End Sub
 End Class

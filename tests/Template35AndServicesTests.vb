@@ -127,6 +127,8 @@ Public Class Template35AndServicesTests
 
             lSystem.LogOnAs("DEVELOPER")
             Dim lTemplate = WADBackendTemplate35Services.LoadTemplate35BW("LOCK35", "E", WebTemplateFactory.DefInstance, "")
+            ' The holder's own test takes and gives back one more E lock: its lock stays.
+            Assert.False(WADBackendTemplate35Services.TemplateIsLocked("LOCK35", "E"))
             ' A template the server does not know releases nothing.
             WADBackendTemplate35Services.ReleaseLocks(WebTemplate35.CreateNewTemplate(True, "LOCK35", ""), "E")
             lSystem.LogOnAs("OTHER")

@@ -8,7 +8,7 @@ Imports com.sap.bi.et.common.BExSB.BExSBMsg
 ''' <summary>Web templates on the server: load, copy, import, download, upload, save, export, close (issue 4).</summary>
 Public Class TemplateTests
 
-    Private Const cHead As String = "<bi:bisp xmlns=""http://www.w3.org/TR/REC-html40"" xmlns:bi=""http://xml.sap.com/2005/01/bi/wad/bisp""><html><body><p>"
+    Private Const cHead As String = "<bi:bisp xmlns=""http://www.w3.org/1999/xhtml"" xmlns:bi=""http://xml.sap.com/2005/01/bi/wad/bisp""><html><body><p>"
     Private Const cTail As String = "</p></body></html></bi:bisp>"
     Private Const cSource As String = cHead & "Hello" & cTail
     Private Const cT1 As String = "text=""Sales"" owner=""ANNA"" changedby=""BEN"" changedon=""20240102030405"""
@@ -52,7 +52,8 @@ Public Class TemplateTests
             End Using
             Assert.Equal(EnumBEXSBState.ERR, BExSBMgr.CurrentState)
 
-            Dim lCopy = Load("T1", "E", True)
+            Dim lCopy = Load("t1", "E", True)
+            Assert.Equal("T1", lCopy.TechName)
             Assert.True(lCopy.IsNew)
             Assert.Empty(lSystem.Locks())
 
@@ -137,17 +138,45 @@ Public Class TemplateTests
             Assert.False(WADBackendTemplateServices.UploadTemplate(lNoXml, New WADObjectSaveContext("T2", "No", "", "", True)))
             Assert.Null(lSystem.Stored("BTMP", "T2"))
             Assert.Empty(lSystem.Locks())
+
+            ' Without overwrite an existing name is refused; a new one is stored in upper case.
+            Dim lUp = lSystem.TempFile("up3.htm")
+            File.WriteAllText(lUp, cSource)
+            Assert.True(WADBackendTemplateServices.UploadTemplate(lUp, New WADObjectSaveContext("t3", "Third", "", "", False)))
+            Using lAnswer As New DialogAnswerer(DialogAnswerer.Click("OK"))
+                Assert.False(WADBackendTemplateServices.UploadTemplate(lUp, New WADObjectSaveContext("T3", "Again", "", "", False)))
+                Assert.Equal(0, lAnswer.Pending)
+            End Using
+            Assert.Equal({"T3", "Third"}, {lSystem.Stored("BTMP", "T3").GetAttribute("id"), lSystem.Stored("BTMP", "T3").GetAttribute("text")})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ImportAndLoad_OfNoXml_LeaveNoTemplateOpen()
+        Using lSystem As New TestSystem()
+            Dim lFile = lSystem.TempFile("t9.htm")
+            File.WriteAllText(lFile, "<html><p>not closed</html>")
+            Assert.Null(WADBackendTemplateServices.ImportTemplateFromFile(lFile, "", WebTemplateFactory.DefInstance))
+            Assert.Empty(WebTemplateFactory.AllTemplates)
+            File.WriteAllText(lFile, cSource)
+            Assert.Equal("T9", WADBackendTemplateServices.ImportTemplateFromFile(lFile, "", WebTemplateFactory.DefInstance).TechName)
+
+            lSystem.Put("BTMP", "BAD", "text=""Bad""", "<p>not closed")
+            Assert.Null(Load("BAD"))
+            Assert.Single(WebTemplateFactory.AllTemplates)
         End Using
     End Sub
 
     <Fact>
     Public Sub SaveTemplate_StoresTextsAndStampsAndSaveAsMovesTheLock()
         Using lSystem As New TestSystem()
-            lSystem.Put("BTMP", "T1", cT1, cSource, cT1Texts)
+            lSystem.Put("BTMP", "T1", cT1 & " version=""1""", cSource, cT1Texts & "<headtext langu=""DE"" txtlg=""Umsatz""/>")
             Dim lTemplate = Load("T1")
             lTemplate.TxtLG = "Changed"
             Assert.True(WADBackendTemplateServices.SaveTemplate(lTemplate, New WADObjectSaveContext(lTemplate), " "))
             Dim lStored = lSystem.Stored("BTMP", "T1")
+            ' What the save does not send stays: the version and the head texts of other languages.
+            Assert.Equal({"1", "Umsatz"}, {lStored.GetAttribute("version"), lStored.SelectSingleNode("headtext[@langu='DE']/@txtlg").Value})
             Assert.Equal({"Changed", "ANNA", "DEVELOPER", "Sales title"}, {lStored.GetAttribute("text"), lStored.GetAttribute("owner"), lStored.GetAttribute("changedby"), lStored.SelectSingleNode("text/@txtlg").Value})
             Assert.Equal({"ANNA", "DEVELOPER", lStored.GetAttribute("changedon")}, {lTemplate.Owner, lTemplate.LastChangedBy, lTemplate.LastChangedOn})
             Assert.Equal({False, False, True}, {lTemplate.IsModified, lTemplate.IsNew, lTemplate.BEknown})

@@ -45,15 +45,24 @@ Public Class TestSystem
 
     ''' <summary>The locks held on the server, each as TYPE/ID/USER/MODE.</summary>
     Public Function Locks() As List(Of String)
-        Dim lLocks As New List(Of String)
-        Dim lFile = TempFile("locks.xml")
-        If Not File.Exists(lFile) Then Return lLocks
+        Return Rows("locks.xml", "lock", "type", "id", "user", "mode")
+    End Function
+
+    ''' <summary>The role references kept on the server, each as TYPE/ID/ROLE/NODE.</summary>
+    Public Function RoleRefs() As List(Of String)
+        Return Rows("roles.xml", "ref", "type", "id", "role", "node")
+    End Function
+
+    Private Function Rows(iFile As String, iElement As String, ParamArray iAttributes() As String) As List(Of String)
+        Dim lRows As New List(Of String)
+        Dim lFile = TempFile(iFile)
+        If Not File.Exists(lFile) Then Return lRows
         Dim lDoc As New XmlDocument
         lDoc.Load(lFile)
-        For Each lLock As XmlElement In lDoc.DocumentElement.SelectNodes("lock")
-            lLocks.Add(lLock.GetAttribute("type") & "/" & lLock.GetAttribute("id") & "/" & lLock.GetAttribute("user") & "/" & lLock.GetAttribute("mode"))
+        For Each lRow As XmlElement In lDoc.DocumentElement.SelectNodes(iElement)
+            lRows.Add(String.Join("/", Array.ConvertAll(iAttributes, Function(a) lRow.GetAttribute(a))))
         Next
-        Return lLocks
+        Return lRows
     End Function
 
     Public Function TempFile(iName As String) As String

@@ -20,7 +20,7 @@ Public Class WebItemTests
         For Each lItem In iItems
             lTags &= "<bi:item name=""" & lItem & "_TAG"" webitem=""" & lItem & """/>"
         Next
-        Return "<bi:bisp xmlns=""http://www.w3.org/TR/REC-html40"" " & Bisp & "><html><body>" & lTags & "</body></html></bi:bisp>"
+        Return "<bi:bisp xmlns=""http://www.w3.org/1999/xhtml"" " & Bisp & "><html><body>" & lTags & "</body></html></bi:bisp>"
     End Function
 
     Private Shared Sub PutItem(iSystem As TestSystem, iName As String, Optional iType As String = "ANALYSIS_ITEM")
@@ -51,7 +51,7 @@ Public Class WebItemTests
     Public Sub LoadWebLibItem_AndOpenForModify_GiveTheItemWithTextAndLock_UnknownGivesNothing()
         Using lSystem As New TestSystem(), lAnswer As New DialogAnswerer(DialogAnswerer.Click("OK"))
             PutItem(lSystem, "ITEM_A")
-            Dim lShared = Load("ITEM_A", "S")
+            Dim lShared = Load("item_a", "S")
             Assert.Equal("ITEM_A", lShared.TechName)
             Assert.Equal("Text ITEM_A", lShared.Text)
             Assert.Equal("WIDTH", CType(lShared.pNode.FirstChild, XmlElement).GetAttribute("name"))
@@ -124,6 +124,7 @@ Public Class WebItemTests
 
             Assert.True(WADBackendTemplateServices.SaveWebLibItemRefInRole(lItem, "ROLE1", "NODE1"))
             Assert.Equal("Reusable Item 'ITEM_A' was published.", BExSBMgr.CurrentText)
+            Assert.Equal({"BITM/ITEM_A/ROLE1/NODE1"}, lSystem.RoleRefs())
 
             Assert.True(WADBackendTemplateServices.SaveWebLibItem(lItem, "", "", "X"))
             Assert.Empty(lSystem.Locks())

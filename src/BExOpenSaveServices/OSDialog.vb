@@ -35,7 +35,7 @@ Namespace Global.com.sap.bi.et.BExOpenSaveServices
             MinimizeBox = False
             MaximizeBox = False
             ShowInTaskbar = False
-            ClientSize = New Drawing.Size(520, 356)
+            ClientSize = New Drawing.Size(520, 368)
 
             lvwObjects.Name = "lvwObjects"
             lvwObjects.View = View.Details
@@ -70,10 +70,10 @@ Namespace Global.com.sap.bi.et.BExOpenSaveServices
 
             btnOK.Name = "btnOK"
             btnOK.Text = "OK"
-            btnOK.SetBounds(352, 326, 76, 24)
+            btnOK.SetBounds(352, 338, 76, 24)
             btnCancel.Name = "btnCancel"
             btnCancel.Text = "Cancel"
-            btnCancel.SetBounds(436, 326, 76, 24)
+            btnCancel.SetBounds(436, 338, 76, 24)
             btnCancel.DialogResult = System.Windows.Forms.DialogResult.Cancel
             For Each lButton As Button In New Button() {btnOK, btnCancel}
                 lButton.Anchor = AnchorStyles.Bottom Or AnchorStyles.Right
@@ -84,7 +84,7 @@ Namespace Global.com.sap.bi.et.BExOpenSaveServices
             ' A folder reference needs no list: the form shrinks by the list's height.
             If iMode = DialogMode.Folder Then
                 lvwObjects.Visible = False
-                ClientSize = New Drawing.Size(520, 356 - 246)
+                ClientSize = New Drawing.Size(520, 368 - 246)
             End If
         End Sub
 

@@ -7,13 +7,13 @@ Namespace Global.com.sap.bi.et.BExOpenSaveServices
 
     ''' <summary>
     ''' The open/save service on the server: lists objects through RSOBJS_GET_NODES, deletes through
-    ''' RZX2_OBJECT_DELETE, and keeps the history and folder references in memory for the process.
+    ''' RZX2_OBJECT_DELETE, records folder (role) references through RZX2_BTMP_SET or RZX2_BITM_SET,
+    ''' and keeps the history in memory for the process.
     ''' </summary>
     Friend Class OSR3Provider
         Implements IOSServicesProvider
 
         Private ReadOnly mHistory As New Dictionary(Of BExObjectType, OSHistory)
-        Private ReadOnly mFolders As New Dictionary(Of String, OSHistory)(StringComparer.OrdinalIgnoreCase)
 
         Private Shared Function ListNodes(ByVal iTypes() As BExObjectType, ByVal iTitle As String) As List(Of OSObjectInfo)
             Dim lList As New List(Of OSObjectInfo)
@@ -49,12 +49,31 @@ Namespace Global.com.sap.bi.et.BExOpenSaveServices
             Return lInfo
         End Function
 
-        ''' <summary>Puts the object first in the list under iKey (a type's history or a folder), once.</summary>
-        Private Shared Sub Remember(Of K)(ByVal iStore As Dictionary(Of K, OSHistory), ByVal iKey As K, ByVal iInfo As OSObjectInfo)
-            If Not iStore.ContainsKey(iKey) Then iStore(iKey) = New OSHistory
-            Forget(iStore(iKey), iInfo.ObjType, iInfo.ObjTechName)
-            iStore(iKey).Insert(0, New OSHistoryEntry(iInfo))
+        ''' <summary>Puts the object first in its type's history, once.</summary>
+        Private Sub Remember(ByVal iInfo As OSObjectInfo)
+            If Not mHistory.ContainsKey(iInfo.ObjType) Then mHistory(iInfo.ObjType) = New OSHistory
+            Forget(mHistory(iInfo.ObjType), iInfo.ObjType, iInfo.ObjTechName)
+            mHistory(iInfo.ObjType).Insert(0, New OSHistoryEntry(iInfo))
         End Sub
+
+        ''' <summary>Records the object's reference in the folder (role) on the server; True when the server took it.</summary>
+        Private Shared Function RecordInFolder(ByVal iType As BExObjectType, ByVal iTechName As String, ByVal iFolder As OSFolderInfo) As Boolean
+            Dim lPar As New RZX2.RSDT_IPAR_OBJSET
+            lPar.OBJID = iTechName
+            lPar.ROLE = iFolder.FolderID
+            lPar.NODE = iFolder.FolderObjID
+            lPar.SAVEROLEREFONLY = "X"
+            Dim lMessage As String = ""
+            Dim lSubrc As Integer
+            Dim lEPar As RZX2.RSDT_EPAR_OBJSET = Nothing
+            Dim lMessages As RZX2.BICS_PROV_T_MESSAGE = Nothing
+            If iType = BExObjectType.weblibitem Then
+                CommunicationFactory.RZX2.RZX2_BITM_SET("", lPar, New RZX2.RSDT_X_BITMHEAD, lMessage, lSubrc, lEPar, Nothing, Nothing, lMessages)
+            Else
+                CommunicationFactory.RZX2.RZX2_BTMP_SET("", lPar, New RZX2.RSDT_X_BTMPHEAD, lMessage, lSubrc, lEPar, Nothing, Nothing, lMessages)
+            End If
+            Return lSubrc = 0
+        End Function
 
         Private Shared Sub Forget(ByVal iList As OSHistory, ByVal iType As BExObjectType, ByVal iTechName As String)
             iList.RemoveAll(Function(e As OSHistoryEntry) e.ObjectInformation.ObjType = iType AndAlso _
@@ -79,20 +98,22 @@ Namespace Global.com.sap.bi.et.BExOpenSaveServices
             Dim lTitle As String = TitleOr(iTitle, "Open")
             Using lDlg As New OSDialog(OSDialog.DialogMode.Open, lTitle, ListNodes(iTypes, lTitle), "", "")
                 If WADDialogStarter.ShowDialog(lDlg, iParent, Nothing, Nothing) <> DialogResult.OK Then Return Nothing
-                Remember(mHistory, lDlg.Selected.ObjType, lDlg.Selected)
+                Remember(lDlg.Selected)
                 Dim lResult As New OSOpenResult
                 lResult.SelectedObjectInfo = lDlg.Selected
                 Return lResult
             End Using
         End Function
 
-        ''' <summary>Proposes iTechName and iText; the folder (role) may stay empty. Nothing on Cancel.</summary>
-        Public Function SaveObjectAsNew(ByVal iType As BExObjectType, ByVal iTechName As String, ByVal iText As String, ByVal iParent As Form, ByVal iTitle As String) As OSSaveAsNewResult Implements IOSServicesProvider.SaveObjectAsNew
+        ''' <summary>Proposes cTechName and cText and, on OK, gives back the chosen ones; the folder (role) may stay empty. Nothing on Cancel.</summary>
+        Public Function SaveObjectAsNew(ByVal iType As BExObjectType, ByRef cTechName As String, ByRef cText As String, ByVal iParent As Form, ByVal iTitle As String) As OSSaveAsNewResult Implements IOSServicesProvider.SaveObjectAsNew
             Dim lTitle As String = TitleOr(iTitle, "Save As")
-            Using lDlg As New OSDialog(OSDialog.DialogMode.Save, lTitle, ListNodes(New BExObjectType() {iType}, lTitle), iTechName, iText)
+            Using lDlg As New OSDialog(OSDialog.DialogMode.Save, lTitle, ListNodes(New BExObjectType() {iType}, lTitle), cTechName, cText)
                 If WADDialogStarter.ShowDialog(lDlg, iParent, Nothing, Nothing) <> DialogResult.OK Then Return Nothing
                 Dim lResult As New OSSaveAsNewResult
                 lResult.ObjectInfo = lDlg.Selected
+                cTechName = lDlg.Selected.ObjTechName
+                cText = lDlg.Selected.ObjText
                 lResult.ObjectInfo.ObjType = iType
                 lResult.ObjectSelectedForOverwrite = lDlg.Overwrite
                 lResult.SelectedFolderInfo.FolderID = lDlg.txtFolder.Text.Trim()
@@ -100,31 +121,31 @@ Namespace Global.com.sap.bi.et.BExOpenSaveServices
             End Using
         End Function
 
-        ''' <summary>After a successful save: the object goes into the history and its folder.</summary>
+        ''' <summary>After a save: the object goes into the history, and into its folder (role) on the server when one was chosen.</summary>
         Public Function PostProcessSaveAsNew(ByVal iResult As OSSaveAsNewResult) As OSPostProcSaveAsNewResult Implements IOSServicesProvider.PostProcessSaveAsNew
             Dim lInfo As OSObjectInfo = NewInfo(iResult.ObjectInfo.ObjType, iResult.ObjectInfo.ObjTechName, iResult.ObjectInfo.ObjText)
-            Remember(mHistory, lInfo.ObjType, lInfo)
-            Remember(mFolders, If(iResult.SelectedFolderInfo.FolderID, ""), lInfo)
+            Remember(lInfo)
             Dim lPost As OSPostProcSaveAsNewResult
             lPost.HistoryEntryUpdated = True
-            lPost.FolderEntryUpdated = True
+            lPost.FolderEntryUpdated = String.IsNullOrEmpty(iResult.SelectedFolderInfo.FolderID) OrElse RecordInFolder(lInfo.ObjType, lInfo.ObjTechName, iResult.SelectedFolderInfo)
             Return lPost
         End Function
 
-        ''' <summary>Asks for the folder (role) and records the object there and in the history; Cancel records nothing.</summary>
+        ''' <summary>Asks for the folder (role) and records the object there (on the server) and in the history; Cancel records nothing.</summary>
         Public Sub CreateObjectRefInFolder(ByVal iType As BExObjectType, ByVal iTechName As String, ByVal iText As String, ByVal iView As OSFolderView, ByVal iParent As Form, ByVal iTitle As String) Implements IOSServicesProvider.CreateObjectRefInFolder
             Using lDlg As New OSDialog(OSDialog.DialogMode.Folder, TitleOr(iTitle, "Publish"), Nothing, iTechName, iText)
                 If WADDialogStarter.ShowDialog(lDlg, iParent, Nothing, Nothing) <> DialogResult.OK Then Return
-                Dim lInfo As OSObjectInfo = NewInfo(iType, iTechName, iText)
-                Remember(mHistory, iType, lInfo)
-                Remember(mFolders, lDlg.txtFolder.Text.Trim(), lInfo)
+                Remember(NewInfo(iType, iTechName, iText))
+                Dim lFolder As New OSFolderInfo
+                lFolder.FolderID = lDlg.txtFolder.Text.Trim()
+                RecordInFolder(iType, iTechName, lFolder)
             End Using
         End Sub
 
         ''' <summary>
         ''' iConfirm asks first; iShowErrors shows a refusal (the objects still using it, else HandleSubRc);
         ''' iExpertMode changes nothing here (contract chosen from the callers). A deleted object leaves
-        ''' the history and the folders.
+        ''' the history.
         ''' </summary>
         Public Function DeleteObject(ByVal iType As BExObjectType, ByVal iTechName As String, ByVal iConfirm As Boolean, ByVal iExpertMode As Boolean, ByVal iShowErrors As Boolean, ByVal iParent As Form, ByVal iTitle As String) As OSDeleteResult Implements IOSServicesProvider.DeleteObject
             Dim lResult As OSDeleteResult
@@ -140,9 +161,7 @@ Namespace Global.com.sap.bi.et.BExOpenSaveServices
             CommunicationFactory.RZX2.RZX2_OBJECT_DELETE(lSubrc, lIn, lOut, lUseList)
             lResult.Deleted = (lSubrc = 0)
             If lResult.Deleted Then
-                Dim lLists As New List(Of OSHistory)(mHistory.Values)
-                lLists.AddRange(mFolders.Values)
-                For Each lList As OSHistory In lLists
+                For Each lList As OSHistory In mHistory.Values
                     Forget(lList, iType, iTechName)
                 Next
             ElseIf iShowErrors AndAlso lUseList.Count > 0 Then

@@ -14,7 +14,7 @@ Namespace Global.com.sap.bi.et.BExOpenSaveServices
     Public Interface IOSServicesProvider
         Function GetHistory(ByVal iType As BExObjectType) As OSHistory
         Function OpenObject(ByVal iType As BExObjectType, ByVal iTypes() As BExObjectType, ByVal iParent As Form, ByVal iTitle As String) As OSOpenResult
-        Function SaveObjectAsNew(ByVal iType As BExObjectType, ByVal iTechName As String, ByVal iText As String, ByVal iParent As Form, ByVal iTitle As String) As OSSaveAsNewResult
+        Function SaveObjectAsNew(ByVal iType As BExObjectType, ByRef cTechName As String, ByRef cText As String, ByVal iParent As Form, ByVal iTitle As String) As OSSaveAsNewResult
         Function PostProcessSaveAsNew(ByVal iResult As OSSaveAsNewResult) As OSPostProcSaveAsNewResult
         Sub CreateObjectRefInFolder(ByVal iType As BExObjectType, ByVal iTechName As String, ByVal iText As String, ByVal iView As OSFolderView, ByVal iParent As Form, ByVal iTitle As String)
         Function DeleteObject(ByVal iType As BExObjectType, ByVal iTechName As String, ByVal iConfirm As Boolean, ByVal iExpertMode As Boolean, ByVal iShowErrors As Boolean, ByVal iParent As Form, ByVal iTitle As String) As OSDeleteResult

@@ -16,7 +16,7 @@ Namespace com.sap.bi.et.Communication
         Public Class RSOBJS_T_NODE_PROPERTIES : Inherits RfcTable(Of RSOBJS_S_NODE_PROPERTY) : End Class
 
         ''' <summary>
-        ''' Fills the tables the caller passes. OBJ_VIEW "PR": the node of OBJ_KEY and its properties
+        ''' Fills the tables the caller passes (nothing, and subrc 4, for an unknown type). OBJ_VIEW "PR": the node of OBJ_KEY and its properties
         ''' (every attribute of its file, upper-cased, and its property elements; subrc 4 when missing).
         ''' Otherwise: the stored objects of OBJ_TYPE as nodes (OBJ_NAME = technical name, ATTRIBUTE_KEY =
         ''' InfoProvider), those whose name or text contains SEARCH_STRING (without "*") when one is given.
@@ -26,6 +26,11 @@ Namespace com.sap.bi.et.Communication
                                     ByRef eMessages As BICS_PROV_T_MESSAGE, ByRef eSubrc As Integer)
             Repository.Ensure(eNodes).Clear() : Repository.Ensure(eProperties).Clear() : Repository.Ensure(eMessages).Clear()
             eSubrc = 0
+            If Array.IndexOf(Repository.ObjectTypes, iParams.OBJ_TYPE) < 0 Then
+                eSubrc = 4
+                Repository.AddMessage(eMessages, "005", "Unknown object type &1", iParams.OBJ_TYPE)
+                Return
+            End If
             If iParams.OBJ_VIEW = "PR" Then
                 Dim lObject As XmlElement = Repository.Load(iParams.OBJ_TYPE, iParams.OBJ_KEY)
                 If lObject Is Nothing Then

@@ -22,6 +22,9 @@ Namespace com.sap.bi.et.Communication
     ''' <summary>Object files, locks and authorizations of the logged-on system folder.</summary>
     Friend Class Repository
 
+        ''' <summary>The object types kept in the system folder.</summary>
+        Friend Shared ReadOnly ObjectTypes As String() = {"BTMP", "BITM", "HT", "QU", "VWQV"}
+
         Private Shared ReadOnly Property Connection As BExSAPConnection
             Get
                 If CommunicationFactory.SAPConnection Is Nothing Then Throw New CommunicationError("Not logged on to a system")
@@ -64,10 +67,19 @@ Namespace com.sap.bi.et.Communication
             Return lDoc.DocumentElement
         End Function
 
-        Friend Shared Sub Save(ByVal iType As String, ByVal iId As String, ByVal iObject As XmlElement)
+        ''' <summary>The id the object is stored under (its id attribute, else its file name); upper case for a new one.</summary>
+        Friend Shared Function StoredId(ByVal iType As String, ByVal iId As String) As String
+            Dim lObject As XmlElement = Load(iType, iId)
+            If lObject Is Nothing Then Return UCase(iId)
+            If lObject.HasAttribute("id") Then Return lObject.GetAttribute("id")
+            Return Path.GetFileNameWithoutExtension(FileOf(iType, iId))
+        End Function
+
+        ''' <summary>Stores the object under its id attribute.</summary>
+        Friend Shared Sub Save(ByVal iType As String, ByVal iObject As XmlElement)
             Directory.CreateDirectory(Folder(iType))
             ' Carriage returns are written as character references, so the source comes back unchanged.
-            Using lWriter As XmlWriter = XmlWriter.Create(FileOf(iType, iId), New XmlWriterSettings With {.Indent = True, .NewLineHandling = NewLineHandling.Entitize})
+            Using lWriter As XmlWriter = XmlWriter.Create(FileOf(iType, iObject.GetAttribute("id")), New XmlWriterSettings With {.Indent = True, .NewLineHandling = NewLineHandling.Entitize})
                 iObject.OwnerDocument.Save(lWriter)
             End Using
         End Sub
@@ -132,8 +144,13 @@ Namespace com.sap.bi.et.Communication
         Friend Shared Sub AddMessage(Of M As {BicsMessage, New})(ByVal iMessages As RfcTable(Of M), ByVal iNumber As String, ByVal iText As String, ByVal iV1 As String)
             If iMessages Is Nothing Then Return
             Dim lRow As M = iMessages.AddNew()
-            lRow.MSGTY = "E" : lRow.MSGID = "WADSTANDIN" : lRow.MSGNO = iNumber
-            lRow.MSGV1 = iV1 : lRow.MSGV2 = "" : lRow.MSGV3 = "" : lRow.MSGV4 = ""
+            lRow.MSGTY = "E"
+            lRow.MSGID = "WADSTANDIN"
+            lRow.MSGNO = iNumber
+            lRow.MSGV1 = iV1
+            lRow.MSGV2 = ""
+            lRow.MSGV3 = ""
+            lRow.MSGV4 = ""
             lRow.MESSAGE = iText.Replace("&1", iV1)
         End Sub
 
@@ -176,9 +193,16 @@ Namespace com.sap.bi.et.Communication
             Return ""
         End Function
 
+        ''' <summary>How often the user holds an E lock (E locks of one user are cumulative); 1 for another lock.</summary>
+        Private Shared Function Count(ByVal iLock As XmlElement) As Integer
+            If iLock.HasAttribute("count") Then Return CInt(iLock.GetAttribute("count"))
+            Return 1
+        End Function
+
         ''' <summary>
         ''' Takes the locks (type, id, mode) for the user: all of them, or none when one clashes with
-        ''' another user's lock (E and X exclusive, S shared). A blank mode takes no lock.
+        ''' another user's lock (E and X exclusive, S shared). A blank mode takes no lock; an E lock the
+        ''' user holds already counts once more.
         ''' </summary>
         Friend Shared Function Enqueue(ByVal iLocks As IEnumerable(Of String())) As Boolean
             Dim lDoc As XmlDocument = LockDoc()
@@ -189,15 +213,20 @@ Namespace com.sap.bi.et.Communication
             For Each lReq As String() In iLocks
                 Dim lMode As String = Trim(lReq(2))
                 If lMode = "" Then Continue For
-                Dim lHeld As Boolean = False
+                Dim lHeld As XmlElement = Nothing
                 For Each lLock As XmlElement In Locks(lDoc)
-                    If Same(lLock, lReq(0), lReq(1)) AndAlso Mine(lLock) AndAlso lLock.GetAttribute("mode") = lMode Then lHeld = True
+                    If Same(lLock, lReq(0), lReq(1)) AndAlso Mine(lLock) AndAlso lLock.GetAttribute("mode") = lMode Then lHeld = lLock
                 Next
-                If Not lHeld Then
-                    Dim lLock As XmlElement = lDoc.CreateElement("lock")
-                    lLock.SetAttribute("type", lReq(0)) : lLock.SetAttribute("id", lReq(1))
-                    lLock.SetAttribute("user", User) : lLock.SetAttribute("mode", lMode)
-                    lDoc.DocumentElement.AppendChild(lLock)
+                If lHeld Is Nothing Then
+                    lHeld = lDoc.CreateElement("lock")
+                    lHeld.SetAttribute("type", lReq(0))
+                    lHeld.SetAttribute("id", lReq(1))
+                    lHeld.SetAttribute("user", User)
+                    lHeld.SetAttribute("mode", lMode)
+                    lDoc.DocumentElement.AppendChild(lHeld)
+                    lChanged = True
+                ElseIf lMode = "E" Then
+                    lHeld.SetAttribute("count", CStr(Count(lHeld) + 1))
                     lChanged = True
                 End If
             Next
@@ -211,7 +240,8 @@ Namespace com.sap.bi.et.Communication
 
         ''' <summary>
         ''' Releases the user's locks on the object in the mode's class (S, or E/X); a blank mode, or
-        ''' iAllUsers, releases all of them. Releasing a lock not held is no error.
+        ''' iAllUsers, releases all of them. A dequeue of E takes back one count of the user's E lock.
+        ''' Releasing a lock not held is no error.
         ''' </summary>
         Friend Shared Sub Dequeue(ByVal iType As String, ByVal iId As String, ByVal iMode As String, Optional ByVal iAllUsers As Boolean = False)
             Dim lDoc As XmlDocument = LockDoc()
@@ -219,13 +249,33 @@ Namespace com.sap.bi.et.Communication
             For Each lLock As XmlElement In Locks(lDoc)
                 If Same(lLock, iType, iId) AndAlso (iAllUsers OrElse Mine(lLock)) AndAlso
                    (lMode = "" OrElse iAllUsers OrElse (lMode = "S") = (lLock.GetAttribute("mode") = "S")) Then
-                    lDoc.DocumentElement.RemoveChild(lLock)
+                    If lMode = "E" AndAlso Not iAllUsers AndAlso lLock.GetAttribute("mode") = "E" AndAlso Count(lLock) > 1 Then
+                        lLock.SetAttribute("count", CStr(Count(lLock) - 1))
+                    Else
+                        lDoc.DocumentElement.RemoveChild(lLock)
+                    End If
                 End If
             Next
             lDoc.Save(Folder("locks.xml"))
         End Sub
 
 #End Region
+
+        ''' <summary>Records that the object is referenced in the role (at the node) in &lt;system&gt;/roles.xml, once.</summary>
+        Friend Shared Sub AddRoleRef(ByVal iType As String, ByVal iId As String, ByVal iRole As String, ByVal iNode As String)
+            Dim lDoc As New XmlDocument
+            If File.Exists(Folder("roles.xml")) Then lDoc.Load(Folder("roles.xml")) Else lDoc.LoadXml("<roles/>")
+            Dim lRef As XmlElement = lDoc.CreateElement("ref")
+            lRef.SetAttribute("type", iType)
+            lRef.SetAttribute("id", iId)
+            lRef.SetAttribute("role", Trim(iRole))
+            lRef.SetAttribute("node", Trim(If(iNode, "")))
+            For Each lOld As XmlElement In lDoc.DocumentElement.SelectNodes("ref")
+                If lOld.OuterXml = lRef.OuterXml Then Return
+            Next
+            lDoc.DocumentElement.AppendChild(lRef)
+            lDoc.Save(Folder("roles.xml"))
+        End Sub
 
     End Class
 
