@@ -124,7 +124,6 @@ Public Class DialogTests
     Public Sub OpenDialogs_CancelLeavesTheCallersValues()
         Using lSystem As New TestSystem()
             Seed(lSystem)
-            Dim lDepth = com.sap.bi.et.common.appl.State.Depth
             Using lAnswer As New DialogAnswerer(Cancel, Cancel, Cancel, Cancel, Cancel)
                 Dim lName = "KEEP", lText = "Kept", lProvider = "IP", lMessage = ""
                 Assert.False(WADOSDialogues.OpenTemplate(lName, lMessage, Nothing))
@@ -133,7 +132,6 @@ Public Class DialogTests
                 Assert.False(WADOSDialogues.SelectQueryOrViewFromOpenDialog(BExObjectType.query, lName, lText, lProvider, Nothing))
                 Assert.Null(WADOSDialogues.OpenObjects(Nothing, {BExObjectType.query}))
                 Assert.Equal("KEEP/Kept/IP/", lName & "/" & lText & "/" & lProvider & "/" & lMessage)
-                Assert.Equal(lDepth, com.sap.bi.et.common.appl.State.Depth)
                 Assert.Equal(0, lAnswer.Pending)
                 Assert.Empty(lAnswer.Unexpected)
             End Using

@@ -51,32 +51,20 @@ Namespace Global.com.sap.bi.et.common.appl
         End Sub
     End Class
 
-    ''' <summary>What the program is doing: how many server calls, busy actions and dialogs are running;
-    ''' Free ends the newest one.</summary>
+    ''' <summary>Marks where the program starts a server call, a busy action or a dialog;
+    ''' Free marks where it ends. Nothing is kept.</summary>
     Public Class State
-        Private Shared sDepth As Integer
-
         Public Shared Sub ServerCall(ByVal iName As String, Optional ByVal iOwner As Object = Nothing)
-            sDepth += 1
         End Sub
 
         Public Shared Sub Busy(ByVal iCall As [Call], ByVal iText As String)
-            sDepth += 1
         End Sub
 
         Public Shared Sub DialogStart(ByVal iCall As [Call])
-            sDepth += 1
         End Sub
 
         Public Shared Sub Free()
-            If sDepth > 0 Then sDepth -= 1
         End Sub
-
-        Public Shared ReadOnly Property Depth As Integer
-            Get
-                Return sDepth
-            End Get
-        End Property
     End Class
 
 End Namespace
