@@ -21,7 +21,6 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
         Private mStoredXml As String
         Private ReadOnly mState As New WebTemplateState()
         Private ReadOnly mTexts As New List(Of RSZW_X_TEMPLATETEXT)
-        Private ReadOnly mIncludes As New Hashtable()
 
         Protected Friend Sub New(iIsNew As Boolean, iTechName As String, iText As String)
             IsNew = iIsNew
@@ -244,15 +243,7 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
             Return lUsed
         End Function
 
-        ''' <summary>The sources of the templates included by the last TnT merge, by name.</summary>
-        Public ReadOnly Property IncludeTemplateSources As Hashtable
-            Get
-                Return mIncludes
-            End Get
-        End Property
-
         Public Sub addIncludeTemplateSource(iTechName As String, iSource As BExXMLDoc) Implements IWebTemplate.addIncludeTemplateSource
-            mIncludes(iTechName) = iSource
         End Sub
 
         ''' <summary>A copy of the XML without the content merged in from included templates.</summary>
