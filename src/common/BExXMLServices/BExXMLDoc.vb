@@ -4,8 +4,6 @@ Namespace Global.com.sap.bi.et.common.BExXMLServices
     Public Class BExXMLDoc
         Inherits XmlDocument
 
-        Private Shared ReadOnly smRules As New Dictionary(Of String, System.Xml.Xsl.XslCompiledTransform)
-
         Public Sub New()
         End Sub
 
@@ -25,14 +23,8 @@ Namespace Global.com.sap.bi.et.common.BExXMLServices
 
         ''' <summary>Runs the XSLT text iRule on this document and returns the result as a new document.</summary>
         Public Function TransformByRule(iRule As String, iArgs As BExXSLTArgumentList) As BExXMLDoc
-            Dim lXslt As System.Xml.Xsl.XslCompiledTransform = Nothing
-            SyncLock smRules
-                If Not smRules.TryGetValue(iRule, lXslt) Then
-                    lXslt = New System.Xml.Xsl.XslCompiledTransform()
-                    lXslt.Load(XmlReader.Create(New StringReader(iRule)))
-                    smRules.Add(iRule, lXslt)
-                End If
-            End SyncLock
+            Dim lXslt As New System.Xml.Xsl.XslCompiledTransform()
+            lXslt.Load(XmlReader.Create(New StringReader(iRule)))
             Dim lOut As New StringWriter()
             Dim lSettings As XmlWriterSettings = lXslt.OutputSettings.Clone()
             lSettings.OmitXmlDeclaration = True
