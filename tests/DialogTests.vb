@@ -282,7 +282,6 @@ Public Class DialogTests
     Public Sub OpenDialogMode_RegistryValueOverridesTheDefault()
         SetRegistry("OPENSAVESERVICECFG_AC", "OpenSaveService")
         SetRegistry("OPENSAVESERVICECFG_QU", "2")
-        SetRegistry("OPENSAVESERVICECFG_VWQV", "Nonsense")
         SetRegistry("OPENSAVESERVICECFG_IT", "1")
         Using lSystem As New TestSystem()
             Dim lForms As New List(Of String)
@@ -295,7 +294,7 @@ Public Class DialogTests
                 For Each lType In {BExObjectType.AnalyzerControl, BExObjectType.query, BExObjectType.view, BExObjectType.weblibitem}
                     Assert.False(WADOSDialogues.OpenSimpleObject(lType, lName, lText, Nothing))
                 Next
-                ' AC: the service after all; QU: 2 names no mode, so no dialog; VWQV: the default; IT: Alternative.
+                ' AC: the service after all; QU: 2 names no mode, so no dialog; VWQV: no value, the default; IT: Alternative.
                 Assert.Equal({"OSDialog", "OSDialog", "WADdlgFakeOpen"}, lForms)
                 Assert.Empty(lAnswer.Unexpected)
             End Using

@@ -37,23 +37,19 @@ Namespace Global.com.sap.bi.et.common
             End Using
         End Function
 
-        ''' <summary>A DWORD (nonzero = True) or a string "X", "1" or "True"; missing gives the default.</summary>
+        ''' <summary>The value as a Boolean; missing gives the default.</summary>
         Public Shared Function RegistryGetBool(ByVal iApp As String, ByVal iKey As String, ByVal iDefault As Boolean) As Boolean
             Dim lValue As Object = GetValue(iApp, iKey)
             If lValue Is Nothing Then Return iDefault
-            If TypeOf lValue Is String Then Return Array.IndexOf(New String() {"X", "1", "TRUE"}, CStr(lValue).Trim.ToUpperInvariant) >= 0
-            Return CLng(lValue) <> 0
+            Return CBool(lValue)
         End Function
 
-        ''' <summary>A member name or a number; a number that names no member is handed back as it is.</summary>
+        ''' <summary>A member name or a number (a number that names no member is handed back as it is);
+        ''' missing gives the default.</summary>
         Public Shared Function RegistryGetEnum(ByVal iApp As String, ByVal iKey As String, ByVal iEnumType As Type, ByVal iDefault As Object) As Object
             Dim lValue As Object = GetValue(iApp, iKey)
             If lValue Is Nothing Then Return iDefault
-            Try
-                Return [Enum].Parse(iEnumType, CStr(lValue).Trim, True)
-            Catch ex As ArgumentException
-                Return iDefault
-            End Try
+            Return [Enum].Parse(iEnumType, CStr(lValue))
         End Function
     End Class
 
