@@ -15,13 +15,13 @@ Namespace Global.com.sap.bi.et.wad.WADServices
         End Sub
 
         Public Class Simple
-            ''' <summary>The value of the item's parameter child (&lt;bi:param name="..." value="..."/&gt;; without a
-            ''' value attribute its text), or the default when the item has no such parameter.</summary>
+            ''' <summary>The value attribute of the item's parameter child (&lt;bi:param name="..." value="..."/&gt;),
+            ''' or the default when the item has no such parameter.</summary>
             Public Shared Function getParameterValueOrDefault(ByVal iItem As XmlElement, ByVal iName As String, ByVal iDefault As String) As String
                 For Each lNode As XmlNode In iItem.ChildNodes
                     Dim lParam As XmlElement = TryCast(lNode, XmlElement)
                     If lParam IsNot Nothing AndAlso lParam.LocalName = "param" AndAlso lParam.GetAttribute("name") = iName Then
-                        Return If(lParam.HasAttribute("value"), lParam.GetAttribute("value"), lParam.InnerText)
+                        Return lParam.GetAttribute("value")
                     End If
                 Next
                 Return iDefault
