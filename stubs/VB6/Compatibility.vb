@@ -20,10 +20,6 @@ Namespace Microsoft.VisualBasic.Compatibility.VB6
                 mValue = If(value, "").PadRight(mLength).Substring(0, mLength)
             End Set
         End Property
-
-        Public Overrides Function ToString() As String
-            Return mValue
-        End Function
     End Class
 
     Public Module Support
