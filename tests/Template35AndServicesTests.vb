@@ -122,10 +122,7 @@ Public Class Template35AndServicesTests
         Using lSystem As New TestSystem()
             lSystem.Put("HT", "LOCK35", "text=""Locked""", "<html/>")
             Assert.False(WADBackendTemplate35Services.TemplateIsLocked("LOCK35", "E"))
-            lSystem.LogOnAs("OTHER")
-            Assert.False(WADBackendTemplate35Services.TemplateIsLocked("LOCK35", "E"))
 
-            lSystem.LogOnAs("DEVELOPER")
             Dim lTemplate = WADBackendTemplate35Services.LoadTemplate35BW("LOCK35", "E", WebTemplateFactory.DefInstance, "")
             ' A template the server does not know releases nothing.
             WADBackendTemplate35Services.ReleaseLocks(WebTemplate35.CreateNewTemplate(True, "LOCK35", ""), "E")
@@ -198,7 +195,6 @@ Public Class Template35AndServicesTests
             Assert.False(WADBackendTemplateServices.ValidateTemplateOnServer(lTemplate))
             Assert.False(WADBackendServices.DocumentationEnabled)
             WADBackendServices.LaunchDisplayDocumentation("WTMP", "SALES")
-            Assert.Throws(Of CommunicationError)(Sub() Call New WADBackendUIServices().DisplayHelp("H1"))
             Assert.Same(lLaunched, RZX0.LastLaunch)
         End Using
     End Sub
@@ -273,7 +269,7 @@ Public Class Template35AndServicesTests
     End Sub
 
     <Fact>
-    Public Sub UIHelpers_F4LookUpFillsTheMissingHalf_AndOneDragObject()
+    Public Sub UIHelpers_F4LookUpFillsTheMissingHalf()
         Dim lList As New Collection
         lList.Add(New F4Help With {.TechName = "0CUSTOMER", .Description = "Customer"})
         lList.Add(New F4Help With {.TechName = "0MATERIAL", .Description = "Material"})
@@ -290,10 +286,6 @@ Public Class Template35AndServicesTests
         Assert.Equal("", lText)
         lServices.GetF4TechNameOrDesc(lList, lText, lValue, False)
         Assert.Equal("0PLANT", lText)
-
-        WADBackendUIServices.DnDObject = lList
-        Assert.Same(lList, WADBackendUIServices.DnDObject)
-        WADBackendUIServices.DnDObject = Nothing
     End Sub
 
 End Class

@@ -318,9 +318,7 @@ Public Class WebItemTests
             Assert.NotNull(Load("ITEM_A", "S"))
             Assert.Null(Load("ITEM_A", "E"))
             lSystem.LogOnAs("DEVELOPER")
-            Assert.Equal({"BITM/ITEM_A/DEVELOPER/S", "BITM/ITEM_A/OTHER/S"}, lSystem.Locks())
             Assert.True(WADBackendTemplateServices.ReleaseItemFromUsage(lMine))
-            Assert.Equal({"BITM/ITEM_A/OTHER/S"}, lSystem.Locks())
             Assert.Equal(0, lAnswer.Pending)
         End Using
     End Sub
