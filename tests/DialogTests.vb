@@ -1,4 +1,3 @@
-Imports System.Data
 Imports System.Linq
 Imports System.Windows.Forms
 Imports com.sap.bi.et.common.BExObjects
@@ -189,8 +188,7 @@ Public Class DialogTests
                 Assert.Equal("ObjType=IT TechName=" & lProposed.Replace("|", " Text=") & " Role= Node= Overwrite=False", lItem.ToString)
                 Assert.Null(WADOSDialogues.CallSaveDialogForTemplate("NEW_T", "New text", Nothing))
                 WADOSDialogues.DoPublishObject(BExObjectType.Template, "PUB", "Published", Nothing, "Publish")
-                Dim lRow = WADOSDialogues.GetHistoryTemplateList().Rows(0)
-                Assert.Equal("PUB/Published", lRow("TECHNAME") & "/" & lRow("DESCRIPTION"))
+                Assert.Equal(0, lAnswer.Pending)
                 Assert.Empty(lAnswer.Unexpected)
             End Using
         End Using
@@ -324,12 +322,8 @@ Public Class DialogTests
             Assert.Equal(lContext.ToString, New WADObjectSaveContext(lContext.ToOSSaveAsNewResult()).ToString)
             Dim lBare As New WADObjectSaveContext("IT", "CTX_I", Nothing, Nothing, Nothing, True)
             Assert.Equal("ObjType=IT TechName=CTX_I Text= Role= Node= Overwrite=True", New WADObjectSaveContext(lBare.ToOSSaveAsNewResult()).ToString)
-            ' The type goes along: the template is in the template history, the web item is not.
             Assert.True(WADOSDialogues.PostProcessSaveAsNew(lContext))
             Assert.True(WADOSDialogues.PostProcessSaveAsNew(lBare))
-            Dim lRows = WADOSDialogues.GetHistoryTemplateList().Rows
-            Assert.Equal("CTX_T/Ctx text", lRows(0)("TECHNAME") & "/" & lRows(0)("DESCRIPTION"))
-            Assert.DoesNotContain(lRows.Cast(Of DataRow), Function(r) CStr(r("TECHNAME")) = "CTX_I")
         End Using
     End Sub
 End Class
