@@ -34,14 +34,20 @@ Namespace com.sap.bi.et.Communication
             eTxtLg = lQuery.GetAttribute("text")
         End Sub
 
+        Private Shared sLastLaunch As RSZX_IPAR_BDN_LAUNCHTable
+
         ''' <summary>The rows of the last documentation launch asked for (there is no server GUI to show them).</summary>
         Public Shared ReadOnly Property LastLaunch As RSZX_IPAR_BDN_LAUNCHTable
+            Get
+                Return sLastLaunch
+            End Get
+        End Property
 
         ''' <summary>Launching the documentation needs the server's GUI: records the request, answers subrc 0 and an empty table;
         ''' like every call, it needs a logon.</summary>
         Public Sub rszxBDNLaunch(ByVal iLaunch As RSZX_IPAR_BDN_LAUNCHTable, ByRef eLaunch As RSZX_EPAR_BDN_LAUNCHTable, ByRef eSubrc As Integer)
             If Not CommunicationFactory.Connected Then Throw New CommunicationError("Not logged on to a system")
-            _LastLaunch = iLaunch
+            sLastLaunch = iLaunch
             eLaunch = New RSZX_EPAR_BDN_LAUNCHTable
             eSubrc = 0
         End Sub

@@ -21,6 +21,7 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
         Private mStoredXml As String
         Private ReadOnly mState As New WebTemplateState()
         Private ReadOnly mTexts As New List(Of RSZW_X_TEMPLATETEXT)
+        Private mValidationErrors As BExXMLDoc
 
         Protected Friend Sub New(iIsNew As Boolean, iTechName As String, iText As String)
             IsNew = iIsNew
@@ -159,9 +160,13 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
 
         ''' <summary>The messages of the last validation or text alignment (Nothing when cleared).</summary>
         Public ReadOnly Property ValidationErrors As BExXMLDoc
+            Get
+                Return mValidationErrors
+            End Get
+        End Property
 
         Public Sub SetValidationErrors(iMessages As BExXMLDoc)
-            _ValidationErrors = iMessages
+            mValidationErrors = iMessages
         End Sub
 
         ''' <summary>Takes over texts, document text and a copy of the XML; name and flags stay.</summary>
