@@ -38,7 +38,10 @@ Public Class DialogTests
     ''' <summary>Types a technical name into the open/save dialog (or the small one) and clicks OK; any other window is closed.</summary>
     Private Shared Function Pick(iName As String, Optional iText As String = Nothing, Optional iFolder As String = Nothing) As Action(Of Form)
         Return Sub(f)
-                   If DialogAnswerer.Find(f, "txtTechName") Is Nothing Then f.Close() : Return
+                   If DialogAnswerer.Find(f, "txtTechName") Is Nothing Then
+                       f.Close()
+                       Return
+                   End If
                    DialogAnswerer.Find(f, "txtTechName").Text = iName
                    If iText IsNot Nothing Then DialogAnswerer.Find(f, "txtText").Text = iText
                    If iFolder IsNot Nothing Then DialogAnswerer.Find(f, "txtFolder").Text = iFolder

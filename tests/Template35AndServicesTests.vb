@@ -277,11 +277,13 @@ Public Class Template35AndServicesTests
         Dim lText = "", lValue = "0MATERIAL"
         lServices.GetF4TechNameOrDesc(lList, lText, lValue, False)
         Assert.Equal("Material", lText)
-        lText = "Customer" : lValue = ""
+        lText = "Customer"
+        lValue = ""
         lServices.GetF4TechNameOrDesc(lList, lText, lValue, True)
         Assert.Equal("0CUSTOMER", lValue)
         ' Not in the list: outside a dropdown the known half fills the other one.
-        lText = "" : lValue = "0PLANT"
+        lText = ""
+        lValue = "0PLANT"
         lServices.GetF4TechNameOrDesc(lList, lText, lValue, True)
         Assert.Equal("", lText)
         lServices.GetF4TechNameOrDesc(lList, lText, lValue, False)

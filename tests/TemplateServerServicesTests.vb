@@ -264,7 +264,8 @@ Public Class TemplateServerServicesTests
             Dim lChange = True, lDisplay = False
             Assert.True(WADBackendTemplateServices.CheckTemplateChangeAuth("T1", lChange, lDisplay))
             Assert.Equal({False, True}, {lChange, lDisplay})
-            lChange = True : lDisplay = False
+            lChange = True
+            lDisplay = False
             Using lAnswer As New DialogAnswerer(DialogAnswerer.Click("OK"))
                 Assert.False(WADBackendTemplateServices.CheckTemplateChangeAuth("NONE", lChange, lDisplay))
             End Using

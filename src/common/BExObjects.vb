@@ -34,12 +34,18 @@ Namespace Global.com.sap.bi.et.common.BExObjects
         ''' also for RRI), VWQV (query view, also for RQV); another type keeps its code above.</summary>
         Friend Shared Function ObjType2ServerType(ByVal iType As BExObjectType) As String
             Select Case iType
-                Case BExObjectType.Template : Return "BTMP"
-                Case BExObjectType.IWebITEM : Return "BITM"
-                Case BExObjectType.report : Return "HT"
-                Case BExObjectType.query, BExObjectType.RRI : Return "QU"
-                Case BExObjectType.view, BExObjectType.RQV : Return "VWQV"
-                Case Else : Return ObjType2ObjTypeString(iType)
+                Case BExObjectType.Template
+                    Return "BTMP"
+                Case BExObjectType.IWebITEM
+                    Return "BITM"
+                Case BExObjectType.report
+                    Return "HT"
+                Case BExObjectType.query, BExObjectType.RRI
+                    Return "QU"
+                Case BExObjectType.view, BExObjectType.RQV
+                    Return "VWQV"
+                Case Else
+                    Return ObjType2ObjTypeString(iType)
             End Select
         End Function
     End Class

@@ -4,16 +4,45 @@ Namespace com.sap.bi.et.Communication
 
     Public Class RSOBJS_RFC_INTERFACE
 
-        Public Class BICS_PROV_S_MESSAGE : Inherits BicsMessage : End Class
-        Public Class BICS_PROV_T_MESSAGE : Inherits RfcTable(Of BICS_PROV_S_MESSAGE) : End Class
-        Public Class RSOBJS_S_INPUT_PARAMS : Public OBJ_TYPE, OBJ_KEY, OBJ_VIEW As String : End Class
-        Public Class RSOBJS_S_SEARCH_PARAMS : Public SEARCH_STRING As String : End Class
-        Public Class RSOBJS_S_SEARCH_ATTR : Public [ATTRIBUTE], VALUE As String : End Class
-        Public Class RSOBJS_T_SEARCH_ATTR : Inherits RfcTable(Of RSOBJS_S_SEARCH_ATTR) : End Class
-        Public Class RSOBJS_S_NODES_RFC : Public OBJ_TYPE, OBJ_KEY, OBJ_NAME, TXTLG, ATTRIBUTE_KEY As String : End Class
-        Public Class RSOBJS_T_NODES_RFC : Inherits RfcTable(Of RSOBJS_S_NODES_RFC) : End Class
-        Public Class RSOBJS_S_NODE_PROPERTY : Public OBJ_KEY, [PROPERTY], VALUE As String : End Class
-        Public Class RSOBJS_T_NODE_PROPERTIES : Inherits RfcTable(Of RSOBJS_S_NODE_PROPERTY) : End Class
+        Public Class BICS_PROV_S_MESSAGE
+            Inherits BicsMessage
+        End Class
+
+        Public Class BICS_PROV_T_MESSAGE
+            Inherits RfcTable(Of BICS_PROV_S_MESSAGE)
+        End Class
+
+        Public Class RSOBJS_S_INPUT_PARAMS
+            Public OBJ_TYPE, OBJ_KEY, OBJ_VIEW As String
+        End Class
+
+        Public Class RSOBJS_S_SEARCH_PARAMS
+            Public SEARCH_STRING As String
+        End Class
+
+        Public Class RSOBJS_S_SEARCH_ATTR
+            Public [ATTRIBUTE], VALUE As String
+        End Class
+
+        Public Class RSOBJS_T_SEARCH_ATTR
+            Inherits RfcTable(Of RSOBJS_S_SEARCH_ATTR)
+        End Class
+
+        Public Class RSOBJS_S_NODES_RFC
+            Public OBJ_TYPE, OBJ_KEY, OBJ_NAME, TXTLG, ATTRIBUTE_KEY As String
+        End Class
+
+        Public Class RSOBJS_T_NODES_RFC
+            Inherits RfcTable(Of RSOBJS_S_NODES_RFC)
+        End Class
+
+        Public Class RSOBJS_S_NODE_PROPERTY
+            Public OBJ_KEY, [PROPERTY], VALUE As String
+        End Class
+
+        Public Class RSOBJS_T_NODE_PROPERTIES
+            Inherits RfcTable(Of RSOBJS_S_NODE_PROPERTY)
+        End Class
 
         ''' <summary>
         ''' Fills the tables the caller passes. OBJ_VIEW "PR": the node of OBJ_KEY and its properties
@@ -24,12 +53,15 @@ Namespace com.sap.bi.et.Communication
         Public Sub RSOBJS_GET_NODES(ByVal iParams As RSOBJS_S_INPUT_PARAMS, ByVal iSearch As RSOBJS_S_SEARCH_PARAMS, ByVal iSearchAttributes As RSOBJS_T_SEARCH_ATTR,
                                     ByRef eNodes As RSOBJS_T_NODES_RFC, ByRef eProperties As RSOBJS_T_NODE_PROPERTIES,
                                     ByRef eMessages As BICS_PROV_T_MESSAGE, ByRef eSubrc As Integer)
-            Repository.Ensure(eNodes).Clear() : Repository.Ensure(eProperties).Clear() : Repository.Ensure(eMessages).Clear()
+            Repository.Ensure(eNodes).Clear()
+            Repository.Ensure(eProperties).Clear()
+            Repository.Ensure(eMessages).Clear()
             eSubrc = 0
             If iParams.OBJ_VIEW = "PR" Then
                 Dim lObject As XmlElement = Repository.Load(iParams.OBJ_TYPE, iParams.OBJ_KEY)
                 If lObject Is Nothing Then
-                    eSubrc = 4 : Repository.AddMessage(eMessages, "001", iParams.OBJ_TYPE & " &1 does not exist", iParams.OBJ_KEY)
+                    eSubrc = 4
+                    Repository.AddMessage(eMessages, "001", iParams.OBJ_TYPE & " &1 does not exist", iParams.OBJ_KEY)
                     Return
                 End If
                 eNodes.Add(Node(iParams.OBJ_TYPE, iParams.OBJ_KEY, lObject))

@@ -4,15 +4,40 @@ Namespace com.sap.bi.et.Communication
 
     Public Class RSWAD
 
-        Public Class BICS_PROV_S_MESSAGE : Inherits BicsMessage : End Class
-        Public Class BICS_PROV_T_MESSAGE : Inherits RfcTable(Of BICS_PROV_S_MESSAGE) : End Class
-        Public Class RSZWMD_X_ITEMPARAM : Public PARAMNAME, PARAMTYPE, VALUE, MDITEMNAME As String : End Class
-        Public Class RSWEBPUB_S_PARAMETER : Public PARAMETER, VALUE As String : End Class
-        Public Class RSWEBPUB_T_PARAMETER : Inherits RfcTable(Of RSWEBPUB_S_PARAMETER) : End Class
-        Public Class RSWEBPUB_S_ATR_F4 : End Class
-        Public Class RSWEBPUB_T_ATR_F4 : Inherits RfcTable(Of RSWEBPUB_S_ATR_F4) : End Class
-        Public Class W3HTML : Public LINE As String : End Class
-        Public Class RRXW3THTML : Inherits RfcTable(Of W3HTML) : End Class
+        Public Class BICS_PROV_S_MESSAGE
+            Inherits BicsMessage
+        End Class
+
+        Public Class BICS_PROV_T_MESSAGE
+            Inherits RfcTable(Of BICS_PROV_S_MESSAGE)
+        End Class
+
+        Public Class RSZWMD_X_ITEMPARAM
+            Public PARAMNAME, PARAMTYPE, VALUE, MDITEMNAME As String
+        End Class
+
+        Public Class RSWEBPUB_S_PARAMETER
+            Public PARAMETER, VALUE As String
+        End Class
+
+        Public Class RSWEBPUB_T_PARAMETER
+            Inherits RfcTable(Of RSWEBPUB_S_PARAMETER)
+        End Class
+
+        Public Class RSWEBPUB_S_ATR_F4
+        End Class
+
+        Public Class RSWEBPUB_T_ATR_F4
+            Inherits RfcTable(Of RSWEBPUB_S_ATR_F4)
+        End Class
+
+        Public Class W3HTML
+            Public LINE As String
+        End Class
+
+        Public Class RRXW3THTML
+            Inherits RfcTable(Of W3HTML)
+        End Class
 
         Private Const cNoMessages As String = "<messages/>"
 
@@ -34,12 +59,14 @@ Namespace com.sap.bi.et.Communication
                                            ByVal iName As String, ByRef eClass As String, ByRef eResult As String, ByRef eSubrc As Integer,
                                            ByRef eParam As String, ByRef eMessages As BICS_PROV_T_MESSAGE)
             Repository.Ensure(eMessages).Clear()
-            eClass = "" : eSubrc = 0
+            eClass = ""
+            eSubrc = 0
             Select Case iAction
                 Case "DETERMINE_MEMBER_TYPE"
                     Dim lQuery As XmlElement = Repository.Load("QU", iName)
                     If lQuery Is Nothing Then
-                        eSubrc = 4 : Repository.AddMessage(eMessages, "001", "QU &1 does not exist", iName)
+                        eSubrc = 4
+                        Repository.AddMessage(eMessages, "001", "QU &1 does not exist", iName)
                         Return
                     End If
                     Dim lMember As String = Text.RegularExpressions.Regex.Replace(If(iParam1, ""), "<[^>]*>", "").Trim()
@@ -52,7 +79,8 @@ Namespace com.sap.bi.et.Communication
                 Case "GET_QUERY_FROM_VIEW"
                     Dim lView As XmlElement = Repository.Load("VWQV", iName)
                     If lView Is Nothing Then
-                        eSubrc = 4 : Repository.AddMessage(eMessages, "001", "VWQV &1 does not exist", iName)
+                        eSubrc = 4
+                        Repository.AddMessage(eMessages, "001", "VWQV &1 does not exist", iName)
                     Else
                         eResult = lView.GetAttribute("query")
                     End If
@@ -63,7 +91,8 @@ Namespace com.sap.bi.et.Communication
                     eResult = iParam1
                 Case "START_MODELER", "START_WIZARD"
                 Case Else
-                    eSubrc = 4 : Repository.AddMessage(eMessages, "005", "Unknown action &1", iAction)
+                    eSubrc = 4
+                    Repository.AddMessage(eMessages, "005", "Unknown action &1", iAction)
             End Select
         End Sub
 
@@ -80,16 +109,19 @@ Namespace com.sap.bi.et.Communication
             If iObjType = "BTMP" OrElse iObjType = "QU" OrElse iObjType = "VWQV" Then lObject = Repository.Load(iObjType, iObjName)
             eUrl = ""
             If lObject Is Nothing Then
-                eSubrc = 4 : Repository.AddMessage(eMessages, "001", iObjType & " &1 does not exist", iObjName)
+                eSubrc = 4
+                Repository.AddMessage(eMessages, "001", iObjType & " &1 does not exist", iObjName)
                 Return
             End If
             Dim lRun As String = CommunicationFactory.SAPConnection.BaseUrl & "/bi/run?"
             Select Case iObjType
-                Case "BTMP" : eUrl = lRun & "TEMPLATE=" & Uri.EscapeDataString(iObjName)
+                Case "BTMP"
+                    eUrl = lRun & "TEMPLATE=" & Uri.EscapeDataString(iObjName)
                 Case "QU"
                     Dim lProvider As String = If(String.IsNullOrEmpty(iInfoProvider), lObject.GetAttribute("infoprovider"), iInfoProvider)
                     eUrl = lRun & "QUERY=" & Uri.EscapeDataString(iObjName) & "&INFOPROVIDER=" & Uri.EscapeDataString(lProvider)
-                Case Else : eUrl = lRun & "QUERYVIEW=" & Uri.EscapeDataString(iObjName)
+                Case Else
+                    eUrl = lRun & "QUERYVIEW=" & Uri.EscapeDataString(iObjName)
             End Select
             eSubrc = 0
         End Sub
@@ -104,14 +136,18 @@ Namespace com.sap.bi.et.Communication
                                              ByVal iTemplateXml As String, ByVal iTechName As String, ByRef eClass As String, ByRef eMessagesXml As String,
                                              ByRef eResult As String, ByRef eSubrc As Integer, ByRef eMessages As BICS_PROV_T_MESSAGE)
             Repository.Ensure(eMessages)
-            eClass = "" : eSubrc = 0 : eResult = ""
+            eClass = ""
+            eSubrc = 0
+            eResult = ""
             eMessagesXml = EncodeIfRequired(cNoMessages)
             If iCategory <> "BTMP_VALIDATE" AndAlso iCategory <> "BTMP_ALIGNTEXTS" Then
-                eSubrc = 4 : Repository.AddMessage(eMessages, "005", "Unknown category &1", iCategory)
+                eSubrc = 4
+                Repository.AddMessage(eMessages, "005", "Unknown category &1", iCategory)
                 Return
             End If
             If Repository.Load("BTMP", iTechName) Is Nothing Then
-                eSubrc = 4 : Repository.AddMessage(eMessages, "001", "BTMP &1 does not exist", iTechName)
+                eSubrc = 4
+                Repository.AddMessage(eMessages, "001", "BTMP &1 does not exist", iTechName)
                 Return
             End If
             If iCategory = "BTMP_ALIGNTEXTS" Then eResult = iTemplateXml
@@ -125,7 +161,9 @@ Namespace com.sap.bi.et.Communication
                                         ByVal iParam4 As String, ByVal iCategory As String, ByVal iTechName As String, ByRef eResultsXml As String,
                                         ByRef eMessagesXml As String, ByRef eHtml As String, ByRef eSubrc As Integer, ByVal iParameters As RSWEBPUB_T_PARAMETER,
                                         ByVal iAttributes As RSWEBPUB_T_ATR_F4, ByVal iHtml As RRXW3THTML, ByRef eMessages As BICS_PROV_T_MESSAGE)
-            eResultsXml = "" : eMessagesXml = cNoMessages : eSubrc = 0
+            eResultsXml = ""
+            eMessagesXml = cNoMessages
+            eSubrc = 0
             eHtml = If(iCategory = "T", iCommandXml, "")
         End Sub
 

@@ -3,10 +3,20 @@ Namespace com.sap.bi.et.Communication
 
     Public Class RZX0
 
-        Public Class RSZX_IPAR_BDN_LAUNCH : Public TLOGO, OBJECT_NAME, READ_ONLY As String : End Class
-        Public Class RSZX_IPAR_BDN_LAUNCHTable : Inherits RfcTable(Of RSZX_IPAR_BDN_LAUNCH) : End Class
-        Public Class RSZX_EPAR_BDN_LAUNCH : End Class
-        Public Class RSZX_EPAR_BDN_LAUNCHTable : Inherits RfcTable(Of RSZX_EPAR_BDN_LAUNCH) : End Class
+        Public Class RSZX_IPAR_BDN_LAUNCH
+            Public TLOGO, OBJECT_NAME, READ_ONLY As String
+        End Class
+
+        Public Class RSZX_IPAR_BDN_LAUNCHTable
+            Inherits RfcTable(Of RSZX_IPAR_BDN_LAUNCH)
+        End Class
+
+        Public Class RSZX_EPAR_BDN_LAUNCH
+        End Class
+
+        Public Class RSZX_EPAR_BDN_LAUNCHTable
+            Inherits RfcTable(Of RSZX_EPAR_BDN_LAUNCH)
+        End Class
 
         ''' <summary>
         ''' Looks up a stored query (QU) by id, or by its uid attribute when no id is given. A missing
@@ -24,7 +34,11 @@ Namespace com.sap.bi.et.Communication
             eSubrc = 0
             eComponentNotFound = lQuery Is Nothing
             If lQuery Is Nothing Then
-                eCompId = "" : eCompUId = "" : eDefTp = "" : eInfoCube = "" : eTxtLg = ""
+                eCompId = ""
+                eCompUId = ""
+                eDefTp = ""
+                eInfoCube = ""
+                eTxtLg = ""
                 Return
             End If
             eCompId = If(lQuery.HasAttribute("id"), lQuery.GetAttribute("id"), lId)

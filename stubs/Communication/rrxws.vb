@@ -2,7 +2,9 @@
 Namespace com.sap.bi.et.Communication
 
     Public Class rrxws
-        Public Class RSWEBPUB_S_PARAMETER : Public PARAMETER, VALUE As String : End Class
+        Public Class RSWEBPUB_S_PARAMETER
+            Public PARAMETER, VALUE As String
+        End Class
 
         Public Class RSWEBPUB_T_PARAMETER
             Inherits RfcTable(Of RSWEBPUB_S_PARAMETER)

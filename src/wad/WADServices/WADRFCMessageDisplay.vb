@@ -19,8 +19,10 @@ Namespace Global.com.sap.bi.et.wad.WADServices
                 If String.IsNullOrEmpty(lText) Then lText = (m.MSGID & " " & m.MSGNO & " " & String.Join(" ", m.MSGV1, m.MSGV2, m.MSGV3, m.MSGV4)).Trim
                 Log.Push(iFm & " " & m.MSGTY & ": " & lText)
                 Select Case If(m.MSGTY, "").Trim.ToUpperInvariant
-                    Case "E", "A", "X" : lErrors.Add(lText)
-                    Case "W" : lWarning = lText
+                    Case "E", "A", "X"
+                        lErrors.Add(lText)
+                    Case "W"
+                        lWarning = lText
                 End Select
             Next
             If lErrors.Count > 0 Then
