@@ -12,7 +12,7 @@ Public Class DialogTests
     Private ReadOnly mSavedRegistry As New Dictionary(Of String, Object)
 
     ''' <summary>Sets a value under HKCU\Software\WAD; Dispose puts the old one back (or deletes it).</summary>
-    Private Sub SetRegistry(iName As String, iValue As String)
+    Private Sub SetRegistry(ByVal iName As String, ByVal iValue As String)
         Using lKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\WAD")
             If Not mSavedRegistry.ContainsKey(iName) Then mSavedRegistry(iName) = lKey.GetValue(iName)
             lKey.SetValue(iName, iValue)
@@ -28,7 +28,7 @@ Public Class DialogTests
     End Sub
 
     ''' <summary>Clicks a button posted, so that a message box the click opens is answered by the next tick; a refused click ends the dialog.</summary>
-    Private Shared Sub Press(f As Form, iCaption As String)
+    Private Shared Sub Press(ByVal f As Form, ByVal iCaption As String)
         f.BeginInvoke(New Action(Sub()
                                      DialogAnswerer.FindButton(f, iCaption).PerformClick()
                                      If f.Visible AndAlso f.DialogResult = DialogResult.None Then f.DialogResult = DialogResult.Cancel
@@ -36,7 +36,7 @@ Public Class DialogTests
     End Sub
 
     ''' <summary>Types a technical name into the open/save dialog (or the small one) and clicks OK; any other window is closed.</summary>
-    Private Shared Function Pick(iName As String, Optional iText As String = Nothing, Optional iFolder As String = Nothing) As Action(Of Form)
+    Private Shared Function Pick(ByVal iName As String, Optional ByVal iText As String = Nothing, Optional ByVal iFolder As String = Nothing) As Action(Of Form)
         Return Sub(f)
                    If DialogAnswerer.Find(f, "txtTechName") Is Nothing Then
                        f.Close()
@@ -52,7 +52,7 @@ Public Class DialogTests
     Private Shared ReadOnly Cancel As Action(Of Form) = DialogAnswerer.Click("Cancel")
 
     ''' <summary>Answers Mono's file dialog: the file name goes into its editable combo box, then Save/Open.</summary>
-    Private Shared Function ChooseFile(iFile As String) As Action(Of Form)
+    Private Shared Function ChooseFile(ByVal iFile As String) As Action(Of Form)
         Return Sub(f)
                    For Each lBox In f.Controls.OfType(Of ComboBox)()
                        If lBox.DropDownStyle = ComboBoxStyle.DropDown Then lBox.Text = iFile
@@ -61,7 +61,7 @@ Public Class DialogTests
                End Sub
     End Function
 
-    Private Shared Sub Seed(iSystem As TestSystem)
+    Private Shared Sub Seed(ByVal iSystem As TestSystem)
         iSystem.Put("BTMP", "T70", "text=""Template 70""")
         iSystem.Put("HT", "T35", "text=""Old template""")
         iSystem.Put("QU", "Q1", "text=""Sales"" infoprovider=""0SD_C03""")

@@ -11,15 +11,15 @@ Public Class Template35AndServicesTests
 
     Private Const cBisp As String = "http://xml.sap.com/2005/01/bi/wad/bisp"
 
-    Private Shared Function Page(iBody As String) As String
+    Private Shared Function Page(ByVal iBody As String) As String
         Return "<bi:bisp xmlns=""http://www.w3.org/1999/xhtml"" xmlns:bi=""" & cBisp & """><html><body>" & iBody & "</body></html></bi:bisp>"
     End Function
 
-    Private Shared Function DP(iName As String, iParam As String, iValue As String) As String
+    Private Shared Function DP(ByVal iName As String, ByVal iParam As String, ByVal iValue As String) As String
         Return "<bi:data_provider name=""" & iName & """><bi:param name=""" & iParam & """ value=""" & iValue & """/></bi:data_provider>"
     End Function
 
-    Private Shared Function Details(iErrors As Collection) As List(Of String)
+    Private Shared Function Details(ByVal iErrors As Collection) As List(Of String)
         Dim lDetails As New List(Of String)
         For Each lError As ParseErrorMsg In iErrors
             lDetails.Add(lError.ErrorDetails)
@@ -27,7 +27,7 @@ Public Class Template35AndServicesTests
         Return lDetails
     End Function
 
-    Private Shared Function TechNames(iTemplate As IWebTemplate) As List(Of String)
+    Private Shared Function TechNames(ByVal iTemplate As IWebTemplate) As List(Of String)
         Dim lNames As New List(Of String)
         For Each lDP As IWebDataProvider In iTemplate.DataProvider
             lNames.Add(lDP.TechnicalName)

@@ -9,24 +9,24 @@ Imports com.sap.bi.et.common.BExXMLServices
 ''' <summary>Template includes, MIME files, validation, text alignment, launch URL, runtime format, authorization.</summary>
 Public Class TemplateServerServicesTests
 
-    Private Shared Function Bisp(iBody As String) As String
+    Private Shared Function Bisp(ByVal iBody As String) As String
         Return "<bi:bisp xmlns=""http://www.w3.org/1999/xhtml"" xmlns:bi=""http://xml.sap.com/2005/01/bi/wad/bisp""><body>" & iBody & "</body></bi:bisp>"
     End Function
 
-    Private Shared Function Item(iName As String) As String
+    Private Shared Function Item(ByVal iName As String) As String
         Return "<bi:item type=""TEXT_ITEM"" name=""" & iName & """/>"
     End Function
 
-    Private Shared Function Include(iName As String, iTemplate As String) As String
+    Private Shared Function Include(ByVal iName As String, ByVal iTemplate As String) As String
         Return "<bi:item type=""TEMPLATE_INCLUDE_ITEM"" name=""" & iName & """><bi:param name=""TEMPLATE"" value=""" & iTemplate & """/></bi:item>"
     End Function
 
-    Private Shared Function Load(iName As String) As WebTemplate
+    Private Shared Function Load(ByVal iName As String) As WebTemplate
         Return CType(WADBackendTemplateServices.LoadTemplateBW(iName, " ", WebTemplateFactory.DefInstance, ""), WebTemplate)
     End Function
 
     ''' <summary>The name attributes of the nodes found, blank-separated.</summary>
-    Private Shared Function Names(iDoc As XmlDocument, iXPath As String) As String
+    Private Shared Function Names(ByVal iDoc As XmlDocument, ByVal iXPath As String) As String
         Dim lNames As New List(Of String)
         For Each lNode As XmlElement In iDoc.SelectNodes(iXPath, BINamespaceManager.xmlnsmgr)
             lNames.Add(lNode.GetAttribute("name"))
@@ -34,7 +34,7 @@ Public Class TemplateServerServicesTests
         Return String.Join(" ", lNames)
     End Function
 
-    Private Shared Function StoredSource(iSystem As TestSystem, iName As String) As XmlDocument
+    Private Shared Function StoredSource(ByVal iSystem As TestSystem, ByVal iName As String) As XmlDocument
         Dim lDoc As New XmlDocument
         lDoc.LoadXml(iSystem.Stored("BTMP", iName).SelectSingleNode("source").InnerText)
         Return lDoc
@@ -93,7 +93,7 @@ Public Class TemplateServerServicesTests
 
     ''' <summary>Loads a template whose body names MIME paths ($ = a folder of this test) on a system of the given
     ''' version holding the server files; returns the files written under the temp folder's MIME folder.</summary>
-    Private Shared Function LoadWithMime(iVersion As String, iBody As String, ParamArray iServerFiles() As String) As String
+    Private Shared Function LoadWithMime(ByVal iVersion As String, ByVal iBody As String, ByVal ParamArray iServerFiles() As String) As String
         Dim lToken = "t5" & Guid.NewGuid().ToString("N")
         Dim lTemp = Path.Combine(Path.GetTempPath(), "bw", "MIME", "sap", "bw", lToken)
         Try

@@ -15,26 +15,26 @@ Public Class TemplateTests
     Private Const cT1Texts As String = "<text id=""TITLE"" langu=""EN"" txtlg=""Sales title""/>"
 
     ''' <summary>The p text of a template source or model.</summary>
-    Private Shared Function P(iXml As String) As String
+    Private Shared Function P(ByVal iXml As String) As String
         Dim lDoc As New XmlDocument
         lDoc.LoadXml(iXml)
         Return lDoc.SelectSingleNode("//*[local-name()='p']").InnerText
     End Function
 
-    Private Shared Function P(iTemplate As IWebTemplate) As String
+    Private Shared Function P(ByVal iTemplate As IWebTemplate) As String
         Return P(CType(iTemplate, WebTemplate).XML.OuterXml)
     End Function
 
-    Private Shared Function StoredSource(iSystem As TestSystem, iId As String) As String
+    Private Shared Function StoredSource(ByVal iSystem As TestSystem, ByVal iId As String) As String
         Return iSystem.Stored("BTMP", iId).SelectSingleNode("source").InnerText
     End Function
 
-    Private Shared Function Load(iName As String, Optional iMode As String = "E", Optional iAsCopy As Boolean = False) As WebTemplate
+    Private Shared Function Load(ByVal iName As String, Optional ByVal iMode As String = "E", Optional ByVal iAsCopy As Boolean = False) As WebTemplate
         Return CType(WADBackendTemplateServices.LoadTemplateBW(iName, iMode, WebTemplateFactory.DefInstance, "", True, iAsCopy), WebTemplate)
     End Function
 
     ''' <summary>Fills the open/save dialog (a name of "" keeps the proposed one) and clicks OK.</summary>
-    Private Shared Sub Answer(iDialog As Form, iTechName As String, iText As String)
+    Private Shared Sub Answer(ByVal iDialog As Form, ByVal iTechName As String, ByVal iText As String)
         If iTechName <> "" Then DialogAnswerer.Find(iDialog, "txtTechName").Text = iTechName
         DialogAnswerer.Find(iDialog, "txtText").Text = iText
         DialogAnswerer.Click("OK")(iDialog)

@@ -23,7 +23,7 @@ Public Class DialogAnswerer
         File.Delete(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), ".mono", "mwf_config"))
     End Sub
 
-    Public Sub New(ParamArray iActions() As Action(Of Form))
+    Public Sub New(ByVal ParamArray iActions() As Action(Of Form))
         For Each lAction In iActions
             mActions.Enqueue(lAction)
         Next
@@ -34,7 +34,7 @@ Public Class DialogAnswerer
         mTimer.Start()
     End Sub
 
-    Private Sub OnTick(sender As Object, e As EventArgs)
+    Private Sub OnTick(ByVal sender As Object, ByVal e As EventArgs)
         For Each lForm As Form In Application.OpenForms
             If lForm.Visible AndAlso Not mSeen.Contains(lForm) Then
                 mSeen.Add(lForm)
@@ -58,11 +58,11 @@ Public Class DialogAnswerer
     End Property
 
     ''' <summary>Clicks the button whose caption (without the mnemonic) is iCaption.</summary>
-    Public Shared Function Click(iCaption As String) As Action(Of Form)
+    Public Shared Function Click(ByVal iCaption As String) As Action(Of Form)
         Return Sub(f) FindButton(f, iCaption).PerformClick()
     End Function
 
-    Public Shared Function FindButton(iParent As Control, iCaption As String) As Button
+    Public Shared Function FindButton(ByVal iParent As Control, ByVal iCaption As String) As Button
         For Each lControl As Control In iParent.Controls
             If TypeOf lControl Is Button AndAlso String.Equals(lControl.Text.Replace("&", ""), iCaption, StringComparison.OrdinalIgnoreCase) Then Return CType(lControl, Button)
             Dim lFound = FindButton(lControl, iCaption)
@@ -71,12 +71,12 @@ Public Class DialogAnswerer
         Return Nothing
     End Function
 
-    Public Shared Function Find(iParent As Control, iName As String) As Control
+    Public Shared Function Find(ByVal iParent As Control, ByVal iName As String) As Control
         Dim lFound = iParent.Controls.Find(iName, True)
         Return If(lFound.Length > 0, lFound(0), Nothing)
     End Function
 
-    Private Shared Function AllText(iParent As Control) As String
+    Private Shared Function AllText(ByVal iParent As Control) As String
         Dim lText As New System.Text.StringBuilder
         For Each lControl As Control In iParent.Controls
             lText.Append(lControl.Text).Append(" ").Append(AllText(lControl))

@@ -10,14 +10,14 @@ Public Class TestSystem
 
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "wadtest-" & Guid.NewGuid().ToString("N"))
 
-    Public Sub New(Optional iUser As String = "DEVELOPER", Optional iSystemXml As String = Nothing)
+    Public Sub New(Optional ByVal iUser As String = "DEVELOPER", Optional ByVal iSystemXml As String = Nothing)
         Directory.CreateDirectory(Folder)
         If iSystemXml IsNot Nothing Then File.WriteAllText(Path.Combine(Folder, "system.xml"), iSystemXml)
         Environment.SetEnvironmentVariable("WADBACKEND_SYSTEM", Folder)
         LogOnAs(iUser)
     End Sub
 
-    Public Sub LogOnAs(iUser As String)
+    Public Sub LogOnAs(ByVal iUser As String)
         Environment.SetEnvironmentVariable("WADBACKEND_USER", iUser)
         CommunicationFactory.LogOn(False)
     End Sub
@@ -28,14 +28,14 @@ Public Class TestSystem
     End Sub
 
     ''' <summary>Writes an object file: iAttributes are the header, iSource goes in as CDATA.</summary>
-    Public Sub Put(iType As String, iId As String, Optional iAttributes As String = "", Optional iSource As String = Nothing, Optional iChildren As String = "")
+    Public Sub Put(ByVal iType As String, ByVal iId As String, Optional ByVal iAttributes As String = "", Optional ByVal iSource As String = Nothing, Optional ByVal iChildren As String = "")
         Directory.CreateDirectory(Path.Combine(Folder, iType))
         Dim lSource = If(iSource Is Nothing, "", "<source><![CDATA[" & iSource & "]]></source>")
         File.WriteAllText(Path.Combine(Folder, iType, iId & ".xml"), "<object " & iAttributes & ">" & lSource & iChildren & "</object>")
     End Sub
 
     ''' <summary>The stored object file, Nothing when the object is not on the server.</summary>
-    Public Function Stored(iType As String, iId As String) As XmlElement
+    Public Function Stored(ByVal iType As String, ByVal iId As String) As XmlElement
         Dim lFile = Path.Combine(Folder, iType, iId & ".xml")
         If Not File.Exists(lFile) Then Return Nothing
         Dim lDoc As New XmlDocument
@@ -56,7 +56,7 @@ Public Class TestSystem
         Return lLocks
     End Function
 
-    Public Function TempFile(iName As String) As String
+    Public Function TempFile(ByVal iName As String) As String
         Return Path.Combine(Folder, iName)
     End Function
 

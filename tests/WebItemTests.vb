@@ -11,11 +11,11 @@ Public Class WebItemTests
     Private Shared ReadOnly sItemNames As String() = {"ITEM_A", "ITEM_B", "ITEM_R", "NOPE"}
     Private ReadOnly mOpened As New List(Of WebLibItem)
 
-    Private Shared Function ItemSource(iName As String, Optional iType As String = "ANALYSIS_ITEM") As String
+    Private Shared Function ItemSource(ByVal iName As String, Optional ByVal iType As String = "ANALYSIS_ITEM") As String
         Return "<bi:item " & Bisp & " name=""" & iName & """ type=""" & iType & """><bi:param name=""WIDTH"" value=""300""/></bi:item>"
     End Function
 
-    Private Shared Function TemplateSource(ParamArray iItems() As String) As String
+    Private Shared Function TemplateSource(ByVal ParamArray iItems() As String) As String
         Dim lTags As String = ""
         For Each lItem In iItems
             lTags &= "<bi:item name=""" & lItem & "_TAG"" webitem=""" & lItem & """/>"
@@ -23,17 +23,17 @@ Public Class WebItemTests
         Return "<bi:bisp xmlns=""http://www.w3.org/TR/REC-html40"" " & Bisp & "><html><body>" & lTags & "</body></html></bi:bisp>"
     End Function
 
-    Private Shared Sub PutItem(iSystem As TestSystem, iName As String, Optional iType As String = "ANALYSIS_ITEM")
+    Private Shared Sub PutItem(ByVal iSystem As TestSystem, ByVal iName As String, Optional ByVal iType As String = "ANALYSIS_ITEM")
         iSystem.Put("BITM", iName, "text=""Header " & iName & """", ItemSource(iName, iType), "<headtext langu=""EN"" txtlg=""Text " & iName & """/>")
     End Sub
 
-    Private Function Load(iName As String, iMode As String) As WebLibItem
+    Private Function Load(ByVal iName As String, ByVal iMode As String) As WebLibItem
         Dim lItem = WADBackendTemplateServices.LoadWebLibItem(iName, iMode)
         If lItem IsNot Nothing Then mOpened.Add(lItem)
         Return lItem
     End Function
 
-    Private Shared Function LoadTemplate(iName As String, iMode As String) As IWebTemplate
+    Private Shared Function LoadTemplate(ByVal iName As String, ByVal iMode As String) As IWebTemplate
         Return WADBackendTemplateServices.LoadTemplateBW(iName, iMode, WebTemplateFactory.DefInstance, "")
     End Function
 

@@ -8,7 +8,7 @@ Namespace Global.com.sap.bi.et.common.BExXMLServices
         End Sub
 
         ''' <summary>A document whose root is a copy of iElement.</summary>
-        Public Sub New(iElement As XmlElement)
+        Public Sub New(ByVal iElement As XmlElement)
             AppendChild(ImportNode(iElement, True))
         End Sub
 
@@ -22,7 +22,7 @@ Namespace Global.com.sap.bi.et.common.BExXMLServices
         End Function
 
         ''' <summary>Runs the XSLT text iRule on this document and returns the result as a new document.</summary>
-        Public Function TransformByRule(iRule As String, iArgs As BExXSLTArgumentList) As BExXMLDoc
+        Public Function TransformByRule(ByVal iRule As String, ByVal iArgs As BExXSLTArgumentList) As BExXMLDoc
             Dim lXslt As New System.Xml.Xsl.XslCompiledTransform()
             lXslt.Load(XmlReader.Create(New StringReader(iRule)))
             Dim lOut As New StringWriter()
@@ -39,7 +39,7 @@ Namespace Global.com.sap.bi.et.common.BExXMLServices
         End Function
 
         ''' <summary>Like TransformByRule, but this document takes the result; returns itself.</summary>
-        Public Function TransformInplaceByRule(iRule As String, iArgs As BExXSLTArgumentList) As BExXMLDoc
+        Public Function TransformInplaceByRule(ByVal iRule As String, ByVal iArgs As BExXSLTArgumentList) As BExXMLDoc
             Dim lResult As BExXMLDoc = TransformByRule(iRule, iArgs)
             RemoveAll()
             For Each lNode As XmlNode In lResult.ChildNodes
@@ -53,11 +53,11 @@ Namespace Global.com.sap.bi.et.common.BExXMLServices
     Public Class BExXSLTArgumentList
         Inherits System.Xml.Xsl.XsltArgumentList
 
-        Public Overloads Sub AddParam(iName As String, iValue As String)
+        Public Overloads Sub AddParam(ByVal iName As String, ByVal iValue As String)
             AddParam(iName, "", iValue)
         End Sub
 
-        Public Sub AddXMLDoc(iName As String, iDoc As BExXMLDoc)
+        Public Sub AddXMLDoc(ByVal iName As String, ByVal iDoc As BExXMLDoc)
             AddParam(iName, "", iDoc.CreateNavigator())
         End Sub
     End Class
@@ -83,7 +83,7 @@ Namespace Global.com.sap.bi.et.common.BExXMLServices
 
     Public Class BExXMLShared
         ''' <summary>The children of iTarget become copies of the children of iSource.</summary>
-        Public Shared Sub AlignChildren(iTarget As XmlElement, iSource As XmlElement)
+        Public Shared Sub AlignChildren(ByVal iTarget As XmlElement, ByVal iSource As XmlElement)
             While iTarget.HasChildNodes
                 iTarget.RemoveChild(iTarget.FirstChild)
             End While

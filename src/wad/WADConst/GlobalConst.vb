@@ -6,11 +6,11 @@ Namespace Global.com.sap.bi.et.wad.WADConst
         Public Const cCANCEL As String = "Cancel"
 
         ' Chosen from the callers: the id only names the text; the default text is the text.
-        Public Shared Function R3Text(iId As String, iDefault As String, ParamArray iArgs() As String) As String
+        Public Shared Function R3Text(ByVal iId As String, ByVal iDefault As String, ByVal ParamArray iArgs() As String) As String
             Return common.BExTextPool.BWTextReport("", iId, iDefault, iArgs)
         End Function
 
-        Public Shared Function WADText(iId As String, iDefault As String, ParamArray iArgs() As String) As String
+        Public Shared Function WADText(ByVal iId As String, ByVal iDefault As String, ByVal ParamArray iArgs() As String) As String
             Return R3Text(iId, iDefault, iArgs)
         End Function
     End Class

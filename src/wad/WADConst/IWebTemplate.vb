@@ -23,14 +23,14 @@ Namespace Global.com.sap.bi.et.wad.WADConst
         ReadOnly Property ItemTags As IEnumerable
         ReadOnly Property PropertyTagNode As XmlElement
         ReadOnly Property DataProvider As IEnumerable(Of IWebDataProvider)
-        Sub addIncludeTemplateSource(iTechName As String, iSource As BExXMLDoc)
-        Function UsedItemsColl(iWithRenderers As Boolean) As Hashtable
-        Sub SetTemplateTextsFromR3Table(itTexts As RSZW_X_TEMPLATETEXTTable)
-        Sub GetTemplateTextsFromR3Table(ctTexts As RSZW_X_TEMPLATETEXTTable)
-        Sub SetDocumentText(iText As String)
-        Function TrySetXML(iXml As String, iApply As Boolean) As Boolean
-        Function TrySetXMLFromDocument(iDoc As BExXMLDoc, iApply As Boolean) As Boolean
-        Sub UpdateTemplateTextAndName(iTechName As String, iText As String)
+        Sub addIncludeTemplateSource(ByVal iTechName As String, ByVal iSource As BExXMLDoc)
+        Function UsedItemsColl(ByVal iWithRenderers As Boolean) As Hashtable
+        Sub SetTemplateTextsFromR3Table(ByVal itTexts As RSZW_X_TEMPLATETEXTTable)
+        Sub GetTemplateTextsFromR3Table(ByVal ctTexts As RSZW_X_TEMPLATETEXTTable)
+        Sub SetDocumentText(ByVal iText As String)
+        Function TrySetXML(ByVal iXml As String, ByVal iApply As Boolean) As Boolean
+        Function TrySetXMLFromDocument(ByVal iDoc As BExXMLDoc, ByVal iApply As Boolean) As Boolean
+        Sub UpdateTemplateTextAndName(ByVal iTechName As String, ByVal iText As String)
         Function CleanseTnTBeforeSave() As BExXMLDoc
     End Interface
 
@@ -41,7 +41,7 @@ Namespace Global.com.sap.bi.et.wad.WADConst
     End Class
 
     Public Interface IWebTemplateFactory
-        Function CreateNewTemplate(iIsNew As Boolean, iTechName As String, Optional iText As String = "") As IWebTemplate
+        Function CreateNewTemplate(ByVal iIsNew As Boolean, ByVal iTechName As String, Optional ByVal iText As String = "") As IWebTemplate
     End Interface
 
     ''' <summary>A data provider of a template (a bi:data_provider element).</summary>

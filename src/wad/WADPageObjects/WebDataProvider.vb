@@ -15,7 +15,7 @@ Namespace Global.com.sap.bi.et.wad.WADPageObjects
         Private Shared ReadOnly smStates As String() = {"QUERY", "INFOCUBE", "QUERYVIEWID", "EXTERNAL_DATA"}
         Private ReadOnly mNode As XmlElement
 
-        Public Sub New(iNode As XmlElement)
+        Public Sub New(ByVal iNode As XmlElement)
             mNode = iNode
         End Sub
 

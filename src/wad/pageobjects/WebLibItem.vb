@@ -15,7 +15,7 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
         Private ReadOnly mHeadTexts As New List(Of RSDT_X_HEADTXT)
         Private ReadOnly mTexts As New List(Of RSZW_X_TEMPLATETEXT)
 
-        Friend Sub New(iDoc As BExXMLDoc, iTechName As String, iText As String)
+        Friend Sub New(ByVal iDoc As BExXMLDoc, ByVal iTechName As String, ByVal iText As String)
             mDoc = iDoc
             mTechName = iTechName
             mText = iText
@@ -41,20 +41,20 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
         End Property
 
         ''' <summary>The name of the reusable item an item element stands for or references ("" for Nothing).</summary>
-        Public Shared ReadOnly Property TechName(iNode As XmlElement) As String
+        Public Shared ReadOnly Property TechName(ByVal iNode As XmlElement) As String
             Get
                 If iNode Is Nothing Then Return ""
                 Return iNode.GetAttribute("webitem")
             End Get
         End Property
 
-        Public Shared Function RendType(iNode As XmlElement) As String
+        Public Shared Function RendType(ByVal iNode As XmlElement) As String
             If iNode Is Nothing Then Return ""
             Return iNode.GetAttribute("type")
         End Function
 
         ' Chosen from the callers (renderers are never locked through a template): an item whose type names a renderer.
-        Friend Shared Function IsRendererNode(iNode As XmlElement) As Boolean
+        Friend Shared Function IsRendererNode(ByVal iNode As XmlElement) As Boolean
             Return RendType(iNode).EndsWith("RENDERER")
         End Function
 
@@ -69,13 +69,13 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
             Get
                 Return mText
             End Get
-            Set(value As String)
+            Set(ByVal value As String)
                 If value <> mText Then IsModified = True
                 mText = value
             End Set
         End Property
 
-        Public Sub SetTextFromR3Table(itHeadTexts As RSDT_X_HEADTXTTable, itTexts As RSZW_X_TEMPLATETEXTTable)
+        Public Sub SetTextFromR3Table(ByVal itHeadTexts As RSDT_X_HEADTXTTable, ByVal itTexts As RSZW_X_TEMPLATETEXTTable)
             mHeadTexts.Clear()
             mTexts.Clear()
             If itHeadTexts IsNot Nothing Then
@@ -112,18 +112,18 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
 
         Private Shared ReadOnly smItems As New Dictionary(Of String, WebLibItem)
 
-        Public Shared Function FindWebLibItemByTechName(iTechName As String) As WebLibItem
+        Public Shared Function FindWebLibItemByTechName(ByVal iTechName As String) As WebLibItem
             Dim lItem As WebLibItem = Nothing
             If iTechName IsNot Nothing Then smItems.TryGetValue(iTechName, lItem)
             Return lItem
         End Function
 
-        Public Shared Sub RemoveWebLibItem(iItem As WebLibItem)
+        Public Shared Sub RemoveWebLibItem(ByVal iItem As WebLibItem)
             If iItem IsNot Nothing AndAlso FindWebLibItemByTechName(iItem.TechName) Is iItem Then smItems.Remove(iItem.TechName)
         End Sub
 
         ''' <summary>The item of a server header and source, open from now on; iDoc (or a new document) takes the source.</summary>
-        Public Shared Function NewLibItemFromString(iDoc As BExXMLDoc, iHead As RSDT_X_BITMHEAD, iSource As String) As WebLibItem
+        Public Shared Function NewLibItemFromString(ByVal iDoc As BExXMLDoc, ByVal iHead As RSDT_X_BITMHEAD, ByVal iSource As String) As WebLibItem
             Dim lDoc As BExXMLDoc = If(iDoc, New BExXMLDoc())
             lDoc.LoadXml(iSource)
             Dim lItem As New WebLibItem(lDoc, iHead.OBJID, iHead.TXTLG)
@@ -132,7 +132,7 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
         End Function
 
         ''' <summary>A new, unsaved item: a copy of a template's item tag under the given name and text.</summary>
-        Public Shared Function NewWebLibItemFromItemTag(iItemTag As XmlElement, iTechName As String, iText As String) As WebLibItem
+        Public Shared Function NewWebLibItemFromItemTag(ByVal iItemTag As XmlElement, ByVal iTechName As String, ByVal iText As String) As WebLibItem
             Dim lItem As New WebLibItem(New BExXMLDoc(iItemTag), iTechName, iText)
             lItem.IsNew = True
             lItem.IsModified = True
@@ -140,7 +140,7 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
         End Function
 
         ''' <summary>Registers the item under its name (replacing an older one of that name); its root names it.</summary>
-        Public Shared Function AssureRegisteredAndAligned(iItem As WebLibItem) As WebLibItem
+        Public Shared Function AssureRegisteredAndAligned(ByVal iItem As WebLibItem) As WebLibItem
             smItems(iItem.TechName) = iItem
             iItem.pNode.SetAttribute("webitem", iItem.TechName)
             Return iItem
@@ -150,7 +150,7 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
         ''' Removes from an item tag the parameters its reusable item holds; parameters the item
         ''' does not hold (purged from it) stay on the tag.
         ''' </summary>
-        Public Shared Sub RemoveParamteresButKeepRWIPurgedParameters(iItemTag As XmlElement)
+        Public Shared Sub RemoveParamteresButKeepRWIPurgedParameters(ByVal iItemTag As XmlElement)
             Dim lItem As XmlElement = WebItemTag.LibItem(iItemTag)
             If lItem Is Nothing Then Return
             Dim lKept As New List(Of String)
@@ -170,7 +170,7 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
 
     Public Class WebItemTag
         ''' <summary>The root of the open reusable item that the tag's webitem attribute names, or Nothing.</summary>
-        Public Shared Function LibItem(iItemTag As XmlElement) As XmlElement
+        Public Shared Function LibItem(ByVal iItemTag As XmlElement) As XmlElement
             If iItemTag Is Nothing Then Return Nothing
             Dim lItem As WebLibItem = WebLibItemFactory.FindWebLibItemByTechName(iItemTag.GetAttribute("webitem"))
             Return If(lItem Is Nothing, Nothing, lItem.pNode)

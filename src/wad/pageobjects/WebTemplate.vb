@@ -23,7 +23,7 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
         Private ReadOnly mTexts As New List(Of RSZW_X_TEMPLATETEXT)
         Private mValidationErrors As BExXMLDoc
 
-        Protected Friend Sub New(iIsNew As Boolean, iTechName As String, iText As String)
+        Protected Friend Sub New(ByVal iIsNew As Boolean, ByVal iTechName As String, ByVal iText As String)
             IsNew = iIsNew
             mTechName = iTechName
             mTxtLG = iText
@@ -40,7 +40,7 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
             Get
                 Return mTxtLG
             End Get
-            Set(value As String)
+            Set(ByVal value As String)
                 If value <> mTxtLG Then IsModified = True
                 mTxtLG = value
             End Set
@@ -68,14 +68,14 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
             Get
                 Return mIsModified
             End Get
-            Set(value As Boolean)
+            Set(ByVal value As Boolean)
                 mIsModified = value
                 If Not value Then mStoredXml = If(mXML Is Nothing, Nothing, mXML.OuterXml)
             End Set
         End Property
 
         Public WriteOnly Property LastStoredXml As BExXMLDoc
-            Set(value As BExXMLDoc)
+            Set(ByVal value As BExXMLDoc)
                 mStoredXml = If(value Is Nothing, Nothing, value.OuterXml)
             End Set
         End Property
@@ -114,13 +114,13 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
             End Get
         End Property
 
-        Public Sub SetDocumentText(iText As String) Implements IWebTemplate.SetDocumentText
+        Public Sub SetDocumentText(ByVal iText As String) Implements IWebTemplate.SetDocumentText
             mDocumentText = iText
             IsModified = True
         End Sub
 
         ''' <summary>True when iXml is XML; with iApply it becomes the XML model, else only the XMLValid flag drops.</summary>
-        Public Function TrySetXML(iXml As String, iApply As Boolean) As Boolean Implements IWebTemplate.TrySetXML
+        Public Function TrySetXML(ByVal iXml As String, ByVal iApply As Boolean) As Boolean Implements IWebTemplate.TrySetXML
             Dim lDoc As New BExXMLDoc()
             Try
                 lDoc.LoadXml(iXml)
@@ -131,7 +131,7 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
             Return TrySetXMLFromDocument(lDoc, iApply)
         End Function
 
-        Public Function TrySetXMLFromDocument(iDoc As BExXMLDoc, iApply As Boolean) As Boolean Implements IWebTemplate.TrySetXMLFromDocument
+        Public Function TrySetXMLFromDocument(ByVal iDoc As BExXMLDoc, ByVal iApply As Boolean) As Boolean Implements IWebTemplate.TrySetXMLFromDocument
             If iDoc Is Nothing OrElse iDoc.DocumentElement Is Nothing Then Return False
             If iApply Then
                 mXML = iDoc
@@ -142,7 +142,7 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
         End Function
 
         ''' <summary>Replaces text and XML model by iXml at once; XML that does not parse throws.</summary>
-        Public Sub SetXMLFromStringDirect(iXml As String)
+        Public Sub SetXMLFromStringDirect(ByVal iXml As String)
             Dim lDoc As New BExXMLDoc()
             lDoc.LoadXml(iXml)
             mDocumentText = iXml
@@ -165,12 +165,12 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
             End Get
         End Property
 
-        Public Sub SetValidationErrors(iMessages As BExXMLDoc)
+        Public Sub SetValidationErrors(ByVal iMessages As BExXMLDoc)
             mValidationErrors = iMessages
         End Sub
 
         ''' <summary>Takes over texts, document text and a copy of the XML; name and flags stay.</summary>
-        Public Sub CopyContentFromTemplate(iSource As WebTemplate)
+        Public Sub CopyContentFromTemplate(ByVal iSource As WebTemplate)
             mDocumentText = iSource.mDocumentText
             Orig3XDocumentText = iSource.Orig3XDocumentText
             mXML = If(iSource.mXML Is Nothing, Nothing, CopyOf(iSource.mXML))
@@ -182,31 +182,31 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
             IsModified = True
         End Sub
 
-        Public Sub UpdateTemplateTextAndName(iTechName As String, iText As String) Implements IWebTemplate.UpdateTemplateTextAndName
+        Public Sub UpdateTemplateTextAndName(ByVal iTechName As String, ByVal iText As String) Implements IWebTemplate.UpdateTemplateTextAndName
             If iTechName <> mTechName Then IsModified = True
             mTechName = iTechName
             TxtLG = iText
         End Sub
 
         ''' <summary>Takes the text of the logon language from the server's head texts.</summary>
-        Public Sub SetTemplateHeadTextsFromR3Table(itHeadTexts As RSDT_X_HEADTXTTable)
+        Public Sub SetTemplateHeadTextsFromR3Table(ByVal itHeadTexts As RSDT_X_HEADTXTTable)
             If itHeadTexts Is Nothing Then Return
             For Each lRow As RSDT_X_HEADTXT In itHeadTexts
                 If lRow.LANGU = LogonLanguage() Then mTxtLG = lRow.TXTLG
             Next
         End Sub
 
-        Public Sub SetTemplateTextsFromR3Table(itTexts As RSZW_X_TEMPLATETEXTTable) Implements IWebTemplate.SetTemplateTextsFromR3Table
+        Public Sub SetTemplateTextsFromR3Table(ByVal itTexts As RSZW_X_TEMPLATETEXTTable) Implements IWebTemplate.SetTemplateTextsFromR3Table
             mTexts.Clear()
             If itTexts IsNot Nothing Then AddTextCopies(itTexts, mTexts)
         End Sub
 
-        Public Sub GetTemplateTextsFromR3Table(ctTexts As RSZW_X_TEMPLATETEXTTable) Implements IWebTemplate.GetTemplateTextsFromR3Table
+        Public Sub GetTemplateTextsFromR3Table(ByVal ctTexts As RSZW_X_TEMPLATETEXTTable) Implements IWebTemplate.GetTemplateTextsFromR3Table
             AddTextCopies(mTexts, ctTexts)
         End Sub
 
         ''' <summary>Adds a copy of each text row to cTexts.</summary>
-        Friend Shared Sub AddTextCopies(iTexts As IEnumerable(Of RSZW_X_TEMPLATETEXT), cTexts As List(Of RSZW_X_TEMPLATETEXT))
+        Friend Shared Sub AddTextCopies(ByVal iTexts As IEnumerable(Of RSZW_X_TEMPLATETEXT), ByVal cTexts As List(Of RSZW_X_TEMPLATETEXT))
             For Each lRow As RSZW_X_TEMPLATETEXT In iTexts
                 cTexts.Add(New RSZW_X_TEMPLATETEXT With {.TEXTID = lRow.TEXTID, .LANGU = lRow.LANGU, .TXTLG = lRow.TXTLG})
             Next
@@ -239,7 +239,7 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
         End Property
 
         ''' <summary>The reusable items the item tags reference, by name: the open item's node, else the tag.</summary>
-        Public Function UsedItemsColl(iWithRenderers As Boolean) As Hashtable Implements IWebTemplate.UsedItemsColl
+        Public Function UsedItemsColl(ByVal iWithRenderers As Boolean) As Hashtable Implements IWebTemplate.UsedItemsColl
             Dim lUsed As New Hashtable()
             For Each lTag As XmlElement In ItemTags
                 Dim lItem As XmlElement = If(WebItemTag.LibItem(lTag), lTag)
@@ -248,7 +248,7 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
             Return lUsed
         End Function
 
-        Public Sub addIncludeTemplateSource(iTechName As String, iSource As BExXMLDoc) Implements IWebTemplate.addIncludeTemplateSource
+        Public Sub addIncludeTemplateSource(ByVal iTechName As String, ByVal iSource As BExXMLDoc) Implements IWebTemplate.addIncludeTemplateSource
         End Sub
 
         ''' <summary>A copy of the XML without the content merged in from included templates.</summary>
@@ -260,7 +260,7 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
             Return mXML.TransformByRule(WADConst.rules.TemplateMergeTnTCleanse.rule, lArgs)
         End Function
 
-        Private Shared Function CopyOf(iDoc As BExXMLDoc) As BExXMLDoc
+        Private Shared Function CopyOf(ByVal iDoc As BExXMLDoc) As BExXMLDoc
             Dim lCopy As New BExXMLDoc()
             lCopy.LoadXml(iDoc.OuterXml)
             Return lCopy

@@ -8,11 +8,11 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
 
         Public Property IsItemLib As Boolean
 
-        Private Sub New(iIsNew As Boolean, iTechName As String, iText As String)
+        Private Sub New(ByVal iIsNew As Boolean, ByVal iTechName As String, ByVal iText As String)
             MyBase.New(iIsNew, iTechName, iText)
         End Sub
 
-        Public Shared Function CreateNewTemplate(iIsNew As Boolean, iTechName As String, iText As String) As WebTemplate35
+        Public Shared Function CreateNewTemplate(ByVal iIsNew As Boolean, ByVal iTechName As String, ByVal iText As String) As WebTemplate35
             Return New WebTemplate35(iIsNew, iTechName, iText)
         End Function
     End Class
@@ -23,7 +23,7 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
     Public Class ChartBlobInfo3x
         Public Class WADBackendServicesChart35
             ' Reached only from dead code of the first commit: a 3.x chart brings no blob rows here.
-            Public Shared Sub ChartObjToBLOBTable(iChart As IChartBlobInfo3x, iBlobID As String, ByRef etBlobInfo As RSZW_BLOBINFOTable, ByRef etBlobData As RSZW_BLOBDATATable)
+            Public Shared Sub ChartObjToBLOBTable(ByVal iChart As IChartBlobInfo3x, ByVal iBlobID As String, ByRef etBlobInfo As RSZW_BLOBINFOTable, ByRef etBlobData As RSZW_BLOBDATATable)
             End Sub
         End Class
     End Class

@@ -18,7 +18,7 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
         End Property
 
         ''' <summary>A new template, open from now on; iIsNew gives its IsNew flag.</summary>
-        Public Function CreateNewTemplate(iIsNew As Boolean, iTechName As String, Optional iText As String = "") As IWebTemplate Implements IWebTemplateFactory.CreateNewTemplate
+        Public Function CreateNewTemplate(ByVal iIsNew As Boolean, ByVal iTechName As String, Optional ByVal iText As String = "") As IWebTemplate Implements IWebTemplateFactory.CreateNewTemplate
             Dim lTemplate As New WebTemplate(iIsNew, iTechName, iText)
             smTemplates.Add(lTemplate)
             CurTemplate = lTemplate
@@ -26,22 +26,22 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
         End Function
 
         ''' <summary>The open template of that name (the last opened one); Nothing for an empty name.</summary>
-        Public Shared Function FindTemplateByTechName(iTechName As String) As WebTemplate
+        Public Shared Function FindTemplateByTechName(ByVal iTechName As String) As WebTemplate
             If String.IsNullOrEmpty(iTechName) Then Return Nothing
             Return smTemplates.FindLast(Function(t As WebTemplate) t.TechName = iTechName)
         End Function
 
         ''' <summary>The open template whose XML model holds iNode.</summary>
-        Public Shared Function FindTemplateByOwnerDocument(iNode As XmlNode) As WebTemplate
+        Public Shared Function FindTemplateByOwnerDocument(ByVal iNode As XmlNode) As WebTemplate
             Dim lDoc As XmlDocument = If(TypeOf iNode Is XmlDocument, CType(iNode, XmlDocument), iNode.OwnerDocument)
             Return smTemplates.FindLast(Function(t As WebTemplate) t.XML IsNot Nothing AndAlso t.XML Is lDoc)
         End Function
 
-        Public Shared Sub DeleteTemplate(iTemplate As WebTemplate)
+        Public Shared Sub DeleteTemplate(ByVal iTemplate As WebTemplate)
             CloseTemplate(iTemplate)
         End Sub
 
-        Public Shared Sub CloseTemplate(iTemplate As IWebTemplate)
+        Public Shared Sub CloseTemplate(ByVal iTemplate As IWebTemplate)
             smTemplates.Remove(TryCast(iTemplate, WebTemplate))
             If CurTemplate Is iTemplate Then CurTemplate = If(smTemplates.Count = 0, Nothing, smTemplates(smTemplates.Count - 1))
         End Sub
