@@ -28,24 +28,24 @@ Public Class DialogTests
     End Sub
 
     ''' <summary>Clicks a button posted, so that a message box the click opens is answered by the next tick; a refused click ends the dialog.</summary>
-    Private Shared Sub Press(ByVal f As Form, ByVal iCaption As String)
-        f.BeginInvoke(New Action(Sub()
-                                     DialogAnswerer.FindButton(f, iCaption).PerformClick()
-                                     If f.Visible AndAlso f.DialogResult = DialogResult.None Then f.DialogResult = DialogResult.Cancel
-                                 End Sub))
+    Private Shared Sub Press(ByVal iForm As Form, ByVal iCaption As String)
+        iForm.BeginInvoke(New Action(Sub()
+                                         DialogAnswerer.FindButton(iForm, iCaption).PerformClick()
+                                         If iForm.Visible AndAlso iForm.DialogResult = DialogResult.None Then iForm.DialogResult = DialogResult.Cancel
+                                     End Sub))
     End Sub
 
     ''' <summary>Types a technical name into the open/save dialog (or the small one) and clicks OK; any other window is closed.</summary>
     Private Shared Function Pick(ByVal iName As String, Optional ByVal iText As String = Nothing, Optional ByVal iFolder As String = Nothing) As Action(Of Form)
-        Return Sub(f)
-                   If DialogAnswerer.Find(f, "txtTechName") Is Nothing Then
-                       f.Close()
+        Return Sub(ByVal iForm As Form)
+                   If DialogAnswerer.Find(iForm, "txtTechName") Is Nothing Then
+                       iForm.Close()
                        Return
                    End If
-                   DialogAnswerer.Find(f, "txtTechName").Text = iName
-                   If iText IsNot Nothing Then DialogAnswerer.Find(f, "txtText").Text = iText
-                   If iFolder IsNot Nothing Then DialogAnswerer.Find(f, "txtFolder").Text = iFolder
-                   Press(f, "OK")
+                   DialogAnswerer.Find(iForm, "txtTechName").Text = iName
+                   If iText IsNot Nothing Then DialogAnswerer.Find(iForm, "txtText").Text = iText
+                   If iFolder IsNot Nothing Then DialogAnswerer.Find(iForm, "txtFolder").Text = iFolder
+                   Press(iForm, "OK")
                End Sub
     End Function
 
@@ -53,11 +53,11 @@ Public Class DialogTests
 
     ''' <summary>Answers Mono's file dialog: the file name goes into its editable combo box, then Save/Open.</summary>
     Private Shared Function ChooseFile(ByVal iFile As String) As Action(Of Form)
-        Return Sub(f)
-                   For Each lBox In f.Controls.OfType(Of ComboBox)()
+        Return Sub(ByVal iForm As Form)
+                   For Each lBox In iForm.Controls.OfType(Of ComboBox)()
                        If lBox.DropDownStyle = ComboBoxStyle.DropDown Then lBox.Text = iFile
                    Next
-                   Press(f, If(DialogAnswerer.FindButton(f, "Save") Is Nothing, "Open", "Save"))
+                   Press(iForm, If(DialogAnswerer.FindButton(iForm, "Save") Is Nothing, "Open", "Save"))
                End Sub
     End Function
 
@@ -75,9 +75,9 @@ Public Class DialogTests
             Seed(lSystem)
             Dim lListed As Integer
             Using lAnswer As New DialogAnswerer(Pick("T70"), Pick("T35"), Pick("Q1"), Pick("V1"), Pick("WI1"), Pick("Q1"),
-                                                Sub(f)
-                                                    lListed = CType(DialogAnswerer.Find(f, "lvwObjects"), ListView).Items.Count
-                                                    Pick("V1")(f)
+                                                Sub(ByVal iForm As Form)
+                                                    lListed = CType(DialogAnswerer.Find(iForm, "lvwObjects"), ListView).Items.Count
+                                                    Pick("V1")(iForm)
                                                 End Sub,
                                                 Pick("WI1"), Pick("V1"))
                 Dim lName = "", lText = "", lMessage = "", lProvider = ""
@@ -149,9 +149,9 @@ Public Class DialogTests
         Using lSystem As New TestSystem()
             Seed(lSystem)
             Dim lShown As String = ""
-            Using lAnswer As New DialogAnswerer(Sub(f)
-                                                    lShown = f.Name & ":" & DialogAnswerer.Find(f, "txtTechName").Text & "/" & DialogAnswerer.Find(f, "txtTextLG").Text
-                                                    DialogAnswerer.Click("OK")(f)
+            Using lAnswer As New DialogAnswerer(Sub(ByVal iForm As Form)
+                                                    lShown = iForm.Name & ":" & DialogAnswerer.Find(iForm, "txtTechName").Text & "/" & DialogAnswerer.Find(iForm, "txtTextLG").Text
+                                                    DialogAnswerer.Click("OK")(iForm)
                                                 End Sub,
                                                 Cancel, Cancel, Pick("MY_VIEW"), Pick("AC_1"))
                 Dim lName = "", lText = "Caller text"
@@ -178,9 +178,9 @@ Public Class DialogTests
             lSystem.Put("BTMP", "EXISTING", "text=""Old""")
             Dim lProposed As String = ""
             Using lAnswer As New DialogAnswerer(Pick("existing", "Overwritten", "ROLE1"), DialogAnswerer.Click("Yes"),
-                                                Sub(f)
-                                                    lProposed = DialogAnswerer.Find(f, "txtTechName").Text & "|" & DialogAnswerer.Find(f, "txtText").Text
-                                                    DialogAnswerer.Click("OK")(f)
+                                                Sub(ByVal iForm As Form)
+                                                    lProposed = DialogAnswerer.Find(iForm, "txtTechName").Text & "|" & DialogAnswerer.Find(iForm, "txtText").Text
+                                                    DialogAnswerer.Click("OK")(iForm)
                                                 End Sub,
                                                 Cancel, Pick("PUB", Nothing, "ROLE2"))
                 Dim lContext = WADOSDialogues.CallSaveDialogForTemplate("NEW_T", "New text", Nothing)
@@ -246,12 +246,12 @@ Public Class DialogTests
         lUseList.Add(New RZX2.RSZW_USELIST With {.REFOBJTYPE = "BTMP", .REFOBJID = "SALES", .REFOBJTEXT = "Sales overview"})
         lUseList.Add(New RZX2.RSZW_USELIST With {.REFOBJTYPE = "BTMP", .REFOBJID = "COSTS", .REFOBJTEXT = "Costs"})
         Dim lShown As New List(Of String)
-        Using lAnswer As New DialogAnswerer(Sub(f)
-                                                lShown.Add(DialogAnswerer.Find(f, "lblObject").Text)
-                                                For Each lRow As ListViewItem In CType(DialogAnswerer.Find(f, "lvwUseList"), ListView).Items
+        Using lAnswer As New DialogAnswerer(Sub(ByVal iForm As Form)
+                                                lShown.Add(DialogAnswerer.Find(iForm, "lblObject").Text)
+                                                For Each lRow As ListViewItem In CType(DialogAnswerer.Find(iForm, "lvwUseList"), ListView).Items
                                                     lShown.Add(lRow.SubItems(1).Text & ":" & lRow.SubItems(2).Text)
                                                 Next
-                                                DialogAnswerer.Click("Close")(f)
+                                                DialogAnswerer.Click("Close")(iForm)
                                             End Sub)
             WADOSDialogues.ShowUseList("BITM", "WI1", "Item", lUseList)
             Assert.Equal({"BITM WI1 Item", "SALES:Sales overview", "COSTS:Costs"}, lShown)
@@ -286,9 +286,9 @@ Public Class DialogTests
         SetRegistry("OPENSAVESERVICECFG_IT", "1")
         Using lSystem As New TestSystem()
             Dim lForms As New List(Of String)
-            Dim lNote As Action(Of Form) = Sub(f)
-                                               lForms.Add(f.Name)
-                                               Cancel(f)
+            Dim lNote As Action(Of Form) = Sub(ByVal iForm As Form)
+                                               lForms.Add(iForm.Name)
+                                               Cancel(iForm)
                                            End Sub
             Using lAnswer As New DialogAnswerer(lNote, lNote, lNote, lNote)
                 Dim lName = "", lText = ""

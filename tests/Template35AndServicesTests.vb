@@ -171,8 +171,8 @@ Public Class Template35AndServicesTests
 
             Dim lProps As New RSOBJS_T_NODE_PROPERTIES
             WADBackendServices.GetViewProperties("V1", lProps)
-            Assert.Contains(lProps, Function(p) p.PROPERTY = "QUERY" AndAlso p.VALUE = "Q1")
-            Assert.Contains(lProps, Function(p) p.PROPERTY = "OWNER" AndAlso p.VALUE = "ANNA")
+            Assert.Contains(lProps, Function(ByVal iProperty As RSOBJS_S_NODE_PROPERTY) iProperty.PROPERTY = "QUERY" AndAlso iProperty.VALUE = "Q1")
+            Assert.Contains(lProps, Function(ByVal iProperty As RSOBJS_S_NODE_PROPERTY) iProperty.PROPERTY = "OWNER" AndAlso iProperty.VALUE = "ANNA")
             Dim lNodes As RSOBJS_T_NODES_RFC = Nothing, lMessages As BICS_PROV_T_MESSAGE = Nothing, lSubrc As Integer = -1
             WADBackendServices.GetOpenSaveProperties(New RSOBJS_S_INPUT_PARAMS With {.OBJ_TYPE = "QU"}, New RSOBJS_S_SEARCH_PARAMS, New RSOBJS_T_SEARCH_ATTR, lNodes, Nothing, lMessages, lSubrc)
             Assert.Equal(0, lSubrc)

@@ -118,14 +118,14 @@ Public Class TemplateTests
             Dim lFile = lSystem.TempFile("up.htm")
             File.WriteAllText(lFile, cHead & "Uploaded" & cTail)
             Using lAnswer As New DialogAnswerer(
-                    Sub(f)
+                    Sub(ByVal iForm As Form)
                         ' Mono's file dialog: the file name box is the editable combo box.
-                        For Each lBox In f.Controls
+                        For Each lBox In iForm.Controls
                             If TypeOf lBox Is ComboBox AndAlso lBox.DropDownStyle = ComboBoxStyle.DropDown Then lBox.Text = lFile
                         Next
-                        DialogAnswerer.FindButton(f, "Open").PerformClick()
+                        DialogAnswerer.FindButton(iForm, "Open").PerformClick()
                     End Sub,
-                    Sub(f) Answer(f, "up1", "Uploaded text"))
+                    Sub(ByVal iForm As Form) Answer(iForm, "up1", "Uploaded text"))
                 WADBackendUIServices.DoUploadTemplate(Nothing)
                 Assert.Empty(lAnswer.Unexpected)
             End Using
@@ -179,7 +179,7 @@ Public Class TemplateTests
             Dim lFile = lSystem.TempFile("new.htm")
             File.WriteAllText(lFile, cSource)
             Dim lNew = WADBackendTemplateServices.ImportTemplateFromFile(lFile, "", WebTemplateFactory.DefInstance)
-            Using lAnswer As New DialogAnswerer(DialogAnswerer.Click("Yes"), Sub(f) Answer(f, "", "New one"))
+            Using lAnswer As New DialogAnswerer(DialogAnswerer.Click("Yes"), Sub(ByVal iForm As Form) Answer(iForm, "", "New one"))
                 Assert.Equal(GlobalConst.PromptSaveTemplateResult.Saved, WADBackendUIServices.PromptSaveTemplateIfNecessary(lNew))
                 Assert.Empty(lAnswer.Unexpected)
             End Using

@@ -59,7 +59,7 @@ Public Class DialogAnswerer
 
     ''' <summary>Clicks the button whose caption (without the mnemonic) is iCaption.</summary>
     Public Shared Function Click(ByVal iCaption As String) As Action(Of Form)
-        Return Sub(f) FindButton(f, iCaption).PerformClick()
+        Return Sub(ByVal iForm As Form) FindButton(iForm, iCaption).PerformClick()
     End Function
 
     Public Shared Function FindButton(ByVal iParent As Control, ByVal iCaption As String) As Button

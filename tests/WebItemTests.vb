@@ -160,10 +160,10 @@ Public Class WebItemTests
 
     <Fact>
     Public Sub CreateNewWebLibItem_GivesTheNameAndTextEnteredInTheSaveDialog()
-        Dim lFill As Action(Of System.Windows.Forms.Form) = Sub(f)
-                                           DialogAnswerer.Find(f, "txtTechName").Text = "my_item"
-                                           DialogAnswerer.Find(f, "txtText").Text = "Mine"
-                                           DialogAnswerer.FindButton(f, "OK").PerformClick()
+        Dim lFill As Action(Of System.Windows.Forms.Form) = Sub(ByVal iForm As System.Windows.Forms.Form)
+                                           DialogAnswerer.Find(iForm, "txtTechName").Text = "my_item"
+                                           DialogAnswerer.Find(iForm, "txtText").Text = "Mine"
+                                           DialogAnswerer.FindButton(iForm, "OK").PerformClick()
                                        End Sub
         Using lSystem As New TestSystem(), lAnswer As New DialogAnswerer(lFill, DialogAnswerer.Click("Cancel"))
             Dim lContext = WADBackendUIServices.CreateNewWebLibItemXXXyz(True)

@@ -60,12 +60,12 @@ Namespace Global.com.sap.bi.et.BExOpenSaveServices
             If iMode = DialogMode.Save Then txtTechName.RestrictionMode = IBExBCRestriction.BExBCRestrictionMode.rmName
             AddRow("Technical Name", "lblTechName", txtTechName, "txtTechName", 254)
             AddRow("Text", "lblText", txtText, "txtText", 282)
-            Dim lblFolder As Label = AddRow("Role", "lblFolder", txtFolder, "txtFolder", 310)
+            Dim lFolderLabel As Label = AddRow("Role", "lblFolder", txtFolder, "txtFolder", 310)
             txtTechName.Text = iTechName
             txtText.Text = iText
             txtTechName.ReadOnly = (iMode = DialogMode.Folder)
             txtText.ReadOnly = (iMode <> DialogMode.Save)
-            lblFolder.Visible = (iMode <> DialogMode.Open)
+            lFolderLabel.Visible = (iMode <> DialogMode.Open)
             txtFolder.Visible = (iMode <> DialogMode.Open)
 
             btnOK.Name = "btnOK"

@@ -17,8 +17,8 @@ Namespace Global.com.sap.bi.et.common.BExControls
         ''' <summary>Keeps the characters allowed in technical names (A-Z, 0-9, _); every other character is dropped.</summary>
         Public Shared Function CleanseStr(ByVal iText As String) As String
             Dim lResult As New StringBuilder()
-            For Each c As Char In iText
-                If (c >= "A"c AndAlso c <= "Z"c) OrElse (c >= "0"c AndAlso c <= "9"c) OrElse c = "_"c Then lResult.Append(c)
+            For Each lChar As Char In iText
+                If (lChar >= "A"c AndAlso lChar <= "Z"c) OrElse (lChar >= "0"c AndAlso lChar <= "9"c) OrElse lChar = "_"c Then lResult.Append(lChar)
             Next
             Return lResult.ToString
         End Function

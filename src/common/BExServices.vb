@@ -62,8 +62,8 @@ Namespace Global.com.sap.bi.et.common
         ''' <summary>No text pool here: the default text with &amp;1, &amp;2, ... replaced by the arguments.</summary>
         Public Shared Function BWTextReport(ByVal iReport As String, ByVal iKey As String, ByVal iDefault As String, ByVal ParamArray iArgs() As String) As String
             Dim lText As String = iDefault
-            For i As Integer = iArgs.Length To 1 Step -1
-                lText = lText.Replace("&" & i.ToString, iArgs(i - 1))
+            For lIndex As Integer = iArgs.Length To 1 Step -1
+                lText = lText.Replace("&" & lIndex.ToString, iArgs(lIndex - 1))
             Next
             Return lText
         End Function

@@ -28,7 +28,7 @@ Namespace com.sap.bi.et.Communication
                                       ByRef eDefTp As String, ByRef eInfoCube As String, ByRef eTxtLg As String, ByRef eSubrc As Integer)
             Dim lId As String = iCompId
             If String.IsNullOrEmpty(lId) Then
-                lId = Repository.Ids("QU").Find(Function(i) Repository.Attr(Repository.Load("QU", i), "uid") = iCompUId AndAlso iCompUId <> "")
+                lId = Repository.Ids("QU").Find(Function(ByVal iId As String) Repository.Attr(Repository.Load("QU", iId), "uid") = iCompUId AndAlso iCompUId <> "")
             End If
             Dim lQuery As XmlElement = Repository.Load("QU", lId)
             eSubrc = 0

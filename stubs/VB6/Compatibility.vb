@@ -7,9 +7,9 @@ Namespace Microsoft.VisualBasic.Compatibility.VB6
         Private ReadOnly mLength As Integer
         Private mValue As String
 
-        Public Sub New(ByVal length As Integer)
-            mLength = length
-            mValue = New String(" "c, length)
+        Public Sub New(ByVal iLength As Integer)
+            mLength = iLength
+            mValue = New String(" "c, iLength)
         End Sub
 
         Public Property Value As String
@@ -24,8 +24,8 @@ Namespace Microsoft.VisualBasic.Compatibility.VB6
 
     Public Module Support
         ''' <summary>Joins the arguments with tabs.</summary>
-        Public Function TabLayout(ByVal ParamArray args() As Object) As String
-            Return String.Join(vbTab, args)
+        Public Function TabLayout(ByVal ParamArray iArgs() As Object) As String
+            Return String.Join(vbTab, iArgs)
         End Function
     End Module
 

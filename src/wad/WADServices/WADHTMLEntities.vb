@@ -26,17 +26,17 @@ Namespace Global.com.sap.bi.et.wad.WADServices
         Public Shared Function StringUCEntityEncodeIfNecessary(ByVal iText As String) As String
             If Not NonUnicode OrElse String.IsNullOrEmpty(iText) Then Return iText
             Dim lResult As New StringBuilder(iText.Length)
-            Dim i As Integer = 0
-            While i < iText.Length
-                If AscW(iText(i)) <= 127 Then
-                    lResult.Append(iText(i))
-                ElseIf Char.IsSurrogatePair(iText, i) Then
-                    lResult.Append("&#" & Char.ConvertToUtf32(iText, i).ToString & ";")
-                    i += 1
+            Dim lPos As Integer = 0
+            While lPos < iText.Length
+                If AscW(iText(lPos)) <= 127 Then
+                    lResult.Append(iText(lPos))
+                ElseIf Char.IsSurrogatePair(iText, lPos) Then
+                    lResult.Append("&#" & Char.ConvertToUtf32(iText, lPos).ToString & ";")
+                    lPos += 1
                 Else
-                    lResult.Append("&#" & AscW(iText(i)).ToString & ";")
+                    lResult.Append("&#" & AscW(iText(lPos)).ToString & ";")
                 End If
-                i += 1
+                lPos += 1
             End While
             Return lResult.ToString
         End Function
@@ -48,9 +48,9 @@ Namespace Global.com.sap.bi.et.wad.WADServices
         End Function
 
         Private Shared Function DecodeRef(ByVal iMatch As Global.System.Text.RegularExpressions.Match) As String
-            Dim n As Integer = CInt(iMatch.Groups(1).Value)
-            If n <= 127 OrElse n > &H10FFFF Then Return iMatch.Value
-            Return If(n < &H10000, CStr(ChrW(n)), Char.ConvertFromUtf32(n))
+            Dim lCode As Integer = CInt(iMatch.Groups(1).Value)
+            If lCode <= 127 OrElse lCode > &H10FFFF Then Return iMatch.Value
+            Return If(lCode < &H10000, CStr(ChrW(lCode)), Char.ConvertFromUtf32(lCode))
         End Function
 
     End Class

@@ -14,11 +14,11 @@ Namespace Global.com.sap.bi.et.wad.WADServices
             Dim lErrors As New List(Of String)
             Dim lWarning As String = Nothing
             If iMessages Is Nothing Then Return
-            For Each m As BicsMessage In iMessages
-                Dim lText As String = m.MESSAGE
-                If String.IsNullOrEmpty(lText) Then lText = (m.MSGID & " " & m.MSGNO & " " & String.Join(" ", m.MSGV1, m.MSGV2, m.MSGV3, m.MSGV4)).Trim
-                Log.Push(iFm & " " & m.MSGTY & ": " & lText)
-                Select Case If(m.MSGTY, "").Trim.ToUpperInvariant
+            For Each lMessage As BicsMessage In iMessages
+                Dim lText As String = lMessage.MESSAGE
+                If String.IsNullOrEmpty(lText) Then lText = (lMessage.MSGID & " " & lMessage.MSGNO & " " & String.Join(" ", lMessage.MSGV1, lMessage.MSGV2, lMessage.MSGV3, lMessage.MSGV4)).Trim
+                Log.Push(iFm & " " & lMessage.MSGTY & ": " & lText)
+                Select Case If(lMessage.MSGTY, "").Trim.ToUpperInvariant
                     Case "E", "A", "X"
                         lErrors.Add(lText)
                     Case "W"

@@ -28,13 +28,13 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
         ''' <summary>The open template of that name (the last opened one); Nothing for an empty name.</summary>
         Public Shared Function FindTemplateByTechName(ByVal iTechName As String) As WebTemplate
             If String.IsNullOrEmpty(iTechName) Then Return Nothing
-            Return smTemplates.FindLast(Function(t As WebTemplate) t.TechName = iTechName)
+            Return smTemplates.FindLast(Function(ByVal iTemplate As WebTemplate) iTemplate.TechName = iTechName)
         End Function
 
         ''' <summary>The open template whose XML model holds iNode.</summary>
         Public Shared Function FindTemplateByOwnerDocument(ByVal iNode As XmlNode) As WebTemplate
             Dim lDoc As XmlDocument = If(TypeOf iNode Is XmlDocument, CType(iNode, XmlDocument), iNode.OwnerDocument)
-            Return smTemplates.FindLast(Function(t As WebTemplate) t.XML IsNot Nothing AndAlso t.XML Is lDoc)
+            Return smTemplates.FindLast(Function(ByVal iTemplate As WebTemplate) iTemplate.XML IsNot Nothing AndAlso iTemplate.XML Is lDoc)
         End Function
 
         Public Shared Sub DeleteTemplate(ByVal iTemplate As WebTemplate)
