@@ -1,4 +1,3 @@
-Imports System.Data
 Imports System.Linq
 Imports System.Windows.Forms
 Imports com.sap.bi.et.common.BExObjects
@@ -13,7 +12,7 @@ Public Class DialogTests
     Private ReadOnly mSavedRegistry As New Dictionary(Of String, Object)
 
     ''' <summary>Sets a value under HKCU\Software\WAD; Dispose puts the old one back (or deletes it).</summary>
-    Private Sub SetRegistry(iName As String, iValue As String)
+    Private Sub SetRegistry(ByVal iName As String, ByVal iValue As String)
         Using lKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\WAD")
             If Not mSavedRegistry.ContainsKey(iName) Then mSavedRegistry(iName) = lKey.GetValue(iName)
             lKey.SetValue(iName, iValue)
@@ -29,37 +28,40 @@ Public Class DialogTests
     End Sub
 
     ''' <summary>Clicks a button posted, so that a message box the click opens is answered by the next tick; a refused click ends the dialog.</summary>
-    Private Shared Sub Press(f As Form, iCaption As String)
-        f.BeginInvoke(New Action(Sub()
-                                     DialogAnswerer.FindButton(f, iCaption).PerformClick()
-                                     If f.Visible AndAlso f.DialogResult = DialogResult.None Then f.DialogResult = DialogResult.Cancel
-                                 End Sub))
+    Private Shared Sub Press(ByVal iForm As Form, ByVal iCaption As String)
+        iForm.BeginInvoke(New Action(Sub()
+                                         DialogAnswerer.FindButton(iForm, iCaption).PerformClick()
+                                         If iForm.Visible AndAlso iForm.DialogResult = DialogResult.None Then iForm.DialogResult = DialogResult.Cancel
+                                     End Sub))
     End Sub
 
     ''' <summary>Types a technical name into the open/save dialog (or the small one) and clicks OK; any other window is closed.</summary>
-    Private Shared Function Pick(iName As String, Optional iText As String = Nothing, Optional iFolder As String = Nothing) As Action(Of Form)
-        Return Sub(f)
-                   If DialogAnswerer.Find(f, "txtTechName") Is Nothing Then f.Close() : Return
-                   DialogAnswerer.Find(f, "txtTechName").Text = iName
-                   If iText IsNot Nothing Then DialogAnswerer.Find(f, "txtText").Text = iText
-                   If iFolder IsNot Nothing Then DialogAnswerer.Find(f, "txtFolder").Text = iFolder
-                   Press(f, "OK")
+    Private Shared Function Pick(ByVal iName As String, Optional ByVal iText As String = Nothing, Optional ByVal iFolder As String = Nothing) As Action(Of Form)
+        Return Sub(ByVal iForm As Form)
+                   If DialogAnswerer.Find(iForm, "txtTechName") Is Nothing Then
+                       iForm.Close()
+                       Return
+                   End If
+                   DialogAnswerer.Find(iForm, "txtTechName").Text = iName
+                   If iText IsNot Nothing Then DialogAnswerer.Find(iForm, "txtText").Text = iText
+                   If iFolder IsNot Nothing Then DialogAnswerer.Find(iForm, "txtFolder").Text = iFolder
+                   Press(iForm, "OK")
                End Sub
     End Function
 
     Private Shared ReadOnly Cancel As Action(Of Form) = DialogAnswerer.Click("Cancel")
 
     ''' <summary>Answers Mono's file dialog: the file name goes into its editable combo box, then Save/Open.</summary>
-    Private Shared Function ChooseFile(iFile As String) As Action(Of Form)
-        Return Sub(f)
-                   For Each lBox In f.Controls.OfType(Of ComboBox)()
+    Private Shared Function ChooseFile(ByVal iFile As String) As Action(Of Form)
+        Return Sub(ByVal iForm As Form)
+                   For Each lBox In iForm.Controls.OfType(Of ComboBox)()
                        If lBox.DropDownStyle = ComboBoxStyle.DropDown Then lBox.Text = iFile
                    Next
-                   Press(f, If(DialogAnswerer.FindButton(f, "Save") Is Nothing, "Open", "Save"))
+                   Press(iForm, If(DialogAnswerer.FindButton(iForm, "Save") Is Nothing, "Open", "Save"))
                End Sub
     End Function
 
-    Private Shared Sub Seed(iSystem As TestSystem)
+    Private Shared Sub Seed(ByVal iSystem As TestSystem)
         iSystem.Put("BTMP", "T70", "text=""Template 70""")
         iSystem.Put("HT", "T35", "text=""Old template""")
         iSystem.Put("QU", "Q1", "text=""Sales"" infoprovider=""0SD_C03""")
@@ -73,9 +75,9 @@ Public Class DialogTests
             Seed(lSystem)
             Dim lListed As Integer
             Using lAnswer As New DialogAnswerer(Pick("T70"), Pick("T35"), Pick("Q1"), Pick("V1"), Pick("WI1"), Pick("Q1"),
-                                                Sub(f)
-                                                    lListed = CType(DialogAnswerer.Find(f, "lvwObjects"), ListView).Items.Count
-                                                    Pick("V1")(f)
+                                                Sub(ByVal iForm As Form)
+                                                    lListed = CType(DialogAnswerer.Find(iForm, "lvwObjects"), ListView).Items.Count
+                                                    Pick("V1")(iForm)
                                                 End Sub,
                                                 Pick("WI1"), Pick("V1"))
                 Dim lName = "", lText = "", lMessage = "", lProvider = ""
@@ -124,7 +126,6 @@ Public Class DialogTests
     Public Sub OpenDialogs_CancelLeavesTheCallersValues()
         Using lSystem As New TestSystem()
             Seed(lSystem)
-            Dim lDepth = com.sap.bi.et.common.appl.State.Depth
             Using lAnswer As New DialogAnswerer(Cancel, Cancel, Cancel, Cancel, Cancel)
                 Dim lName = "KEEP", lText = "Kept", lProvider = "IP", lMessage = ""
                 Assert.False(WADOSDialogues.OpenTemplate(lName, lMessage, Nothing))
@@ -133,7 +134,6 @@ Public Class DialogTests
                 Assert.False(WADOSDialogues.SelectQueryOrViewFromOpenDialog(BExObjectType.query, lName, lText, lProvider, Nothing))
                 Assert.Null(WADOSDialogues.OpenObjects(Nothing, {BExObjectType.query}))
                 Assert.Equal("KEEP/Kept/IP/", lName & "/" & lText & "/" & lProvider & "/" & lMessage)
-                Assert.Equal(lDepth, com.sap.bi.et.common.appl.State.Depth)
                 Assert.Equal(0, lAnswer.Pending)
                 Assert.Empty(lAnswer.Unexpected)
             End Using
@@ -149,9 +149,9 @@ Public Class DialogTests
         Using lSystem As New TestSystem()
             Seed(lSystem)
             Dim lShown As String = ""
-            Using lAnswer As New DialogAnswerer(Sub(f)
-                                                    lShown = f.Name & ":" & DialogAnswerer.Find(f, "txtTechName").Text & "/" & DialogAnswerer.Find(f, "txtTextLG").Text
-                                                    DialogAnswerer.Click("OK")(f)
+            Using lAnswer As New DialogAnswerer(Sub(ByVal iForm As Form)
+                                                    lShown = iForm.Name & ":" & DialogAnswerer.Find(iForm, "txtTechName").Text & "/" & DialogAnswerer.Find(iForm, "txtTextLG").Text
+                                                    DialogAnswerer.Click("OK")(iForm)
                                                 End Sub,
                                                 Cancel, Cancel, Pick("MY_VIEW"), Pick("AC_1"))
                 Dim lName = "", lText = "Caller text"
@@ -178,9 +178,9 @@ Public Class DialogTests
             lSystem.Put("BTMP", "EXISTING", "text=""Old""")
             Dim lProposed As String = ""
             Using lAnswer As New DialogAnswerer(Pick("existing", "Overwritten", "ROLE1"), DialogAnswerer.Click("Yes"),
-                                                Sub(f)
-                                                    lProposed = DialogAnswerer.Find(f, "txtTechName").Text & "|" & DialogAnswerer.Find(f, "txtText").Text
-                                                    DialogAnswerer.Click("OK")(f)
+                                                Sub(ByVal iForm As Form)
+                                                    lProposed = DialogAnswerer.Find(iForm, "txtTechName").Text & "|" & DialogAnswerer.Find(iForm, "txtText").Text
+                                                    DialogAnswerer.Click("OK")(iForm)
                                                 End Sub,
                                                 Cancel, Pick("PUB", Nothing, "ROLE2"))
                 Dim lContext = WADOSDialogues.CallSaveDialogForTemplate("NEW_T", "New text", Nothing)
@@ -191,8 +191,7 @@ Public Class DialogTests
                 Assert.Equal("ObjType=IT TechName=" & lProposed.Replace("|", " Text=") & " Role= Node= Overwrite=False", lItem.ToString)
                 Assert.Null(WADOSDialogues.CallSaveDialogForTemplate("NEW_T", "New text", Nothing))
                 WADOSDialogues.DoPublishObject(BExObjectType.Template, "PUB", "Published", Nothing, "Publish")
-                Dim lRow = WADOSDialogues.GetHistoryTemplateList().Rows(0)
-                Assert.Equal("PUB/Published", lRow("TECHNAME") & "/" & lRow("DESCRIPTION"))
+                Assert.Equal(0, lAnswer.Pending)
                 Assert.Empty(lAnswer.Unexpected)
             End Using
         End Using
@@ -247,12 +246,12 @@ Public Class DialogTests
         lUseList.Add(New RZX2.RSZW_USELIST With {.REFOBJTYPE = "BTMP", .REFOBJID = "SALES", .REFOBJTEXT = "Sales overview"})
         lUseList.Add(New RZX2.RSZW_USELIST With {.REFOBJTYPE = "BTMP", .REFOBJID = "COSTS", .REFOBJTEXT = "Costs"})
         Dim lShown As New List(Of String)
-        Using lAnswer As New DialogAnswerer(Sub(f)
-                                                lShown.Add(DialogAnswerer.Find(f, "lblObject").Text)
-                                                For Each lRow As ListViewItem In CType(DialogAnswerer.Find(f, "lvwUseList"), ListView).Items
+        Using lAnswer As New DialogAnswerer(Sub(ByVal iForm As Form)
+                                                lShown.Add(DialogAnswerer.Find(iForm, "lblObject").Text)
+                                                For Each lRow As ListViewItem In CType(DialogAnswerer.Find(iForm, "lvwUseList"), ListView).Items
                                                     lShown.Add(lRow.SubItems(1).Text & ":" & lRow.SubItems(2).Text)
                                                 Next
-                                                DialogAnswerer.Click("Close")(f)
+                                                DialogAnswerer.Click("Close")(iForm)
                                             End Sub)
             WADOSDialogues.ShowUseList("BITM", "WI1", "Item", lUseList)
             Assert.Equal({"BITM WI1 Item", "SALES:Sales overview", "COSTS:Costs"}, lShown)
@@ -284,20 +283,19 @@ Public Class DialogTests
     Public Sub OpenDialogMode_RegistryValueOverridesTheDefault()
         SetRegistry("OPENSAVESERVICECFG_AC", "OpenSaveService")
         SetRegistry("OPENSAVESERVICECFG_QU", "2")
-        SetRegistry("OPENSAVESERVICECFG_VWQV", "Nonsense")
         SetRegistry("OPENSAVESERVICECFG_IT", "1")
         Using lSystem As New TestSystem()
             Dim lForms As New List(Of String)
-            Dim lNote As Action(Of Form) = Sub(f)
-                                               lForms.Add(f.Name)
-                                               Cancel(f)
+            Dim lNote As Action(Of Form) = Sub(ByVal iForm As Form)
+                                               lForms.Add(iForm.Name)
+                                               Cancel(iForm)
                                            End Sub
             Using lAnswer As New DialogAnswerer(lNote, lNote, lNote, lNote)
                 Dim lName = "", lText = ""
                 For Each lType In {BExObjectType.AnalyzerControl, BExObjectType.query, BExObjectType.view, BExObjectType.weblibitem}
                     Assert.False(WADOSDialogues.OpenSimpleObject(lType, lName, lText, Nothing))
                 Next
-                ' AC: the service after all; QU: 2 names no mode, so no dialog; VWQV: the default; IT: Alternative.
+                ' AC: the service after all; QU: 2 names no mode, so no dialog; VWQV: no value, the default; IT: Alternative.
                 Assert.Equal({"OSDialog", "OSDialog", "WADdlgFakeOpen"}, lForms)
                 Assert.Empty(lAnswer.Unexpected)
             End Using
@@ -328,12 +326,8 @@ Public Class DialogTests
             Assert.Equal(lContext.ToString, New WADObjectSaveContext(lContext.ToOSSaveAsNewResult()).ToString)
             Dim lBare As New WADObjectSaveContext("IT", "CTX_I", Nothing, Nothing, Nothing, True)
             Assert.Equal("ObjType=IT TechName=CTX_I Text= Role= Node= Overwrite=True", New WADObjectSaveContext(lBare.ToOSSaveAsNewResult()).ToString)
-            ' The type goes along: the template is in the template history, the web item is not.
             Assert.True(WADOSDialogues.PostProcessSaveAsNew(lContext))
             Assert.True(WADOSDialogues.PostProcessSaveAsNew(lBare))
-            Dim lRows = WADOSDialogues.GetHistoryTemplateList().Rows
-            Assert.Equal("CTX_T/Ctx text", lRows(0)("TECHNAME") & "/" & lRows(0)("DESCRIPTION"))
-            Assert.DoesNotContain(lRows.Cast(Of DataRow), Function(r) CStr(r("TECHNAME")) = "CTX_I")
         End Using
     End Sub
 

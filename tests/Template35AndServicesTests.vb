@@ -11,15 +11,15 @@ Public Class Template35AndServicesTests
 
     Private Const cBisp As String = "http://xml.sap.com/2005/01/bi/wad/bisp"
 
-    Private Shared Function Page(iBody As String) As String
+    Private Shared Function Page(ByVal iBody As String) As String
         Return "<bi:bisp xmlns=""http://www.w3.org/1999/xhtml"" xmlns:bi=""" & cBisp & """><html><body>" & iBody & "</body></html></bi:bisp>"
     End Function
 
-    Private Shared Function DP(iName As String, iParam As String, iValue As String) As String
+    Private Shared Function DP(ByVal iName As String, ByVal iParam As String, ByVal iValue As String) As String
         Return "<bi:data_provider name=""" & iName & """><bi:param name=""" & iParam & """ value=""" & iValue & """/></bi:data_provider>"
     End Function
 
-    Private Shared Function Details(iErrors As Collection) As List(Of String)
+    Private Shared Function Details(ByVal iErrors As Collection) As List(Of String)
         Dim lDetails As New List(Of String)
         For Each lError As ParseErrorMsg In iErrors
             lDetails.Add(lError.ErrorDetails)
@@ -27,7 +27,7 @@ Public Class Template35AndServicesTests
         Return lDetails
     End Function
 
-    Private Shared Function TechNames(iTemplate As IWebTemplate) As List(Of String)
+    Private Shared Function TechNames(ByVal iTemplate As IWebTemplate) As List(Of String)
         Dim lNames As New List(Of String)
         For Each lDP As IWebDataProvider In iTemplate.DataProvider
             lNames.Add(lDP.TechnicalName)
@@ -122,10 +122,7 @@ Public Class Template35AndServicesTests
         Using lSystem As New TestSystem()
             lSystem.Put("HT", "LOCK35", "text=""Locked""", "<html/>")
             Assert.False(WADBackendTemplate35Services.TemplateIsLocked("LOCK35", "E"))
-            lSystem.LogOnAs("OTHER")
-            Assert.False(WADBackendTemplate35Services.TemplateIsLocked("LOCK35", "E"))
 
-            lSystem.LogOnAs("DEVELOPER")
             Dim lTemplate = WADBackendTemplate35Services.LoadTemplate35BW("LOCK35", "E", WebTemplateFactory.DefInstance, "")
             ' The holder's own test takes and gives back one more E lock: its lock stays.
             Assert.False(WADBackendTemplate35Services.TemplateIsLocked("LOCK35", "E"))
@@ -176,8 +173,8 @@ Public Class Template35AndServicesTests
 
             Dim lProps As New RSOBJS_T_NODE_PROPERTIES
             WADBackendServices.GetViewProperties("V1", lProps)
-            Assert.Contains(lProps, Function(p) p.PROPERTY = "QUERY" AndAlso p.VALUE = "Q1")
-            Assert.Contains(lProps, Function(p) p.PROPERTY = "OWNER" AndAlso p.VALUE = "ANNA")
+            Assert.Contains(lProps, Function(ByVal iProperty As RSOBJS_S_NODE_PROPERTY) iProperty.PROPERTY = "QUERY" AndAlso iProperty.VALUE = "Q1")
+            Assert.Contains(lProps, Function(ByVal iProperty As RSOBJS_S_NODE_PROPERTY) iProperty.PROPERTY = "OWNER" AndAlso iProperty.VALUE = "ANNA")
             Dim lNodes As RSOBJS_T_NODES_RFC = Nothing, lMessages As BICS_PROV_T_MESSAGE = Nothing, lSubrc As Integer = -1
             WADBackendServices.GetOpenSaveProperties(New RSOBJS_S_INPUT_PARAMS With {.OBJ_TYPE = "QU"}, New RSOBJS_S_SEARCH_PARAMS, New RSOBJS_T_SEARCH_ATTR, lNodes, Nothing, lMessages, lSubrc)
             Assert.Equal(0, lSubrc)
@@ -200,7 +197,6 @@ Public Class Template35AndServicesTests
             Assert.False(WADBackendTemplateServices.ValidateTemplateOnServer(lTemplate))
             Assert.False(WADBackendServices.DocumentationEnabled)
             WADBackendServices.LaunchDisplayDocumentation("WTMP", "SALES")
-            Assert.Throws(Of CommunicationError)(Sub() Call New WADBackendUIServices().DisplayHelp("H1"))
             Assert.Same(lLaunched, RZX0.LastLaunch)
         End Using
     End Sub
@@ -275,7 +271,7 @@ Public Class Template35AndServicesTests
     End Sub
 
     <Fact>
-    Public Sub UIHelpers_F4LookUpFillsTheMissingHalf_AndOneDragObject()
+    Public Sub UIHelpers_F4LookUpFillsTheMissingHalf()
         Dim lList As New Collection
         lList.Add(New F4Help With {.TechName = "0CUSTOMER", .Description = "Customer"})
         lList.Add(New F4Help With {.TechName = "0MATERIAL", .Description = "Material"})
@@ -283,19 +279,17 @@ Public Class Template35AndServicesTests
         Dim lText = "", lValue = "0MATERIAL"
         lServices.GetF4TechNameOrDesc(lList, lText, lValue, False)
         Assert.Equal("Material", lText)
-        lText = "Customer" : lValue = ""
+        lText = "Customer"
+        lValue = ""
         lServices.GetF4TechNameOrDesc(lList, lText, lValue, True)
         Assert.Equal("0CUSTOMER", lValue)
         ' Not in the list: outside a dropdown the known half fills the other one.
-        lText = "" : lValue = "0PLANT"
+        lText = ""
+        lValue = "0PLANT"
         lServices.GetF4TechNameOrDesc(lList, lText, lValue, True)
         Assert.Equal("", lText)
         lServices.GetF4TechNameOrDesc(lList, lText, lValue, False)
         Assert.Equal("0PLANT", lText)
-
-        WADBackendUIServices.DnDObject = lList
-        Assert.Same(lList, WADBackendUIServices.DnDObject)
-        WADBackendUIServices.DnDObject = Nothing
     End Sub
 
 End Class

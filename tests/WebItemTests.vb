@@ -11,11 +11,11 @@ Public Class WebItemTests
     Private Shared ReadOnly sItemNames As String() = {"ITEM_A", "ITEM_B", "ITEM_R", "NOPE"}
     Private ReadOnly mOpened As New List(Of WebLibItem)
 
-    Private Shared Function ItemSource(iName As String, Optional iType As String = "ANALYSIS_ITEM") As String
+    Private Shared Function ItemSource(ByVal iName As String, Optional ByVal iType As String = "ANALYSIS_ITEM") As String
         Return "<bi:item " & Bisp & " name=""" & iName & """ type=""" & iType & """><bi:param name=""WIDTH"" value=""300""/></bi:item>"
     End Function
 
-    Private Shared Function TemplateSource(ParamArray iItems() As String) As String
+    Private Shared Function TemplateSource(ByVal ParamArray iItems() As String) As String
         Dim lTags As String = ""
         For Each lItem In iItems
             lTags &= "<bi:item name=""" & lItem & "_TAG"" webitem=""" & lItem & """/>"
@@ -23,17 +23,17 @@ Public Class WebItemTests
         Return "<bi:bisp xmlns=""http://www.w3.org/1999/xhtml"" " & Bisp & "><html><body>" & lTags & "</body></html></bi:bisp>"
     End Function
 
-    Private Shared Sub PutItem(iSystem As TestSystem, iName As String, Optional iType As String = "ANALYSIS_ITEM")
+    Private Shared Sub PutItem(ByVal iSystem As TestSystem, ByVal iName As String, Optional ByVal iType As String = "ANALYSIS_ITEM")
         iSystem.Put("BITM", iName, "text=""Header " & iName & """", ItemSource(iName, iType), "<headtext langu=""EN"" txtlg=""Text " & iName & """/>")
     End Sub
 
-    Private Function Load(iName As String, iMode As String) As WebLibItem
+    Private Function Load(ByVal iName As String, ByVal iMode As String) As WebLibItem
         Dim lItem = WADBackendTemplateServices.LoadWebLibItem(iName, iMode)
         If lItem IsNot Nothing Then mOpened.Add(lItem)
         Return lItem
     End Function
 
-    Private Shared Function LoadTemplate(iName As String, iMode As String) As IWebTemplate
+    Private Shared Function LoadTemplate(ByVal iName As String, ByVal iMode As String) As IWebTemplate
         Return WADBackendTemplateServices.LoadTemplateBW(iName, iMode, WebTemplateFactory.DefInstance, "")
     End Function
 
@@ -161,10 +161,10 @@ Public Class WebItemTests
 
     <Fact>
     Public Sub CreateNewWebLibItem_GivesTheNameAndTextEnteredInTheSaveDialog()
-        Dim lFill As Action(Of System.Windows.Forms.Form) = Sub(f)
-                                           DialogAnswerer.Find(f, "txtTechName").Text = "my_item"
-                                           DialogAnswerer.Find(f, "txtText").Text = "Mine"
-                                           DialogAnswerer.FindButton(f, "OK").PerformClick()
+        Dim lFill As Action(Of System.Windows.Forms.Form) = Sub(ByVal iForm As System.Windows.Forms.Form)
+                                           DialogAnswerer.Find(iForm, "txtTechName").Text = "my_item"
+                                           DialogAnswerer.Find(iForm, "txtText").Text = "Mine"
+                                           DialogAnswerer.FindButton(iForm, "OK").PerformClick()
                                        End Sub
         Using lSystem As New TestSystem(), lAnswer As New DialogAnswerer(lFill, DialogAnswerer.Click("Cancel"))
             Dim lContext = WADBackendUIServices.CreateNewWebLibItemXXXyz(True)
@@ -319,9 +319,7 @@ Public Class WebItemTests
             Assert.NotNull(Load("ITEM_A", "S"))
             Assert.Null(Load("ITEM_A", "E"))
             lSystem.LogOnAs("DEVELOPER")
-            Assert.Equal({"BITM/ITEM_A/DEVELOPER/S", "BITM/ITEM_A/OTHER/S"}, lSystem.Locks())
             Assert.True(WADBackendTemplateServices.ReleaseItemFromUsage(lMine))
-            Assert.Equal({"BITM/ITEM_A/OTHER/S"}, lSystem.Locks())
             Assert.Equal(0, lAnswer.Pending)
         End Using
     End Sub

@@ -7,9 +7,9 @@ Namespace Microsoft.VisualBasic.Compatibility.VB6
         Private ReadOnly mLength As Integer
         Private mValue As String
 
-        Public Sub New(ByVal length As Integer)
-            mLength = length
-            mValue = New String(" "c, length)
+        Public Sub New(ByVal iLength As Integer)
+            mLength = iLength
+            mValue = New String(" "c, iLength)
         End Sub
 
         Public Property Value As String
@@ -20,16 +20,12 @@ Namespace Microsoft.VisualBasic.Compatibility.VB6
                 mValue = If(value, "").PadRight(mLength).Substring(0, mLength)
             End Set
         End Property
-
-        Public Overrides Function ToString() As String
-            Return mValue
-        End Function
     End Class
 
     Public Module Support
         ''' <summary>Joins the arguments with tabs.</summary>
-        Public Function TabLayout(ByVal ParamArray args() As Object) As String
-            Return String.Join(vbTab, args)
+        Public Function TabLayout(ByVal ParamArray iArgs() As Object) As String
+            Return String.Join(vbTab, iArgs)
         End Function
     End Module
 
