@@ -340,13 +340,13 @@ Public Class DialogTests
             Dim lButtonsBelowRole As Boolean
             Dim lListed As Integer = -1
             Using lAnswer As New DialogAnswerer(Pick("T70", Nothing, "ROLE_P"), Cancel,
-                                                Sub(f)
-                                                    lButtonsBelowRole = DialogAnswerer.Find(f, "btnOK").Top >= DialogAnswerer.Find(f, "txtFolder").Bottom
-                                                    Pick("UP_DLG", "Uploaded", "ROLE_U")(f)
+                                                Sub(ByVal iForm As Form)
+                                                    lButtonsBelowRole = DialogAnswerer.Find(iForm, "btnOK").Top >= DialogAnswerer.Find(iForm, "txtFolder").Bottom
+                                                    Pick("UP_DLG", "Uploaded", "ROLE_U")(iForm)
                                                 End Sub,
-                                                Sub(f)
-                                                    lListed = CType(DialogAnswerer.Find(f, "lvwObjects"), ListView).Items.Count
-                                                    Cancel(f)
+                                                Sub(ByVal iForm As Form)
+                                                    lListed = CType(DialogAnswerer.Find(iForm, "lvwObjects"), ListView).Items.Count
+                                                    Cancel(iForm)
                                                 End Sub)
                 WADOSDialogues.DoPublishObject(BExObjectType.Template, "T70", "Template 70", Nothing, "Publish")
                 WADOSDialogues.DoPublishObject(BExObjectType.Template, "T70", "Template 70", Nothing, "Publish")

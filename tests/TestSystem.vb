@@ -53,14 +53,14 @@ Public Class TestSystem
         Return Rows("roles.xml", "ref", "type", "id", "role", "node")
     End Function
 
-    Private Function Rows(iFile As String, iElement As String, ParamArray iAttributes() As String) As List(Of String)
+    Private Function Rows(ByVal iFile As String, ByVal iElement As String, ByVal ParamArray iAttributes() As String) As List(Of String)
         Dim lRows As New List(Of String)
         Dim lFile = TempFile(iFile)
         If Not File.Exists(lFile) Then Return lRows
         Dim lDoc As New XmlDocument
         lDoc.Load(lFile)
         For Each lRow As XmlElement In lDoc.DocumentElement.SelectNodes(iElement)
-            lRows.Add(String.Join("/", Array.ConvertAll(iAttributes, Function(a) lRow.GetAttribute(a))))
+            lRows.Add(String.Join("/", Array.ConvertAll(iAttributes, Function(ByVal iName As String) lRow.GetAttribute(iName))))
         Next
         Return lRows
     End Function
