@@ -251,7 +251,7 @@ Namespace com.sap.bi.et.Communication
                 Return Nothing
             End If
             If iPar.CHECK_AUTH_ONLY = "X" Then Return Nothing
-            lObject.SetAttribute("id", Repository.StoredId(iType, iPar.OBJID))
+            lObject.SetAttribute("id", Repository.StoredId(iType, iPar.OBJID, lObject))
             If iPar.AS_COPY <> "X" AndAlso Not Repository.Enqueue(iType, lObject.GetAttribute("id"), iPar.ENQUEUE_MODE) Then
                 eSubrc = 8
                 Repository.AddMessage(eMessages, "002", iType & " &1 is locked by user " & Repository.OtherHolder(iType, iPar.OBJID), iPar.OBJID)
@@ -324,7 +324,7 @@ Namespace com.sap.bi.et.Communication
             Dim lOld As XmlElement = Repository.Load(iType, iId)
             Dim lHolder As String = Repository.OtherHolder(iType, iId)
             If iRefOnly = "X" AndAlso lOld IsNot Nothing Then
-                If Trim(iRole) <> "" Then Repository.AddRoleRef(iType, Repository.StoredId(iType, iId), iRole, iNode)
+                If Trim(iRole) <> "" Then Repository.AddRoleRef(iType, Repository.StoredId(iType, iId, lOld), iRole, iNode)
                 Return Nothing
             ElseIf iRefOnly = "X" Then
                 eSubrc = 4
@@ -346,7 +346,7 @@ Namespace com.sap.bi.et.Communication
             Dim lDoc As New XmlDocument
             Dim lObject As XmlElement = lDoc.CreateElement("object")
             lDoc.AppendChild(lObject)
-            lObject.SetAttribute("id", Repository.StoredId(iType, iId))
+            lObject.SetAttribute("id", Repository.StoredId(iType, iId, lOld))
             For i As Integer = 0 To iAttributes.Length - 2 Step 2
                 If Not String.IsNullOrEmpty(Trim(iAttributes(i + 1))) Then lObject.SetAttribute(iAttributes(i), iAttributes(i + 1))
             Next
@@ -502,12 +502,12 @@ Namespace com.sap.bi.et.Communication
                 Return
             End If
             If lPar.CHECK_AUTH_ONLY = "X" Then Return
-            If lPar.AS_COPY <> "X" AndAlso Not Repository.Enqueue(lType, Repository.StoredId(lType, lPar.TMPLID), lPar.ENQUEUE_MODE) Then
+            If lPar.AS_COPY <> "X" AndAlso Not Repository.Enqueue(lType, Repository.StoredId(lType, lPar.TMPLID, lObject), lPar.ENQUEUE_MODE) Then
                 eSubrc = 8
                 Return
             End If
             eText = Repository.Source(lObject)
-            eTemplate.Add(New RSZW_TEMPLATE With {.TMPLID = Repository.StoredId(lType, lPar.TMPLID), .TEXT = lObject.GetAttribute("text"),
+            eTemplate.Add(New RSZW_TEMPLATE With {.TMPLID = Repository.StoredId(lType, lPar.TMPLID, lObject), .TEXT = lObject.GetAttribute("text"),
                                                   .ITEMLIB = lObject.GetAttribute("itemlib"), .TYPE = lObject.GetAttribute("type"),
                                                   .VARIABLESCREEN = lObject.GetAttribute("variablescreen"), .STATELESS = lObject.GetAttribute("stateless")})
         End Sub

@@ -67,11 +67,10 @@ Namespace com.sap.bi.et.Communication
             Return lDoc.DocumentElement
         End Function
 
-        ''' <summary>The id the object is stored under (its id attribute, else its file name); upper case for a new one.</summary>
-        Friend Shared Function StoredId(ByVal iType As String, ByVal iId As String) As String
-            Dim lObject As XmlElement = Load(iType, iId)
-            If lObject Is Nothing Then Return UCase(iId)
-            If lObject.HasAttribute("id") Then Return lObject.GetAttribute("id")
+        ''' <summary>The id the object iId names is stored under (iObject's id attribute, else its file name); upper case for a new one (iObject Nothing).</summary>
+        Friend Shared Function StoredId(ByVal iType As String, ByVal iId As String, ByVal iObject As XmlElement) As String
+            If iObject Is Nothing Then Return UCase(iId)
+            If iObject.HasAttribute("id") Then Return iObject.GetAttribute("id")
             Return Path.GetFileNameWithoutExtension(FileOf(iType, iId))
         End Function
 
