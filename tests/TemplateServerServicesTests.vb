@@ -52,6 +52,7 @@ Public Class TemplateServerServicesTests
             Try
                 Dim lMain = Load("MAIN")
                 Assert.Equal("BUTTONS", Names(lMain.XML, cMerged))
+                Assert.True(lMain.IncludeTemplateSources.ContainsKey("INC1"))
                 Assert.Equal("", Names(Load("PAT").XML, cMerged))
             Finally
                 PubSettings.AppSettings.MergeTNTonLoad = False

@@ -283,11 +283,13 @@ Public Class TemplateTests
             Dim lFile = lSystem.TempFile("large.htm")
             File.WriteAllText(lFile, cHead & lLarge & cTail)
             Dim lNew = WADBackendTemplateServices.ImportTemplateFromFile(lFile, "", WebTemplateFactory.DefInstance)
+            Assert.DoesNotContain(lLarge, CType(lNew, WebTemplate).XML.OuterXml)
             Assert.True(WADBackendTemplateServices.SaveTemplateAs(lNew, New WADObjectSaveContext("L1", "Large", "", "", False)))
             Assert.Equal(lLarge, P(StoredSource(lSystem, "L1")))
             WADBackendTemplateServices.CloseTemplate(lNew)
 
             Dim lLoaded = Load("L1")
+            Assert.DoesNotContain(lLarge, lLoaded.XML.OuterXml)
             lLoaded.TxtLG = "Large again"
             Assert.True(WADBackendTemplateServices.SaveTemplate(lLoaded, New WADObjectSaveContext(lLoaded), " "))
             Assert.Equal(lLarge, P(StoredSource(lSystem, "L1")))

@@ -100,8 +100,10 @@ Public Class WebItemTests
     <Fact>
     Public Sub SaveRenameAndPublish_StoreTheItem_AnUnchangedTextSavesNothing()
         Using lSystem As New TestSystem()
-            PutItem(lSystem, "ITEM_A")
+            Dim lLarge = New String("s"c, 5000)
+            lSystem.Put("BITM", "ITEM_A", "", ItemSource("ITEM_A").Replace("</bi:item>", "<bi:script>" & lLarge & "</bi:script></bi:item>"), "<headtext langu=""EN"" txtlg=""Text ITEM_A""/>")
             Dim lItem = Load("ITEM_A", "E")
+            Assert.DoesNotContain(lLarge, lItem.pNode.OuterXml)
             lItem.pNode.SetAttribute("caption", "first")
             lItem.IsModified = True
             Assert.True(WADBackendTemplateServices.SaveWebLibItem(lItem, " "))
@@ -109,6 +111,7 @@ Public Class WebItemTests
             Assert.Equal("Item was saved.", BExSBMgr.CurrentText)
             Dim lStored = lSystem.Stored("BITM", "ITEM_A")
             Assert.Contains("caption=""first""", lStored("source").InnerText)
+            Assert.Contains(lLarge, lStored("source").InnerText)
             Assert.DoesNotContain("webitem", lStored("source").InnerText)
             Assert.Equal("Text ITEM_A", lStored.GetAttribute("text"))
             Assert.Contains("BITM/ITEM_A/DEVELOPER/E", lSystem.Locks())

@@ -22,6 +22,7 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
         Private ReadOnly mState As New WebTemplateState()
         Private ReadOnly mTexts As New List(Of RSZW_X_TEMPLATETEXT)
         Private mValidationErrors As BExXMLDoc
+        Private ReadOnly mIncludes As New Hashtable()
 
         Protected Friend Sub New(ByVal iIsNew As Boolean, ByVal iTechName As String, ByVal iText As String)
             IsNew = iIsNew
@@ -248,7 +249,15 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
             Return lUsed
         End Function
 
+        ''' <summary>The sources of the templates included by the last TnT merge, by name.</summary>
+        Public ReadOnly Property IncludeTemplateSources As Hashtable
+            Get
+                Return mIncludes
+            End Get
+        End Property
+
         Public Sub addIncludeTemplateSource(ByVal iTechName As String, ByVal iSource As BExXMLDoc) Implements IWebTemplate.addIncludeTemplateSource
+            mIncludes(iTechName) = iSource
         End Sub
 
         ''' <summary>A copy of the XML without the content merged in from included templates.</summary>
