@@ -235,8 +235,9 @@ Public Class WADBackendServices
                                            ByRef eSubrc As Integer) As Boolean
 
         ' Results come back through the ByRef tables, and eSubrc carries the server return
-        ' code.
+        ' code. True when that code is 0.
         CommunicationFactory.RSOBJS_RFC_INTERFACE.RSOBJS_GET_NODES(isParams, isSearchParams, itSearchAttributes, etNodes, etNodeProperties, etMessages, eSubrc)
+        Return eSubrc = 0
 
     End Function
 
@@ -256,8 +257,9 @@ Public Class WADBackendServices
                                                 ) As Boolean
 
         ' All results, including eComponentNotFound and eSubrc, come back through the ByRef
-        ' parameters.
+        ' parameters. True when eSubrc is 0.
         CommunicationFactory.RZX0.rszxComponentExist(iQueryNameAsCompId, iQueryCompUId, ICheckName, iReturnDefTp, iReturnTxtLg, eCompid, eCompUId, eComponentNotFound, eDefTp, eInfoCube, eTxtLg, eSubrc)
+        Return eSubrc = 0
 
     End Function
 
@@ -330,11 +332,11 @@ Public Class WADBackendServices
         If CommunicationFactory.Connected Then
             Const iHelpType As BExTopic = BExTopic.WAD_HELP_TOPIC
             Dim iUrl As String
-            iUrl = GetDocuUrl(iHelpType, "", Nothing)
+            iUrl = GetDocuUrl(iHelpType, iHelpId, Nothing)
             If iUrl <> String.Empty Then
                 Try
                     System.Diagnostics.Process.Start(iUrl)
-                Catch e As CommunicationError
+                Catch e As Exception
                     Log.Trace.Exception(e, "WADBackendServices.LaunchDisplayHelp")
                 End Try
             Else
@@ -366,8 +368,11 @@ Public Class WADBackendServices
             ' Same ServerCall and State.Free pairing around the call as in the authorization
             ' check.
             State.ServerCall("RZX0.RSZXBDNLAUNCH", Nothing)
-            CommunicationFactory.RZX0.rszxBDNLaunch(iBDNLAUNCH, eBDNLAUNCH, subrc)
-            State.Free()
+            Try
+                CommunicationFactory.RZX0.rszxBDNLaunch(iBDNLAUNCH, eBDNLAUNCH, subrc)
+            Finally
+                State.Free()
+            End Try
         End If
 
     End Sub

@@ -251,7 +251,7 @@ Public Class WADBackendTemplateServices
                 ' Perform XML Transformation
                 Dim lUpdateTransformationOK As Boolean
                 ' Version-driven update of the document structure. If it fails, the raw server
-                ' source is parsed again into ldoc and used unchanged.
+                ' source is parsed again into ldoc, and its large data extracted again.
                 lUpdateTransformationOK = PerformUpdateTransformationsIfNecessary(ldoc, ls_TEMPLATE.VERSION)
 
                 If Not lUpdateTransformationOK Then
@@ -259,6 +259,7 @@ Public Class WADBackendTemplateServices
                     Log.Trace.Fail("Update Failed. Original Web Template Source will be loaded.")
                     Try
                         ldoc.LoadXml(lTemplateSource)
+                        WADsLargeData.extractLargeData(ldoc)
 
                     Catch
                         Log.Trace.Fail("Exception on Load Template XML from Backend. Exit")
@@ -2544,7 +2545,7 @@ LabelExit:
     ''' <summary>
     ''' Offers to save first, then puts the template's start URL on the clipboard as text. A new
     ''' template has no URL and gets an error message instead. Cancel or a failed save returns
-    ''' False.
+    ''' False; True once the URL is on the clipboard.
     ''' </summary>
     Public Shared Function CopyURL(ByVal iTemplate As IWebTemplate, ByVal iForm As Form) As Boolean
 
@@ -2583,9 +2584,10 @@ LabelExit:
                 End Try
 
                 ' Server messages from the URL construction are only shown when the subrc is
-                ' nonzero.
+                ' nonzero, and then nothing is copied.
                 If lSubRc <> 0 Then
                     WADRFCMessageDisplay.processRFCResult(lBICS_PROV_T_MESSAGE, lSubRc, lMessage, "RSWAD_URL_GET")
+                    Return False
                 End If
 
                 Try
@@ -2593,6 +2595,7 @@ LabelExit:
                     lDataObject = New DataObject()
                     lDataObject.SetData(DataFormats.Text, lURL)
                     Dim lCopied As Boolean = WADsClipBoardGeneration.SystemServices.SetClipboard(lDataObject)
+                    CopyURL = lCopied
                 Catch ex As Exception
                     Log.Debug.Exception("$ Clipboard copy ", ex)
                     lClipboardMessage = WADR3Text.R3Text("ID_WP_MSG_CLPBOARD_ERR", "Clipboard could not be opened")
@@ -3723,7 +3726,7 @@ LabelExit:
 
             For Each litem In lUsedItems.Values
                 If WebLibItem.TechName(litem) <> WebLibItem.TechName(iItem) Then
-                    Exit For
+                    Continue For
                 Else
                     let_USELIST = CType(etUsedBy.AddNew, RSZW_USELIST)
                     let_USELIST.OBJID = WebLibItem.TechName(iItem)

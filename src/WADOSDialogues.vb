@@ -203,7 +203,7 @@ Public Class WADOSDialogues
 
     ''' <summary>
     ''' The folder reference is created for a template with the selection folder view. Service
-    ''' failures are only logged.
+    ''' failures are only logged, and return False.
     ''' </summary>
     Public Shared Function DoPublishObject(ByVal iObj As BExObjectType, _
                                            ByVal iTEchname As String, _
@@ -214,6 +214,7 @@ Public Class WADOSDialogues
 
         Try
             Call IOpenSaveService.CreateObjectRefInFolder(BExObjectType.template, iTEchname, iText, OSFolderView.selection, ipform, iTitle)
+            DoPublishObject = True
         Catch ex As Exception
             Log.Trace.Exception(ex, "Open Save Services Failure. Breaking the Action.")
         End Try
@@ -328,6 +329,7 @@ Public Class WADOSDialogues
             End If
         Else
             Log.Trace.Fail("call deprecated - 3.x dialog no more available", "")
+            Return False
         End If
         Return True
     End Function
@@ -389,6 +391,7 @@ Public Class WADOSDialogues
         Dim lOSOpenResult As OSOpenResult = OpenObject(iParentForm, BExObjectType.view)
         If Not lOSOpenResult Is Nothing Then
             VN = lOSOpenResult.SelectedObjectInfo.ObjTechName
+            VText = lOSOpenResult.SelectedObjectInfo.ObjText
             Return True
         Else
             Return False
@@ -668,6 +671,7 @@ Public Class WADOSDialogues
             .GUID_COLINDEX = iGUIDcolIndex
             .SUBTREE_FILTER = iSubtreeFilter
         End With
+        sOptionsList(iTreeID) = lOptionListEntry
     End Sub
 
     ''***************************************************************

@@ -65,28 +65,29 @@ Public Class WADdlgFakeOpen
                                ByVal iParentForm As System.Windows.Forms.Form _
                               ) As Boolean
 
-        Dim mForm As New WADdlgFakeOpen()
+        Using mForm As New WADdlgFakeOpen()
 
-        mForm.OSType = iType
-        ' Registry values are keyed per object type and are loaded before the caller values, so
-        ' non-empty caller values take precedence.
-        mForm.txtTechName.RegGetValue("WAD", "OPEN_TECHNAME_" & mForm.mOSType, BExControlsConst.EnumRegMode.emAllUsers)
-        mForm.txtTextLG.RegGetValue("WAD", "OPEN_TECHNAME_TEXT_" & mForm.mOSType, BExControlsConst.EnumRegMode.emAllUsers)
-        mForm.Text = iType.ToString
-        ' "%NV%" is handled like an empty name: the registry value stays.
-        If Not cTechName = String.Empty AndAlso Not cTechName = "%NV%" Then
-            mForm.TechName = cTechName
-        End If
-        If Not cText = String.Empty Then
-            mForm.TextLG = cText
-        End If
-        If WADDialogStarter.ShowDialog(CType(mForm, System.Windows.Forms.Form), iParentForm, Nothing, Nothing) = Windows.Forms.DialogResult.OK Then
-            cText = mForm.TextLG
-            cTechName = mForm.TechName
-            Return True
-        Else
-            Return False
-        End If
+            mForm.OSType = iType
+            ' Registry values are keyed per object type and are loaded before the caller values, so
+            ' non-empty caller values take precedence.
+            mForm.txtTechName.RegGetValue("WAD", "OPEN_TECHNAME_" & mForm.mOSType, BExControlsConst.EnumRegMode.emAllUsers)
+            mForm.txtTextLG.RegGetValue("WAD", "OPEN_TECHNAME_TEXT_" & mForm.mOSType, BExControlsConst.EnumRegMode.emAllUsers)
+            mForm.Text = iType.ToString
+            ' "%NV%" is handled like an empty name: the registry value stays.
+            If Not cTechName = String.Empty AndAlso Not cTechName = "%NV%" Then
+                mForm.TechName = cTechName
+            End If
+            If Not cText = String.Empty Then
+                mForm.TextLG = cText
+            End If
+            If WADDialogStarter.ShowDialog(CType(mForm, System.Windows.Forms.Form), iParentForm, Nothing, Nothing) = Windows.Forms.DialogResult.OK Then
+                cText = mForm.TextLG
+                cTechName = mForm.TechName
+                Return True
+            Else
+                Return False
+            End If
+        End Using
     End Function
 
     Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOK.Click

@@ -172,11 +172,11 @@ Public Class Template35AndServicesTests
             Assert.Equal("Q1", WADBackendServices.GetQueryFromView("V1"))
 
             Dim lProps As New RSOBJS_T_NODE_PROPERTIES
-            WADBackendServices.GetViewProperties("V1", lProps)
+            Assert.True(WADBackendServices.GetViewProperties("V1", lProps))
             Assert.Contains(lProps, Function(ByVal iProperty As RSOBJS_S_NODE_PROPERTY) iProperty.PROPERTY = "QUERY" AndAlso iProperty.VALUE = "Q1")
             Assert.Contains(lProps, Function(ByVal iProperty As RSOBJS_S_NODE_PROPERTY) iProperty.PROPERTY = "OWNER" AndAlso iProperty.VALUE = "ANNA")
             Dim lNodes As RSOBJS_T_NODES_RFC = Nothing, lMessages As BICS_PROV_T_MESSAGE = Nothing, lSubrc As Integer = -1
-            WADBackendServices.GetOpenSaveProperties(New RSOBJS_S_INPUT_PARAMS With {.OBJ_TYPE = "QU"}, New RSOBJS_S_SEARCH_PARAMS, New RSOBJS_T_SEARCH_ATTR, lNodes, Nothing, lMessages, lSubrc)
+            Assert.True(WADBackendServices.GetOpenSaveProperties(New RSOBJS_S_INPUT_PARAMS With {.OBJ_TYPE = "QU"}, New RSOBJS_S_SEARCH_PARAMS, New RSOBJS_T_SEARCH_ATTR, lNodes, Nothing, lMessages, lSubrc))
             Assert.Equal(0, lSubrc)
             Assert.Equal("Q1|Sales|IC1", lNodes(0).OBJ_NAME & "|" & lNodes(0).TXTLG & "|" & lNodes(0).ATTRIBUTE_KEY)
 
@@ -230,6 +230,8 @@ Public Class Template35AndServicesTests
                 Assert.Equal("WTMP|COSTS| ", LastLaunch())
                 lUI.DisplayHelp("H1")
                 Assert.Equal("!HLP|H1|", LastLaunch())
+                ' Mono can't start the help URL: the failure is logged, not thrown.
+                WADBackendServices.LaunchDisplayHelp()
             Finally
                 PubSettings.AppSettings.HTMLHelpPattern = ""
                 PubSettings.AppSettings.MDHelpPrefix = ""

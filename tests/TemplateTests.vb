@@ -303,8 +303,8 @@ Public Class TemplateTests
             lSystem.Put("BTMP", "V2", "text=""Newer"" version=""2""", cHead & lLarge & cTail)
             Dim lTemplate = Load("V2")
             Assert.NotNull(lTemplate)
-            ' The update refused, the source is parsed again as it came: no large data taken out.
-            Assert.Equal(lLarge, P(lTemplate))
+            ' The update refused, the source is parsed again as it came, its large data taken out.
+            Assert.DoesNotContain(lLarge, lTemplate.XML.OuterXml)
             Assert.Equal({False, False}, {lTemplate.IsNew, lTemplate.IsModified})
             Assert.Equal(EnumBEXSBState.OK, BExSBMgr.CurrentState)
         End Using
