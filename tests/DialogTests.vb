@@ -5,7 +5,7 @@ Imports com.sap.bi.et.Communication
 Imports com.sap.bi.et.wad.conv
 Imports com.sap.bi.et.wad.WADBackend
 
-''' <summary>The open, save and file dialogs (issue 7); every dialog is answered by the test.</summary>
+''' <summary>The open, save and file dialogs; every dialog is answered by the test.</summary>
 Public Class DialogTests
     Implements IDisposable
 

@@ -40,7 +40,6 @@ Public Class TemplateServerServicesTests
         Return lDoc
     End Function
 
-    ' Job 1
     <Fact>
     Public Sub MergeTNTState_TakesTheOpenInclude_AndLoadMergesUnlessPattern()
         Using lSystem As New TestSystem()
@@ -66,7 +65,7 @@ Public Class TemplateServerServicesTests
         End Using
     End Sub
 
-    ' Rules: nested includes level by level, a cycle ends, the temp parameters go, a save stores the unmerged source.
+    ' Nested includes level by level, a cycle ends, the temp parameters go, a save stores the unmerged source.
     <Fact>
     Public Sub IncludeMerge_NestsLevels_EndsACycle_AndSaveCleansesIt()
         Using lSystem As New TestSystem()
@@ -119,7 +118,6 @@ Public Class TemplateServerServicesTests
         End Try
     End Function
 
-    ' Job 2
     <Fact>
     Public Sub LoadTemplateBW_FetchesTheMimeFilesOnSP12()
         Const cBody = "<img src=""bwmimerep:///sap/bw/$/img.gif""/><img src=""http://host/sap/bw/$/web.gif""/>" &
@@ -130,7 +128,7 @@ Public Class TemplateServerServicesTests
         Assert.Equal("", LoadWithMime("70011", cBody, lFiles))
     End Sub
 
-    ' Rules of JustifyPath and JustifyPathStyle
+    ' JustifyPath and JustifyPathStyle
     <Fact>
     Public Sub MimeDownload_FollowsThePathRules()
         Const cBody = "<img src=""bwmimerep:///sap/bw/mime/$/a.gif""/><img src=""bwmimerep:///sap/bw/$\sub\b.gif""/>" &
@@ -141,7 +139,6 @@ Public Class TemplateServerServicesTests
         Assert.Equal("a.gif e.gif f.gif sub/b.gif", LoadWithMime("70015", cBody, lFiles))
     End Sub
 
-    ' Job 3
     <Fact>
     Public Sub ValidateTemplateOnServer_StoresTheServerAndPlanningMessages()
         Using lSystem As New TestSystem()
@@ -154,7 +151,7 @@ Public Class TemplateServerServicesTests
         End Using
     End Sub
 
-    ' Rule: a failed server call
+    ' A failed server call
     <Fact>
     Public Sub ValidateTemplateOnServer_FailedCallGivesTheAbortMessage()
         Using lSystem As New TestSystem()
@@ -172,7 +169,6 @@ Public Class TemplateServerServicesTests
         End Using
     End Sub
 
-    ' Job 4
     <Fact>
     Public Sub AlignTextsofTemplateOnServer_ReplacesTheXml_UnlessSwitchedOff()
         Dim lXml = "<?xml version=""1.0"" encoding=""UTF-8""?>" & Bisp(Item("TEXT"))
@@ -197,7 +193,6 @@ Public Class TemplateServerServicesTests
         End Using
     End Sub
 
-    ' Job 5
     <Fact>
     Public Sub DeployTemplate_GivesTheLaunchUrl_OrNothingForAnUnknownTemplate()
         Using lSystem As New TestSystem()
@@ -212,7 +207,6 @@ Public Class TemplateServerServicesTests
         End Using
     End Sub
 
-    ' Job 6
     <Fact>
     Public Sub CopyURL_PutsTheUrlOnTheClipboardAfterTheSavePrompt()
         Using lSystem As New TestSystem()
@@ -240,7 +234,6 @@ Public Class TemplateServerServicesTests
         End Using
     End Sub
 
-    ' Job 7
     <Fact>
     Public Sub RTFMConvertSource_AndBackendAction_GiveTheAnswerAndStatus()
         Using lSystem As New TestSystem()
@@ -257,7 +250,6 @@ Public Class TemplateServerServicesTests
         End Using
     End Sub
 
-    ' Job 8
     <Fact>
     Public Sub CheckTemplateChangeAuth_GivesTheUsersFlags_AndKeepsThemForAnUnknownTemplate()
         Using lSystem As New TestSystem("VIEWER", "<system><auth user=""VIEWER"" change="""" display=""X""/></system>")

@@ -5,7 +5,7 @@ Imports com.sap.bi.et.wad.WADConst
 Imports com.sap.bi.et.common.BExSB
 Imports com.sap.bi.et.common.BExSB.BExSBMsg
 
-''' <summary>Web templates on the server: load, copy, import, download, upload, save, export, close (issue 4).</summary>
+''' <summary>Web templates on the server: load, copy, import, download, upload, save, export, close.</summary>
 Public Class TemplateTests
 
     Private Const cHead As String = "<bi:bisp xmlns=""http://www.w3.org/1999/xhtml"" xmlns:bi=""http://xml.sap.com/2005/01/bi/wad/bisp""><html><body><p>"
@@ -39,8 +39,6 @@ Public Class TemplateTests
         DialogAnswerer.Find(iDialog, "txtText").Text = iText
         DialogAnswerer.Click("OK")(iDialog)
     End Sub
-
-    ' --- one test a job ---
 
     <Fact>
     Public Sub LoadTemplateBW_GivesTheStoredTemplateLockedOrAsCopy()
@@ -255,8 +253,6 @@ Public Class TemplateTests
             Assert.Equal({"ABC", "ABC"}, {lName, lText})
         End Using
     End Sub
-
-    ' --- the rules the jobs rest on ---
 
     <Fact>
     Public Sub NonUnicodeSystem_SendsEntitiesAndLoadsTheTextBackUnchanged()

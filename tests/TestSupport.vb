@@ -1,10 +1,10 @@
 Imports System.Windows.Forms
 
-' The jobs share the program's static state (connection, status bar, open templates): one test at a time.
+' The tests share the program's static state (connection, status bar, open templates): one test at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Answers the dialogs that a job opens: a WinForms timer on the test's own thread, ticking inside
+''' Answers the dialogs that the program opens: a WinForms timer on the test's own thread, ticking inside
 ''' the dialog's modal loop, hands each newly shown form to the next action. A form that no action is
 ''' left for is closed and recorded, so a test never waits on a window.
 ''' </summary>

@@ -144,7 +144,7 @@ Namespace Global.com.sap.bi.et.BExOpenSaveServices
 
         ''' <summary>
         ''' iConfirm asks first; iShowErrors shows a refusal (the objects still using it, else HandleSubRc);
-        ''' iExpertMode changes nothing here (contract chosen from the callers). A deleted object leaves
+        ''' iExpertMode changes nothing here. A deleted object leaves
         ''' the history.
         ''' </summary>
         Public Function DeleteObject(ByVal iType As BExObjectType, ByVal iTechName As String, ByVal iConfirm As Boolean, ByVal iExpertMode As Boolean, ByVal iShowErrors As Boolean, ByVal iParent As Form, ByVal iTitle As String) As OSDeleteResult Implements IOSServicesProvider.DeleteObject

@@ -468,7 +468,7 @@ Namespace com.sap.bi.et.Communication
             eResult = New RSZW_EPAR_TMPLGETTable
         End Sub
 
-        ' Chosen from the callers: a 3.x read finds HT first, then a 7.0 template (BTMP) of that name, so
+        ' A 3.x read finds HT first, then a 7.0 template (BTMP) of that name, so
         ' that the import's existence check (TS CheckTemplateExists) sees 7.0 templates too.
         Private Shared Function TemplateType(ByVal iId As String) As String
             Return If(Repository.Exists("HT", iId) OrElse Not Repository.Exists("BTMP", iId), "HT", "BTMP")

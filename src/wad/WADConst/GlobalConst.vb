@@ -5,7 +5,7 @@ Namespace Global.com.sap.bi.et.wad.WADConst
         Public Const cOK As String = "OK"
         Public Const cCANCEL As String = "Cancel"
 
-        ' Chosen from the callers: the id only names the text; the default text is the text.
+        ' The id only names the text; the default text is the text.
         Public Shared Function R3Text(ByVal iId As String, ByVal iDefault As String, ByVal ParamArray iArgs() As String) As String
             Return common.BExTextPool.BWTextReport("", iId, iDefault, iArgs)
         End Function

@@ -48,7 +48,7 @@ Namespace Global.com.sap.bi.et.wad.WADPageObjects
             End Get
         End Property
 
-        ' Chosen from the callers: nothing here initializes a view, so every view is asked of the server.
+        ' Nothing here initializes a view, so every view is asked of the server.
         Public ReadOnly Property ViewIsInitialized As Boolean Implements IWebDataProvider.ViewIsInitialized
             Get
                 Return False

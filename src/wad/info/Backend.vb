@@ -4,7 +4,7 @@ Namespace Global.com.sap.bi.et.wad.info
 
     ''' <summary>Support package level of the connected server.</summary>
     Public Class Backend
-        ' Rule: a 7.0 server (ServerVersion >= "40A00", as the callers test) whose last two digits, the support package, are at least the given one.
+        ' A 7.0 server (ServerVersion >= "40A00", as the callers test) whose last two digits, the support package, are at least the given one.
         Private Shared Function AtLeast(ByVal iSP As String) As Boolean
             If Not CommunicationFactory.Connected Then Return False
             Dim lVersion As String = CommunicationFactory.SAPConnection.ServerVersion

@@ -53,7 +53,7 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
             Return iNode.GetAttribute("type")
         End Function
 
-        ' Chosen from the callers (renderers are never locked through a template): an item whose type names a renderer.
+        ' Renderers are never locked through a template: an item whose type names a renderer.
         Friend Shared Function IsRendererNode(ByVal iNode As XmlElement) As Boolean
             Return RendType(iNode).EndsWith("RENDERER")
         End Function

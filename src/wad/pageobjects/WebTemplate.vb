@@ -47,7 +47,7 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
             End Set
         End Property
 
-        ' Chosen from the callers (prompts name the template by it): text and name, or whichever is set.
+        ' Prompts name the template by it: text and name, or whichever is set.
         Public ReadOnly Property TechText As String Implements IWebTemplate.TechText
             Get
                 If String.IsNullOrEmpty(mTxtLG) Then Return mTechName
@@ -152,7 +152,7 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
             IsModified = True
         End Sub
 
-        ' Chosen from the callers: no editor holds another state here, so a valid model is taken
+        ' No editor holds another state here, so a valid model is taken
         ' from the document text when there is none.
         Public Function ObtainValidAcceptedXMLState() As Boolean
             If Not mState.XMLValid AndAlso mDocumentText IsNot Nothing Then TrySetXML(mDocumentText, True)

@@ -22,7 +22,7 @@ Namespace Global.com.sap.bi.et.wad.pageobjects
 
     Public Class ChartBlobInfo3x
         Public Class WADBackendServicesChart35
-            ' Reached only from dead code of the first commit: a 3.x chart brings no blob rows here.
+            ' Reached only from dead code: a 3.x chart brings no blob rows here.
             Public Shared Sub ChartObjToBLOBTable(ByVal iChart As IChartBlobInfo3x, ByVal iBlobID As String, ByRef etBlobInfo As RSZW_BLOBINFOTable, ByRef etBlobData As RSZW_BLOBDATATable)
             End Sub
         End Class
