@@ -78,7 +78,7 @@ Friend Class WADIViewGenerator
         cParamName = "SAP_BWReport"
         ' E.g. template "T1" gives "cmd=ldoc&TEMPLATE_ID=T1"; the '&' needs no escaping because it
         ' ends up inside CDATA.
-        cParamValue = "cmd=ldoc&TEMPLATE_ID=" & CStr(iTemplate.TechName)
+        cParamValue = "cmd=ldoc&TEMPLATE_ID=" & iTemplate.TechName
         cParamPersonalization = "no-dialog"
         cParamType = "non-final"
         cParamInheritance = "string"

@@ -87,7 +87,7 @@ Public Class WADOSDialogues
             ' IntPtr zero gives the logon no owner window. Connected is checked again because
             ' the logon can end without a connection. In that case the caller gets an empty
             ' table, not Nothing.
-            CommunicationFactory.LogOn(CType(0, System.IntPtr), True)
+            CommunicationFactory.LogOn(IntPtr.Zero, True)
             If Not CommunicationFactory.Connected Then
                 Return New dtaBExOHDataTable
             End If
@@ -102,8 +102,7 @@ Public Class WADOSDialogues
         End Try
         ' A failed history call leaves lOSHistory as Nothing, which converts to an empty
         ' table.
-        Dim dtaObjDesc As dtaBExOHDataTable = ConvertOpenSaveFormatIntoWadFormat(lOSHistory)
-        Return dtaObjDesc
+        Return ConvertOpenSaveFormatIntoWadFormat(lOSHistory)
     End Function
 
     ''' <summary>

@@ -80,7 +80,7 @@ Public Class WADdlgFakeOpen
             If Not cText = String.Empty Then
                 mForm.TextLG = cText
             End If
-            If WADDialogStarter.ShowDialog(CType(mForm, System.Windows.Forms.Form), iParentForm, Nothing, Nothing) = Windows.Forms.DialogResult.OK Then
+            If WADDialogStarter.ShowDialog(mForm, iParentForm, Nothing, Nothing) = Windows.Forms.DialogResult.OK Then
                 cText = mForm.TextLG
                 cTechName = mForm.TechName
                 Return True
